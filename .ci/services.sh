@@ -1,0 +1,36 @@
+#!/usr/bin/env bash
+# Installs and starts, on loopback, what the library's tests and example need:
+# PostgreSQL and MariaDB (reached through unixODBC), with the account sync/sync.
+set -eu
+export DEBIAN_FRONTEND=noninteractive
+need=""
+for p in mono-complete unixodbc odbc-postgresql odbc-mariadb postgresql mariadb-server slapd ldap-utils; do
+  dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
+done
+if [ -n "$need" ]; then
+  # slapd asks no questions when its configuration is left to us
+  echo "slapd slapd/no_configuration boolean true" | debconf-set-selections
+  apt-get update -q
+  apt-get install -y -q $need
+fi
+
+# PostgreSQL
+ver=$(ls /usr/lib/postgresql | sort -n | tail -1)
+if ! pg_lsclusters -h | grep -q online; then
+  pg_ctlcluster "$ver" main start
+fi
+for i in $(seq 1 30); do su postgres -c "psql -qAtc 'select 1'" >/dev/null 2>&1 && break; sleep 1; done
+su postgres -c "psql -qAtc \"select 1 from pg_roles where rolname='sync'\"" | grep -q 1 ||
+  su postgres -c "psql -qc \"CREATE ROLE sync LOGIN SUPERUSER PASSWORD 'sync'\""
+su postgres -c "psql -qAtc \"select 1 from pg_database where datname='repository'\"" | grep -q 1 ||
+  su postgres -c "psql -qc 'CREATE DATABASE repository OWNER sync'"
+su postgres -c "psql -q -d repository -c 'CREATE EXTENSION IF NOT EXISTS lo'"
+
+# MariaDB
+if ! mysqladmin ping >/dev/null 2>&1; then
+  mkdir -p /run/mysqld && chown mysql:mysql /run/mysqld
+  (mysqld_safe --bind-address=127.0.0.1 >/dev/null 2>&1 &)
+  for i in $(seq 1 30); do mysqladmin ping >/dev/null 2>&1 && break; sleep 1; done
+fi
+mysql -e "CREATE DATABASE IF NOT EXISTS repository; CREATE USER IF NOT EXISTS 'sync'@'localhost' IDENTIFIED BY 'sync'; CREATE USER IF NOT EXISTS 'sync'@'127.0.0.1' IDENTIFIED BY 'sync'; GRANT ALL ON *.* TO 'sync'@'localhost'; GRANT ALL ON *.* TO 'sync'@'127.0.0.1'; FLUSH PRIVILEGES;"
+echo "services: PostgreSQL and MariaDB ready"

@@ -1,0 +1,123 @@
+Imports System.Data.Odbc
+Imports System.IO
+
+' The library keeps its state in process-wide globals, so tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' Connection strings and folders of this machine's services, from environment variables
+' (defaults: the accounts .ci/services.sh creates on loopback).
+Public Module TestSupport
+
+    Public ReadOnly PgHost As String = Setting("REPO_PG_HOST", "localhost")
+    Public ReadOnly MyHost As String = Setting("REPO_MYSQL_HOST", "localhost")
+    Public ReadOnly DbUser As String = Setting("REPO_DB_USER", "sync")
+    Public ReadOnly DbPassword As String = Setting("REPO_DB_PASSWORD", "sync")
+
+    Public Function Setting(ByVal name As String, ByVal fallback As String) As String
+        Dim value As String = Environment.GetEnvironmentVariable(name)
+        If String.IsNullOrEmpty(value) Then Return fallback
+        Return value
+    End Function
+
+    Public Function PgOdbc(ByVal database As String) As String
+        Return "Driver={PostgreSQL Unicode};Server=" & PgHost & ";Port=5432;Database=" & database & ";Uid=" & DbUser & ";Pwd=" & DbPassword & ";"
+    End Function
+
+    Public Function PgNpgsql(ByVal database As String) As String
+        Return "Host=" & PgHost & ";Port=5432;Database=" & database & ";Username=" & DbUser & ";Password=" & DbPassword
+    End Function
+
+    Public Function MyOdbc(ByVal database As String) As String
+        Return "Driver={MariaDB Unicode};Server=" & MyHost & ";Port=3306;Database=" & database & ";Uid=" & DbUser & ";Pwd=" & DbPassword & ";"
+    End Function
+
+    ' An event log for the library, so showmessage writes entries instead of opening a MsgBox.
+    Public Function NewEventLog() As EventLog
+        Dim log As New EventLog("Application", ".", "RepositorySyncTests")
+        Return log
+    End Function
+
+    ' The messages showmessage has written to the log since 'since'.
+    Public Function Messages(ByVal log As EventLog, Optional ByVal since As Integer = 0) As List(Of String)
+        Dim list As New List(Of String)
+        For i As Integer = since To log.Entries.Count - 1
+            list.Add(log.Entries(i).Message)
+        Next
+        Return list
+    End Function
+
+    ' A new, empty PostgreSQL database with the lo extension; its ODBC string is returned.
+    Public Function NewPgDatabase(ByVal name As String) As String
+        Using con As New Npgsql.NpgsqlConnection(PgNpgsql("postgres"))
+            con.Open()
+            Using cmd As New Npgsql.NpgsqlCommand("DROP DATABASE IF EXISTS " & name, con)
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "CREATE DATABASE " & name
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Exec(PgOdbc(name), "CREATE EXTENSION IF NOT EXISTS lo")
+        Return PgOdbc(name)
+    End Function
+
+    ' A new, empty MariaDB database; its ODBC string is returned.
+    Public Function NewMyDatabase(ByVal name As String) As String
+        Exec(MyOdbc(""), "DROP DATABASE IF EXISTS " & name)
+        Exec(MyOdbc(""), "CREATE DATABASE " & name)
+        Return MyOdbc(name)
+    End Function
+
+    ' Runs one statement; values go in as ? parameters.
+    Public Sub Exec(ByVal constring As String, ByVal sql As String, ParamArray values() As Object)
+        Using con As New OdbcConnection(constring)
+            con.Open()
+            Using cmd As New OdbcCommand(sql, con)
+                For Each v As Object In values
+                    cmd.Parameters.AddWithValue("p" & cmd.Parameters.Count, v)
+                Next
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    ' The rows of a query, each as an array of its values.
+    Public Function Rows(ByVal constring As String, ByVal sql As String, ParamArray values() As Object) As List(Of Object())
+        Dim list As New List(Of Object())
+        Using con As New OdbcConnection(constring)
+            con.Open()
+            Using cmd As New OdbcCommand(sql, con)
+                For Each v As Object In values
+                    cmd.Parameters.AddWithValue("p" & cmd.Parameters.Count, v)
+                Next
+                Using reader As OdbcDataReader = cmd.ExecuteReader()
+                    While reader.Read()
+                        Dim row(reader.FieldCount - 1) As Object
+                        reader.GetValues(row)
+                        list.Add(row)
+                    End While
+                End Using
+            End Using
+        End Using
+        Return list
+    End Function
+
+    Public Function Scalar(ByVal constring As String, ByVal sql As String, ParamArray values() As Object) As Object
+        Dim list As List(Of Object()) = Rows(constring, sql, values)
+        If list.Count = 0 Then Return Nothing
+        Return list(0)(0)
+    End Function
+
+    ' A new scratch folder under the system temp folder.
+    Public Function NewFolder(ByVal name As String) As String
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "reposync-" & name)
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    ' Constructs the library's engine the way its host does, which sets the globals it runs on.
+    Public Function NewEngine(ByVal servertype As String, ByVal odbc As String, ByVal npgsql As String, ByVal log As EventLog, Optional ByVal loadsettings As Boolean = False) As SyncEngineClass
+        Return New SyncEngineClass(servertype, "localhost", DbUser, DbPassword, odbc, odbc, npgsql, log, 2, loadsettings)
+    End Function
+
+End Module
