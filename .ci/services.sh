@@ -33,4 +33,10 @@ if ! mysqladmin ping >/dev/null 2>&1; then
   for i in $(seq 1 30); do mysqladmin ping >/dev/null 2>&1 && break; sleep 1; done
 fi
 mysql -e "CREATE DATABASE IF NOT EXISTS repository; CREATE USER IF NOT EXISTS 'sync'@'localhost' IDENTIFIED BY 'sync'; CREATE USER IF NOT EXISTS 'sync'@'127.0.0.1' IDENTIFIED BY 'sync'; GRANT ALL ON *.* TO 'sync'@'localhost'; GRANT ALL ON *.* TO 'sync'@'127.0.0.1'; FLUSH PRIVILEGES;"
+# SQL Server stand-in (stubs/TdsServer, see its first lines) on 127.0.0.1:1433, over PostgreSQL
+if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
+  dotnet build -c Release -v q "$(dirname "$0")/../stubs/TdsServer/TdsServer.vbproj" >/dev/null
+  (nohup mono "$(dirname "$0")/../stubs/TdsServer/bin/Release/net48/TdsServer.exe" >/tmp/tdsserver.log 2>&1 &)
+  for i in $(seq 1 30); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 1; done
+fi
 echo "services: PostgreSQL and MariaDB ready"
