@@ -320,7 +320,7 @@ Partial Public NotInheritable Class SyncEngineClass
                     End Try
                     If sqlservertype <> "PostgreSQL" Then
                         temptext = ""
-                        temptext &= dt.Rows(i).Item(j)
+                        If Not IsDBNull(dt.Rows(i).Item(j)) Then temptext = tempdate.ToString("MM/dd/yyyy hh:mm:ss tt", Globalization.CultureInfo.InvariantCulture)
                         If temptext.IndexOf(".") <> -1 Then
                             vals += "STR_TO_DATE(?,'%d.%m.%Y %H:%i:%s')" & ","
                         Else

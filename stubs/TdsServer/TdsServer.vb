@@ -146,7 +146,7 @@ Module TdsServer
             Return False
         End If
         Try
-            s.Pg = New NpgsqlConnection(PgString & ";Database=" & database.ToLower() & ";Search Path=dbo,public")
+            s.Pg = New NpgsqlConnection(PgString & ";Database=" & database.ToLower() & ";Search Path=dbo,public;Pooling=false")
             s.Pg.Open()
         Catch ex As Exception
             s.Send(Cat(ErrorToken(4060, 11, "Cannot open database """ & database & """ requested by the login. " & ex.Message), Done(2, 0, 0)))
