@@ -13,7 +13,8 @@ Public Class Create_Databases
     ''' </summary>
     Public myconstring2 As String = Nothing
     ''' <summary>
-    ''' Stored by the constructor; Run_Creates opens only myconstring2.
+    ''' Stored by the constructor; Run_Creates opens only myconstring2 and takes the database name
+    ''' from this string's Database key when none is set.
     ''' </summary>
     Public myconstring As String = Nothing
     Public sqlservertype As String = "MySQL"
@@ -40,6 +41,9 @@ Public Class Create_Databases
         Dim enginestring As String
         mycommand = New OdbcCommand
         Dim mydriveinfocheck As New DriveInfoCheck
+        If sqldatabase = Nothing Then
+            sqldatabase = (New OdbcConnectionStringBuilder(myconstring))("Database")
+        End If
         ' Quotes the database name in backquotes and doubles any backquote inside it. A name like
         ' my`db becomes `my``db`, so it cannot end the identifier early.
         sqlstatement = "CREATE DATABASE `" & Replace(sqldatabase, "`", "``") & "`"
@@ -690,7 +694,7 @@ Public Class Create_Databases
 
         ' The unique key on (aton_ip_from, aton_ip_to) allows each pair only once. The engine is
         ' set inline as MyISAM and does not follow enginestring.
-        sqlstatement = "CREATE TABLE " & backquotedb & "iptocountry (" & backquote & "ID" & backquote & " int(10) unsigned default NULL auto_increment,ip_from varchar(20) NOT NULL default '',ip_to varchar(20) NOT NULL default '',aton_ip_from double(15,0) NOT NULL default 0,aton_ip_to double(15,0) NOT NULL default 0,country_code3 char(3) default NULL,country_name varchar(50) default NULL,PRIMARY KEY  (ID),UNIQUE KEY iptocountry0 TYPE BTREE (aton_ip_from,aton_ip_to)) TYPE=MyISAM;"
+        sqlstatement = "CREATE TABLE " & backquotedb & "iptocountry (" & backquote & "ID" & backquote & " int(10) unsigned default NULL auto_increment,ip_from varchar(20) NOT NULL default '',ip_to varchar(20) NOT NULL default '',aton_ip_from double(15,0) NOT NULL default 0,aton_ip_to double(15,0) NOT NULL default 0,country_code3 char(3) default NULL,country_name varchar(50) default NULL,PRIMARY KEY  (ID),UNIQUE KEY iptocountry0 TYPE BTREE (aton_ip_from,aton_ip_to)) ENGINE=MyISAM;"
         Try
             mycommand.Connection = myConnection
             mycommand.CommandText = sqlstatement
@@ -704,7 +708,7 @@ Public Class Create_Databases
         ' filename is MEDIUMTEXT, so its key needs a prefix length. Keep prefix × bytes per
         ' character within MyISAM's 1000-byte key limit: 600 fits with latin1 (600 bytes) but not
         ' with a three-byte character set (1800).
-        sqlstatement = "CREATE TABLE " & backquotedb & "iisimported (webname MEDIUMTEXT default NULL,filename MEDIUMTEXT default NULL,numlines INTEGER default 0,KEY  (filename(600))) TYPE=MyISAM;"
+        sqlstatement = "CREATE TABLE " & backquotedb & "iisimported (webname MEDIUMTEXT default NULL,filename MEDIUMTEXT default NULL,numlines INTEGER default 0,KEY  (filename(600))) ENGINE=MyISAM;"
         Try
             mycommand.Connection = myConnection
             mycommand.CommandText = sqlstatement
@@ -716,7 +720,7 @@ Public Class Create_Databases
             End If
         End Try
         ' The UNIQUE on extension lets the seed below be rerun without creating duplicates.
-        sqlstatement = "CREATE TABLE " & backquotedb & "iisexclusions (extension varchar(255) default NULL,description MEDIUMTEXT default NULL,isimage INTEGER default 0,UNIQUE KEY  (extension(255))) TYPE=MyISAM;"
+        sqlstatement = "CREATE TABLE " & backquotedb & "iisexclusions (extension varchar(255) default NULL,description MEDIUMTEXT default NULL,isimage INTEGER default 0,UNIQUE KEY  (extension(255))) ENGINE=MyISAM;"
         Try
             mycommand.Connection = myConnection
             mycommand.CommandText = sqlstatement
@@ -743,7 +747,7 @@ Public Class Create_Databases
 
         ' statuscode is the primary key, so across the seed batches below the first description
         ' inserted for a code wins. INSERT IGNORE drops any later row with the same code.
-        sqlstatement = "CREATE TABLE " & backquotedb & "iiserrors (statuscode varchar(10),description varchar(255) default NULL,PRIMARY KEY  (statuscode(10))) TYPE=MyISAM;"
+        sqlstatement = "CREATE TABLE " & backquotedb & "iiserrors (statuscode varchar(10),description varchar(255) default NULL,PRIMARY KEY  (statuscode(10))) ENGINE=MyISAM;"
         Try
             mycommand.Connection = myConnection
             mycommand.CommandText = sqlstatement
@@ -818,7 +822,7 @@ Public Class Create_Databases
         End Try
 
         ' countryname is the primary key, so the seed below adds each name only once.
-        sqlstatement = "CREATE TABLE " & backquotedb & "iisexportcompliance (countryname varchar(255) default NULL,PRIMARY KEY  (countryname(255))) TYPE=MyISAM;"
+        sqlstatement = "CREATE TABLE " & backquotedb & "iisexportcompliance (countryname varchar(255) default NULL,PRIMARY KEY  (countryname(255))) ENGINE=MyISAM;"
         Try
             mycommand.Connection = myConnection
             mycommand.CommandText = sqlstatement
