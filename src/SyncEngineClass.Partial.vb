@@ -70,4 +70,94 @@ Partial Public NotInheritable Class SyncEngineClass
         End If
     End Sub
 
+    ' Checks one computer's availability (ping, WMI name, disks, services) with its credentials and
+    ' monitoring level, runs the queued commands and updates the disk growth figures.
+    Public Sub availability_sync(ByVal systemname As String)
+        Dim mywmi As WMI_Methods2
+        Dim decryptpassword As New LicenseCrypt(pass2)
+        Dim myconnection As New OdbcConnection(MyConString)
+        Dim mycommand As New OdbcCommand
+        Dim myreader As OdbcDataReader
+        Dim myobj As MySQLCommandDefinition
+
+        Try
+            myconnection.Open()
+        Catch OdbcExcp As OdbcException
+            showmessage(OdbcExcp.Message)
+            Exit Sub
+        End Try
+
+        mywmi = New WMI_Methods2
+        mywmi.swmiswsysname = systemname
+        Try
+            mycommand.Connection = myconnection
+            mycommand.CommandText = "SELECT distinct(name),ldap.username,ldap.password,systemsadvanced.username,systemsadvanced.password,dnshostname FROM systems left join ldap on lower(substr(dnshostname,position('.' in dnshostname)+1)) =lower(ldap.dnsdomain) LEFT JOIN systemsadvanced on upper(systems.name)=upper(systemsadvanced.systemname) where (ldap.dnsdomain IS NOT NULL OR systemsadvanced.username IS NOT NULL) AND lower(name) = ? order by name LIMIT 1"
+            mycommand.Parameters.AddWithValue("@name", systemname.ToLower)
+            myreader = mycommand.ExecuteReader(CommandBehavior.SingleResult)
+            mycommand.Parameters.Clear()
+            While myreader.Read
+                For i As Integer = 1 To 3 Step 2
+                    If Not myreader.IsDBNull(i) Then
+                        mywmi.swmiswusername = myreader.GetValue(i)
+                    End If
+                    If Not myreader.IsDBNull(i + 1) Then
+                        mywmi.swmiswpassword = myreader.GetValue(i + 1)
+                    End If
+                Next
+                If Not myreader.IsDBNull(5) Then
+                    mywmi.swmiswdnsname = myreader.GetValue(5)
+                End If
+                Try
+                    mywmi.swmiswpassword = decryptpassword.DoDecoding(mywmi.swmiswpassword)
+                Catch e As Exception
+                End Try
+            End While
+            myreader.Close()
+            mycommand.CommandText = "SELECT monitoringlevel FROM systemsadvanced WHERE upper(systemname)=?"
+            mycommand.Parameters.AddWithValue("@name", systemname.ToUpper)
+            mywmi.MonitoringLevel = Convert.ToString(mycommand.ExecuteScalar)
+            mycommand.CommandText = "SELECT count(*) FROM service_monitor WHERE upper(systemname)=?"
+            mywmi.ServiceCount = mycommand.ExecuteScalar
+            mycommand.Parameters.Clear()
+        Catch OdbcExcp As OdbcException
+            showmessage(OdbcExcp.Message)
+            Exit Sub
+        End Try
+
+        mywmi.CommandList = ArrayList.Synchronized(CommandListAvail)
+        mywmi.check_availability_safe()
+        mywmi = Nothing
+
+        For Each myobj In CommandListAvail
+            mycommand.Connection = myconnection
+            mycommand.CommandText = myobj.CommandText1
+            Try
+                mycommand.ExecuteNonQuery()
+            Catch OdbcExcp As OdbcException
+                If myobj.ErrorText1 IsNot Nothing Then
+                    If OdbcExcp.Message.IndexOf("[]") <> -1 Or OdbcExcp.Message.ToLower.IndexOf(myobj.ErrorText1.ToLower) <> -1 Then
+                        Try
+                            mycommand.CommandText = myobj.CommandText2
+                            mycommand.ExecuteNonQuery()
+                        Catch OdbcExcp2 As OdbcException
+                            If OdbcExcp2.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp2.Message.IndexOf("[]") <> -1 Then
+                                showmessage("Availability Check: Error during query 2: " & myobj.CommandText2 & vbCr & OdbcExcp2.Message)
+                            End If
+                        End Try
+                    End If
+                Else
+                    If OdbcExcp.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp.Message.IndexOf("[]") <> -1 Then
+                        showmessage("Availability Check: Error during query: " & myobj.CommandText1 & vbCr & OdbcExcp.Message)
+                    End If
+                End If
+            End Try
+        Next
+        CommandListAvail.Clear()
+
+        myconnection.Close()
+
+        merge_disk_stats_fact()
+
+    End Sub
+
 End Class

@@ -961,7 +961,7 @@ Imports System.Net.Mail
                     tempsql2 = "DELETE FROM " & desttable1 & " WHERE to_days(checkdate)=" & currentdate
 
                     If sqlservertype = "PostgreSQL" Then
-                        tempsql2 = "DELETE FROM " & desttable1 & " WHERE TO_CHAR(checkdate,'J')=" & currentdate
+                        tempsql2 = "DELETE FROM " & desttable1 & " WHERE TO_CHAR(checkdate,'J')='" & currentdate & "'"
                     End If
                     tempsql.CommandText = tempsql2.Replace("\", "\\")
                     Try
