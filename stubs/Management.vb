@@ -15,11 +15,7 @@ Imports System.Text.RegularExpressions
 Namespace System.Management
 
     Public Enum ImpersonationLevel
-        [Default] = 0
-        Anonymous = 1
-        Identify = 2
         Impersonate = 3
-        [Delegate] = 4
     End Enum
 
     Public Class ManagementException
@@ -50,7 +46,7 @@ Namespace System.Management
             Dim values As Dictionary(Of String, Object) = Nothing
             For Each line As String In IO.File.ReadAllLines(file)
                 line = line.Trim()
-                If line = "" OrElse line.StartsWith(";") Then Continue For
+                If line = "" Then Continue For
                 If line.StartsWith("[") AndAlso line.EndsWith("]") Then
                     Dim header As String = line.Substring(1, line.Length - 2)
                     values = New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -221,7 +217,6 @@ Namespace System.Management
     End Class
 
     Public Class PropertyData
-        Public Property Name As String
         Public Property Value As Object
     End Class
 
@@ -236,7 +231,7 @@ Namespace System.Management
         Default Public ReadOnly Property Item(ByVal name As String) As PropertyData
             Get
                 If Not values.ContainsKey(name) Then Throw New ManagementException("Not found ")
-                Return New PropertyData With {.Name = name, .Value = values(name)}
+                Return New PropertyData With {.Value = values(name)}
             End Get
         End Property
     End Class

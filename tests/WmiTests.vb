@@ -49,7 +49,7 @@ Public Class WmiTests
     Private Sub AddSystem(ByVal name As String, ByVal viaLdap As Boolean, Optional ByVal monitoringlevel As String = Nothing)
         Exec(odbc, "INSERT INTO systems (name,added,dnshostname) VALUES (?,now(),?)", name, name & ".i5.test")
         If viaLdap Then
-            If Scalar(odbc, "SELECT count(*) FROM ldap") = 0 Then Exec(odbc, "INSERT INTO ldap (dnsdomain,username,password) VALUES ('i5.test','I5\admin',?)", secret)
+            Exec(odbc, "INSERT INTO ldap (dnsdomain,username,password) VALUES ('i5.test','I5\admin',?)", secret)
         Else
             Exec(odbc, "INSERT INTO systemsadvanced (systemname,username,password,monitoringlevel) VALUES (?,'I5\admin',?,?)", name.ToUpper, secret, If(monitoringlevel, DBNull.Value))
         End If
