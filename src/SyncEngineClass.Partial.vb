@@ -78,7 +78,6 @@ Partial Public NotInheritable Class SyncEngineClass
         Dim myconnection As New OdbcConnection(MyConString)
         Dim mycommand As New OdbcCommand
         Dim myreader As OdbcDataReader
-        Dim myobj As MySQLCommandDefinition
 
         Try
             myconnection.Open()
@@ -128,30 +127,7 @@ Partial Public NotInheritable Class SyncEngineClass
         mywmi.check_availability_safe()
         mywmi = Nothing
 
-        For Each myobj In CommandListAvail
-            mycommand.Connection = myconnection
-            mycommand.CommandText = myobj.CommandText1
-            Try
-                mycommand.ExecuteNonQuery()
-            Catch OdbcExcp As OdbcException
-                If myobj.ErrorText1 IsNot Nothing Then
-                    If OdbcExcp.Message.IndexOf("[]") <> -1 Or OdbcExcp.Message.ToLower.IndexOf(myobj.ErrorText1.ToLower) <> -1 Then
-                        Try
-                            mycommand.CommandText = myobj.CommandText2
-                            mycommand.ExecuteNonQuery()
-                        Catch OdbcExcp2 As OdbcException
-                            If OdbcExcp2.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp2.Message.IndexOf("[]") <> -1 Then
-                                showmessage("Availability Check: Error during query 2: " & myobj.CommandText2 & vbCr & OdbcExcp2.Message)
-                            End If
-                        End Try
-                    End If
-                Else
-                    If OdbcExcp.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp.Message.IndexOf("[]") <> -1 Then
-                        showmessage("Availability Check: Error during query: " & myobj.CommandText1 & vbCr & OdbcExcp.Message)
-                    End If
-                End If
-            End Try
-        Next
+        run_command_list(myconnection, CommandListAvail, "Availability Check")
         CommandListAvail.Clear()
 
         myconnection.Close()

@@ -1033,7 +1033,21 @@ checkloop:
         Catch e As Exception
         End Try
 
-        For Each myobj In CommandListSoft
+        run_command_list(myconnection, CommandListSoft, "Software Scanning")
+        CommandListSoft.Clear()
+
+        myconnection.Close()
+
+        merge_software()
+
+    End Sub
+
+    ' Runs the commands the WMI checks queued; on ErrorText1's match, CommandText2 instead.
+    Private Sub run_command_list(ByVal myconnection As OdbcConnection, ByVal commandlist As ArrayList, ByVal jobname As String)
+        Dim mycommand As New OdbcCommand
+        Dim myobj As MySQLCommandDefinition
+
+        For Each myobj In commandlist
             mycommand.Connection = myconnection
             mycommand.CommandText = myobj.CommandText1
             Try
@@ -1046,23 +1060,17 @@ checkloop:
                             mycommand.ExecuteNonQuery()
                         Catch OdbcExcp2 As OdbcException
                             If OdbcExcp2.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp2.Message.IndexOf("[]") <> -1 Then
-                                showmessage("Software Scanning: Error during query 2: " & myobj.CommandText2 & vbCr & OdbcExcp2.Message)
+                                showmessage(jobname & ": Error during query 2: " & myobj.CommandText2 & vbCr & OdbcExcp2.Message)
                             End If
                         End Try
                     End If
                 Else
                     If OdbcExcp.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp.Message.IndexOf("[]") <> -1 Then
-                        showmessage("Software Scanning: Error during query: " & myobj.CommandText1 & vbCr & OdbcExcp.Message)
+                        showmessage(jobname & ": Error during query: " & myobj.CommandText1 & vbCr & OdbcExcp.Message)
                     End If
                 End If
             End Try
         Next
-        CommandListSoft.Clear()
-
-        myconnection.Close()
-
-        merge_software()
-
     End Sub
 
     Public Function list_services(ByVal sysname As String) As ArrayList
