@@ -280,7 +280,7 @@
         Try
             retvalue = 0
             Dim myconnection As New Odbc.OdbcConnection(MyConString)
-            Dim mycommand As New Odbc.OdbcCommand("SELECT line from files where file_id=1")
+            Dim mycommand As New Odbc.OdbcCommand("SELECT line::oid from files where file_id=1")
             Dim myreader As Odbc.OdbcDataReader = Nothing
             myconnection.Open()
             mycommand.Connection = myconnection
