@@ -18,9 +18,14 @@ Public Class RepositoryFixture
     End Sub
 End Class
 
+<CollectionDefinition("i3 repository")>
+Public Class RepositoryCollection
+    Implements ICollectionFixture(Of RepositoryFixture)
+End Class
+
 ' J3, J4, J5, J24: settings, encryption and the helpers of Module1.
+<Collection("i3 repository")>
 Public Class SettingsTests
-    Implements IClassFixture(Of RepositoryFixture)
 
     Private ReadOnly repo As RepositoryFixture
     Private ReadOnly log As EventLog = NewEventLog()
