@@ -47,4 +47,31 @@ Public Class ImportTests
         engine.Sync_CSV(WriteFile("people.csv", "name,city,phone-no", "Alice,""Paris, France"",555", "Bob,Rome,556"), "i3_csv", True)
         Assert.Equal({"Alice|Paris, France|555", "Bob|Rome|556"}, Values(MyConString, "SELECT name,city,phone_no FROM i3_csv ORDER BY name"))
     End Sub
+
+    <Fact>
+    Public Sub Merges_move_staged_addresses_logons_and_software_on_postgresql()
+        Dim engine As SyncEngineClass = Me.Engine("PostgreSQL")
+        For Each table As String In {"emailaddresses", "emailaddresses2", "emailaddressesdup", "ad_logons", "ad_logons2", "software", "software2", "softwarenew", "systems"}
+            Exec(repo.Pg, "DELETE FROM " & table)
+        Next
+        Exec(repo.Pg, "INSERT INTO emailaddresses (emailaddress,displayname) VALUES ('keep@ex.test','Old'),('gone@ex.test','Gone')")
+        Exec(repo.Pg, "INSERT INTO emailaddresses2 (emailaddress2,displayname2) VALUES ('keep@ex.test','New'),('new@ex.test','Newcomer'),('dup@ex.test','A'),('dup@ex.test','B')")
+        engine.merge_ad_emails()
+        Assert.Equal({"keep@ex.test|New", "new@ex.test|Newcomer"}, Values(repo.Pg, "SELECT emailaddress,displayname FROM emailaddresses ORDER BY 1"))
+        Assert.Equal({"dup@ex.test|A", "dup@ex.test|B"}, Values(repo.Pg, "SELECT emailaddress,displayname FROM emailaddressesdup ORDER BY 2"))
+
+        Exec(repo.Pg, "INSERT INTO ad_logons (objectguid,lastlogon,logonserver) VALUES ('g1','2026-01-01','DC1'),('g3','2026-03-01','DC1'),('g9','2026-01-01','DC1')")
+        Exec(repo.Pg, "INSERT INTO ad_logons2 (objectguid2,lastlogon2,logonserver2) VALUES ('g1','2026-02-01','DC2'),('g2','2026-02-01','DC2'),('g3','2026-01-01','DC2')")
+        engine.merge_ad_logons()
+        Assert.Equal({"g1|DC2", "g2|DC2", "g3|DC1"}, Values(repo.Pg, "SELECT objectguid,logonserver FROM ad_logons ORDER BY 1"))
+
+        Exec(repo.Pg, "INSERT INTO systems (name,added) VALUES ('PC1',now())")
+        Exec(repo.Pg, "INSERT INTO software (system,software) VALUES ('PC1','OldApp'),('PC2','Orphan')")
+        Exec(repo.Pg, "INSERT INTO software2 (system2,software2) VALUES ('pc1','OLDAPP'),('PC1','NewApp')")
+        engine.merge_software()
+        Assert.Equal({"PC1|NewApp", "PC1|OldApp"}, Values(repo.Pg, "SELECT system,software FROM software ORDER BY 2"))
+        Assert.Equal({"PC1|NewApp"}, Values(repo.Pg, "SELECT system,software FROM softwarenew"))
+        Assert.Equal(0L, Convert.ToInt64(Scalar(repo.Pg, "SELECT count(*) FROM software2")))
+        Assert.Equal(1L, Convert.ToInt64(Scalar(repo.Pg, "SELECT count(*) FROM systems WHERE lastseen IS NOT NULL")))
+    End Sub
 End Class
