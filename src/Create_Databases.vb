@@ -704,7 +704,7 @@ Public Class Create_Databases
         ' filename is MEDIUMTEXT, so its key needs a prefix length. Keep prefix × bytes per
         ' character within MyISAM's 1000-byte key limit: 600 fits with latin1 (600 bytes) but not
         ' with a three-byte character set (1800).
-        sqlstatement = "CREATE TABLE " & backquotedb & "iisimported (webname MEDIUMTEXT default NULL,filename MEDIUMTEXT default NULL,numlines INTEGER default 0,KEY  (filename(600))) TYPE=MyISAM;"
+        sqlstatement = "CREATE TABLE " & backquotedb & "iisimported (webname MEDIUMTEXT default NULL,filename MEDIUMTEXT default NULL,numlines INTEGER default 0,updatecount INTEGER default 0,KEY  (filename(600))) ENGINE=MyISAM;"
         Try
             mycommand.Connection = myConnection
             mycommand.CommandText = sqlstatement

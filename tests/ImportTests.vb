@@ -23,7 +23,7 @@ Public Class ImportTests
     End Function
 
     Private Function Values(ByVal odbc As String, ByVal sql As String) As List(Of String)
-        Return Rows(odbc, sql).Select(Function(r) String.Join("|", r.Select(Function(v) Convert.ToString(v).Trim()))).ToList()
+        Return Rows(odbc, sql).Select(Function(r) String.Join("|", r.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm:ss"), Convert.ToString(v).Trim())))).ToList()
     End Function
 
     <Theory>
@@ -73,5 +73,28 @@ Public Class ImportTests
         Assert.Equal({"PC1|NewApp"}, Values(repo.Pg, "SELECT system,software FROM softwarenew"))
         Assert.Equal(0L, Convert.ToInt64(Scalar(repo.Pg, "SELECT count(*) FROM software2")))
         Assert.Equal(1L, Convert.ToInt64(Scalar(repo.Pg, "SELECT count(*) FROM systems WHERE lastseen IS NOT NULL")))
+    End Sub
+
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MySQL")>
+    Public Sub Web_log_is_imported_once_and_then_only_its_new_lines(ByVal servertype As String)
+        Dim engine As SyncEngineClass = Me.Engine(servertype)
+        Exec(MyConString, "DROP TABLE IF EXISTS i3_web")
+        Exec(MyConString, "DELETE FROM iisimported")
+        Dim lines As New List(Of String) From {"#Software: web server", "#Version: 1.0", "#Date: 2026-12-01 00:00:00",
+            "#Fields: date time c-ip cs-method cs-uri-stem cs(User-Agent) sc-status ",
+            "2026-12-01 10:00:01 10.0.0.1 GET /index.htm Mozilla/5.0 200",
+            "2026-12-01 10:00:02 10.0.0.2 GET /logo.gif Googlebot/2.1 200"}
+        Dim logfile As String = WriteFile("ex261201.log", lines.ToArray())
+        Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "i3_web"}
+        sync.Sync_IIS_safe()
+        lines.Add("2026-12-01 10:05:00 10.0.0.3 POST /form.asp Mozilla/5.0 302")
+        File.WriteAllLines(logfile, lines)
+        sync.Sync_IIS_safe()
+        Assert.Equal({"10.0.0.1|/index.htm|2026-12-01 10:00:01", "10.0.0.2|/logo.gif|2026-12-01 10:00:02", "10.0.0.3|/form.asp|2026-12-01 10:05:00"},
+                     Values(MyConString, "SELECT c_ip,cs_uri_stem,time FROM i3_web ORDER BY time").Select(Function(v) v.Replace("/32", "")).ToArray())
+        Assert.Equal({"i3_web|" & logfile & "|2"}, Values(MyConString, "SELECT webname,filename,updatecount FROM iisimported"))
+        Assert.Equal(0, sync.numerrors)
     End Sub
 End Class
