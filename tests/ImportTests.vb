@@ -97,4 +97,22 @@ Public Class ImportTests
         Assert.Equal({"i3_web|" & logfile & "|2"}, Values(MyConString, "SELECT webname,filename,updatecount FROM iisimported"))
         Assert.Equal(0, sync.numerrors)
     End Sub
+
+    <Fact>
+    Public Sub Web_log_cleanup_removes_old_crawler_and_image_rows_and_keeps_image_visitors()
+        Dim engine As SyncEngineClass = Me.Engine("PostgreSQL")
+        Exec(repo.Pg, "DROP TABLE IF EXISTS i3_clean")
+        Exec(repo.Pg, "DROP TABLE IF EXISTS i3_clean_rv")
+        Dim today As String = Date.Today.ToString("yyyy-MM-dd")
+        Dim logfile As String = WriteFile("ex_clean.log", "#Date: 2020-01-01 00:00:00", "#Fields: date time c-ip cs-uri-stem cs(User-Agent) ",
+            "2020-01-01 09:00:00 10.0.0.2 /index.htm Mozilla/5.0", "#Date: " & today & " 00:00:00",
+            today & " 09:00:00 10.0.0.1 /index.htm Mozilla/5.0", today & " 09:00:01 10.0.0.1 /photo.JPG Mozilla/5.0",
+            today & " 09:00:02 10.0.0.9 /index.htm Googlebot/2.1")
+        Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "i3_clean", .DeleteALL = True, .RetainDays = 60, .excludeJPG = True}
+        sync.Sync_IIS_safe()
+        Assert.Equal(4L, Convert.ToInt64(Scalar(repo.Pg, "SELECT count(*) FROM i3_clean")))
+        sync.run_cleanups_safe()
+        Assert.Equal({"10.0.0.1|/index.htm"}, Values(repo.Pg, "SELECT c_ip,cs_uri_stem FROM i3_clean").Select(Function(v) v.Replace("/32", "")).ToArray())
+        Assert.Equal({"10.0.0.1"}, Values(repo.Pg, "SELECT host(ipaddressrv) FROM i3_clean_rv"))
+    End Sub
 End Class
