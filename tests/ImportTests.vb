@@ -115,4 +115,23 @@ Public Class ImportTests
         Assert.Equal({"10.0.0.1|/index.htm"}, Values(repo.Pg, "SELECT c_ip,cs_uri_stem FROM i3_clean").Select(Function(v) v.Replace("/32", "")).ToArray())
         Assert.Equal({"10.0.0.1"}, Values(repo.Pg, "SELECT host(ipaddressrv) FROM i3_clean_rv"))
     End Sub
+
+    <Fact>
+    Public Sub Radius_log_lines_land_in_their_tables_and_a_rerun_imports_only_new_lines()
+        Dim engine As SyncEngineClass = Me.Engine("PostgreSQL")
+        Exec(repo.Pg, "DROP TABLE IF EXISTS iaslogs, iasdblogs")
+        Exec(repo.Pg, "DELETE FROM iasimported")
+        Dim lines As New List(Of String) From {"10.0.0.5,alice,12/01/2026,10:00:00,IAS,SRV1,4,10.0.0.5,6,2,4136,1,4142,0",
+            """SRV1"",""IAS"",12/01/2026,10:00:01,2,""bob"""}
+        Dim logfile As String = WriteFile("IN2612.log", lines.ToArray())
+        Dim sync As New IAS_Sync With {.srcfile = logfile}
+        sync.Sync_IAS_safe()
+        lines.Add("10.0.0.6,carol,12/01/2026,10:00:02,IAS,SRV1,4142,16")
+        File.WriteAllLines(logfile, lines)
+        sync.Sync_IAS_safe()
+        Assert.Equal({"alice|10.0.0.5|12/01/2026|10:00:00|IAS|SRV1|Framed|Accept-Request|IAS_SUCCESS", "carol|10.0.0.6|12/01/2026|10:00:02|IAS|SRV1|||IAS_AUTH_FAILURE"},
+                     Values(repo.Pg, "SELECT user_name,nas_ip_address,record_date,record_time,service_name,computer_name,service_type,packet_type,reason_code FROM iaslogs ORDER BY id"))
+        Assert.Equal({"SRV1|IAS|12/01/2026|10:00:01|Access-Accept|bob"}, Values(repo.Pg, "SELECT computername,servicename,record_date,record_time,packet_type,user_name FROM iasdblogs"))
+        Assert.Equal({logfile & "|4"}, Values(repo.Pg, "SELECT filename,numlines FROM iasimported"))
+    End Sub
 End Class
