@@ -13,8 +13,8 @@ Public Class Create_Databases
     ''' </summary>
     Public myconstring2 As String = Nothing
     ''' <summary>
-    ''' Stored by the constructor; Run_Creates opens only myconstring2 and takes the database name
-    ''' from this string's Database key when none is set.
+    ''' Stored by the constructor; Run_Creates opens only myconstring2 and takes the name of the
+    ''' database to create from this string's Database key.
     ''' </summary>
     Public myconstring As String = Nothing
     Public sqlservertype As String = "MySQL"
@@ -41,9 +41,8 @@ Public Class Create_Databases
         Dim enginestring As String
         mycommand = New OdbcCommand
         Dim mydriveinfocheck As New DriveInfoCheck
-        If sqldatabase = Nothing Then
-            sqldatabase = (New OdbcConnectionStringBuilder(myconstring))("Database")
-        End If
+        Dim mydatabase As New OdbcConnectionStringBuilder(myconstring)
+        If mydatabase.ContainsKey("Database") Then sqldatabase = mydatabase("Database")
         ' Quotes the database name in backquotes and doubles any backquote inside it. A name like
         ' my`db becomes `my``db`, so it cannot end the identifier early.
         sqlstatement = "CREATE DATABASE `" & Replace(sqldatabase, "`", "``") & "`"

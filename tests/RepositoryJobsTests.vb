@@ -9,7 +9,6 @@ Public Class RepositoryFixture
         Dim creator As New Create_DatabasesPG(Pg)
         creator.Run_CreatesPG()
         NewMyDatabase("i3_repo")
-        sqldatabase = "i3_repo"
         Dim mycreator As New Create_Databases(My, My)
         mycreator.Run_Creates()
     End Sub
