@@ -82,4 +82,93 @@ Public Class FullSyncTests
         Assert.Equal("", got(1)(5).ToString())
     End Sub
 
+    ' A source that refuses the connection (after the client's 60 s of retries), refuses the
+    ' login or fails the query leaves the repository table as it was, even with Deletion.
+    <Fact>
+    Public Sub Sync_up_generic_leaves_the_repository_as_it_was_when_the_source_fails()
+        Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("i6_repo"), NewEventLog())
+        Exec(db.PgRepo, "DELETE FROM insightmanager")
+        Exec(db.PgRepo, "INSERT INTO insightmanager (Name, discoveredName, durableName, wwName) VALUES ('KEEP', 'k', 'k', 'k')")
+
+        engine.sync_up_generic("localhost,1", "i6_sources", TdsUser, TdsPassword, "dbo.devices", "insightmanager", True)
+        engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword & "x", "dbo.devices", "insightmanager", True)
+        engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword, "dbo.nosuchtable", "insightmanager", True)
+
+        Assert.Equal("KEEP", Scalar(db.PgRepo, "SELECT string_agg(name, ',') FROM insightmanager"))
+    End Sub
+
+    ' The settings file as the library keeps it: config serialized, encrypted with the password
+    ' SettingsNTT decrypts with, in a large object whose oid is files row 1 (readers drop the last
+    ' stored byte, so one extra byte follows).
+    Private Sub StoreSettings(ByVal settings As config, ByVal folder As String)
+        Dim plain As String = Path.Combine(folder, "plain.xml")
+        Dim sealed As String = Path.Combine(folder, "sealed.xml")
+        Using writer As New StreamWriter(plain)
+            Dim serializer As New Xml.Serialization.XmlSerializer(GetType(config))
+            serializer.Serialize(writer, settings)
+        End Using
+        Dim crypt As New encrypt
+        crypt.Encrypt_File("MPO.9777", plain, sealed)
+        Dim bytes As New List(Of Byte)(File.ReadAllBytes(sealed))
+        bytes.Add(0)
+        Using con As New Npgsql.NpgsqlConnection(PgNpgsql("i6_repo"))
+            con.Open()
+            Using cmd As New Npgsql.NpgsqlCommand("DELETE FROM files; INSERT INTO files (file_id, line) VALUES (1, lo_from_bytea(0, @b))", con)
+                cmd.Parameters.AddWithValue("b", bytes.ToArray())
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    ' J7: settings in files row 1 turn on the update server, hardware manager, scanner and monitor
+    ' sources (all at the stand-in) and the merge scripts; a second run takes only newer checks.
+    <Fact>
+    Public Sub Full_sync_fills_the_staging_tables_and_through_the_scripts_systems_and_disk_tables()
+        Exec(db.Sources, "DELETE FROM dbo.tbComputerTarget; DELETE FROM dbo.devices; DELETE FROM dbo.CIM_LogicalDisk; DELETE FROM dbo.Scan; DELETE FROM dbo.Scans; DELETE FROM dbo.STATUSCHANGES; DELETE FROM dbo.CHECKS")
+        Exec(db.Sources, "INSERT INTO dbo.tbComputerTarget (TargetID, ComputerID, LastSyncTime, LastReportedStatusTime, IPAddress, FullDomainName, ComputerMake, ComputerModel, IsRegistered) VALUES (1, 'c1', '2024-05-06 10:00', '2024-05-07 11:00', '10.0.0.1', 'pc01.example.test', 'Make', 'Model', true)")
+        Exec(db.Sources, "INSERT INTO dbo.devices VALUES (1, 'PC02', 'g2', 'Server', 'pc02.example.test', 'pc02', 'pc02', 'pc02')")
+        Exec(db.Sources, "INSERT INTO dbo.CIM_LogicalDisk VALUES (1, 1, 'C:', 'PC02', 5000, 10000, 'Local Disk')")
+        Exec(db.Sources, "INSERT INTO dbo.Scan VALUES ('pc03', '10.0.0.3', '00-11-22-33-44-55', 'Vendor', 'Windows', 1, 1)")
+        Exec(db.Sources, "INSERT INTO dbo.Scans VALUES ('2024-05-01', 'full', 1, '10.0.0.0/24')")
+        Exec(db.Sources, "INSERT INTO dbo.CHECKS VALUES (1, 'PC01 Disk Space C:'), (2, 'PC01 CPU')")
+        Exec(db.Sources, "INSERT INTO dbo.STATUSCHANGES VALUES (1, '2024-05-06 08:00', 'Drive C: free space 3000 MB of 10000 MB'), (1, '2024-05-08 08:00', 'Drive C: free space 2000 MB of 10000 MB'), (2, '2024-05-08 09:00', 'CPU free space 5 MB')")
+        For Each table As String In {"systems", "wsus", "insightmanager", "insight_disk_space", "nss", "nss_scans", "nsm_disk", "nsm_disk_space", "disk_space_history", "disk_space_history_im", "disk_stats_nsm", "disk_stats_im", "ad_computers"}
+            Exec(db.PgRepo, "DELETE FROM " & table)
+        Next
+        Exec(db.PgRepo, "INSERT INTO systems (name, added, in_ad) VALUES ('PC01', now(), 1)")
+        Dim settings As New config
+        settings.UpdateWSUS = True
+        settings.UpdateSIM = True
+        settings.UpdateNSS = True
+        settings.UpdateNSM = True
+        settings.RunScripts = True
+        settings.WSUSactive1 = True : settings.WSUSserver1 = "localhost" : settings.WSUSdatabase1 = "i6_sources" : settings.WSUSusername1 = TdsUser : settings.WSUSpassword1 = TdsPassword
+        settings.IMactive1 = True : settings.IMserver1 = "localhost,1433" : settings.IMdatabase1 = "i6_sources" : settings.IMusername1 = TdsUser : settings.IMpassword1 = TdsPassword
+        settings.NSSactive1 = True : settings.NSSserver1 = "localhost" : settings.NSSdatabase1 = "i6_sources" : settings.NSSusername1 = TdsUser : settings.NSSpassword1 = TdsPassword
+        settings.NSMactive1 = True : settings.NSMserver1 = "localhost" : settings.NSMdatabase1 = "i6_sources" : settings.NSMusername1 = TdsUser : settings.NSMpassword1 = TdsPassword
+        StoreSettings(settings, NewFolder("i6_settings"))
+        Dim log As EventLog = NewEventLog()
+        Dim since As Integer = log.Entries.Count
+        Dim folder As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        Try
+            Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("i6_repo"), log, loadsettings:=True)
+            engine.run_full_sync_safe()
+            engine.run_full_sync_safe()
+        Finally
+            Environment.CurrentDirectory = folder
+        End Try
+
+        Dim steps As String() = {"Polling WSUS", "Polling HP SIM", "Polling NSS", "Polling NSM", "Running Merge Scripts"}
+        Assert.Equal(steps.Concat(steps).Select(Function(m) "Sync Service: " & m), Messages(log, since))
+        Assert.Equal("pc01.example.test|PC02|C:|pc03|1", String.Join("|", Rows(db.PgRepo, "SELECT (SELECT fulldomainname FROM wsus), (SELECT name FROM insightmanager), (SELECT deviceid FROM insight_disk_space), (SELECT hostname FROM nss), (SELECT count(*) FROM nss_scans)")(0)))
+        Assert.Equal(0, CInt(Scalar(db.PgRepo, "SELECT count(*) FROM nsm_disk_space")))
+        Assert.Equal("C:|3000|10000|2024-05-06,C:|2000|10000|2024-05-08", Scalar(db.PgRepo, "SELECT string_agg(concat_ws('|', drivename, current_space, total_space, dayonly), ',' ORDER BY datetime) FROM nsm_disk"))
+        Assert.Equal("PC01|1|0|0|0|2024-05-08 08:00:00|Make,PC02|0|0|0|1|,PC03|0|0|1|0|", Scalar(db.PgRepo, "SELECT string_agg(concat_ws('|', name, in_wsus, in_ad, in_nss, in_hp, coalesce(to_char(lastseen, 'YYYY-MM-DD HH24:MI:SS'), ''), brand), ',' ORDER BY name) FROM systems"))
+        Assert.Equal("PC01|C:|3000|2000|2|500|4", Scalar(db.PgRepo, "SELECT string_agg(concat_ws('|', name, drivename, max_free_space, cur_free_space, datediff, dailygrowth, daysleft), ',') FROM disk_stats_nsm"))
+        Assert.Equal(2, CInt(Scalar(db.PgRepo, "SELECT count(*) FROM disk_space_history")))
+        Assert.Equal("PC02|C:|5000|10000", Scalar(db.PgRepo, "SELECT DISTINCT concat_ws('|', name, drivename, free_space, total_space) FROM disk_space_history_im"))
+        Assert.Equal("PC02|C:|5000|5000|0", Scalar(db.PgRepo, "SELECT concat_ws('|', name, drivename, max_free_space, cur_free_space, daysleft) FROM disk_stats_im"))
+    End Sub
+
 End Class
