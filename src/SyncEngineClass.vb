@@ -186,7 +186,7 @@ Partial Public NotInheritable Class SyncEngineClass
             Dim sqlcommandstart As String = "SELECT STATUSCHANGES.CHECKID, STATUSCHANGES.DATETIME, STATUSCHANGES.EXPLANATION,CHECKS.CHECKNAME FROM STATUSCHANGES LEFT OUTER JOIN CHECKS ON CHECKS.CHECKID = STATUSCHANGES.CHECKID WHERE (CHECKS.CHECKNAME LIKE '%Disk Space%') AND (STATUSCHANGES.EXPLANATION LIKE '%free space%')"
             sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastreportclient & "'"
             If NSMactive1 Then
-                sync_up_generic(NSMserver1, NSMdatabase1, NSMusername1, NSMpassword1, sqlcommand, "NSM_disk_space", False)
+                sync_up_generic(NSMserver1, NSMdatabase1, NSMusername1, NSMpassword1, sqlcommand, "nsm_disk_space", False)
             End If
             sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastreportedstatustime & "'"
             If NSMactive2 Then

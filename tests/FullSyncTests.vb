@@ -30,6 +30,8 @@ Public Class FullSyncFixture
         sqldatabase = "i6_repo"
         Dim my As New Create_Databases(MyRepo, MyOdbc(""))
         my.Run_Creates()
+        ' load_messages reads notification templates, a table the MySQL schema does not create.
+        Exec(MyRepo, "CREATE TABLE notifications (notificationid INT PRIMARY KEY, purpose TEXT, subject TEXT, message TEXT)")
     End Sub
 
 End Class
@@ -51,11 +53,6 @@ Public Class FullSyncTests
         Return If(servertype = "PostgreSQL", db.PgRepo, db.MyRepo)
     End Function
 
-    Private Sub NoMessages(ByVal log As EventLog, ByVal since As Integer)
-        Dim shown As List(Of String) = Messages(log, since)
-        Assert.True(shown.Count = 0, String.Join(vbLf, shown))
-    End Sub
-
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MySQL")>
@@ -70,7 +67,7 @@ Public Class FullSyncTests
 
         engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword, "dbo.tbComputerTarget", "wsus", True)
 
-        NoMessages(log, since)
+        NoErrors(Messages(log, since))
         Dim got As List(Of Object()) = Rows(Repo(servertype), "SELECT TargetID, ComputerID, LastSyncTime, FullDomainName, IsRegistered, OSDescription FROM wsus ORDER BY TargetID")
         Assert.Equal(2, got.Count)
         Assert.Equal("7", got(0)(0).ToString())
@@ -97,33 +94,31 @@ Public Class FullSyncTests
         Assert.Equal("KEEP", Scalar(db.PgRepo, "SELECT string_agg(name, ',') FROM insightmanager"))
     End Sub
 
-    ' The settings file as the library keeps it: config serialized, encrypted with the password
-    ' SettingsNTT decrypts with, in a large object whose oid is files row 1 (readers drop the last
-    ' stored byte, so one extra byte follows).
-    Private Sub StoreSettings(ByVal settings As config, ByVal folder As String)
-        Dim plain As String = Path.Combine(folder, "plain.xml")
-        Dim sealed As String = Path.Combine(folder, "sealed.xml")
-        Using writer As New StreamWriter(plain)
+    ' The settings file as the library keeps it: config serialized and encrypted with the password
+    ' SettingsNTT decrypts with, in files row 1 (on PostgreSQL a large object whose oid is the row's
+    ' line); the readers drop the last stored byte, so one extra byte follows.
+    Private Sub StoreSettings(ByVal servertype As String, ByVal settings As config)
+        Dim folder As String = NewFolder("i6_settings")
+        Using writer As New StreamWriter(Path.Combine(folder, "plain.xml"))
             Dim serializer As New Xml.Serialization.XmlSerializer(GetType(config))
             serializer.Serialize(writer, settings)
         End Using
         Dim crypt As New encrypt
-        crypt.Encrypt_File("MPO.9777", plain, sealed)
-        Dim bytes As New List(Of Byte)(File.ReadAllBytes(sealed))
-        bytes.Add(0)
-        Using con As New Npgsql.NpgsqlConnection(PgNpgsql("i6_repo"))
-            con.Open()
-            Using cmd As New Npgsql.NpgsqlCommand("DELETE FROM files; INSERT INTO files (file_id, line) VALUES (1, lo_from_bytea(0, @b))", con)
-                cmd.Parameters.AddWithValue("b", bytes.ToArray())
-                cmd.ExecuteNonQuery()
-            End Using
-        End Using
+        crypt.Encrypt_File("MPO.9777", Path.Combine(folder, "plain.xml"), Path.Combine(folder, "sealed.xml"))
+        Dim bytes As Byte() = File.ReadAllBytes(Path.Combine(folder, "sealed.xml")).Concat({CByte(0)}).ToArray()
+        Exec(Repo(servertype), "DELETE FROM files")
+        If servertype = "PostgreSQL" Then
+            Exec(Repo(servertype), "INSERT INTO files (file_id, line) VALUES (1, lo_from_bytea(0, ?))", bytes)
+        Else
+            Exec(Repo(servertype), "INSERT INTO files (file_id, line) VALUES (1, ?)", bytes)
+        End If
     End Sub
 
-    ' J7: settings in files row 1 turn on the update server, hardware manager, scanner and monitor
-    ' sources (all at the stand-in) and the merge scripts; a second run takes only newer checks.
-    <Fact>
-    Public Sub Full_sync_fills_the_staging_tables_and_through_the_scripts_systems_and_disk_tables()
+    ' Source rows for every source of the full sync, empty repository tables but one known system,
+    ' settings that turn on the update server, hardware manager, scanner and monitor sources (all at
+    ' the stand-in) and the merge scripts; then two runs, the second finding no newer checks.
+    ' Returns the messages shown that are not the run's steps.
+    Private Function RunFullSyncTwice(ByVal servertype As String, ByVal tables As String()) As List(Of String)
         Exec(db.Sources, "DELETE FROM dbo.tbComputerTarget; DELETE FROM dbo.devices; DELETE FROM dbo.CIM_LogicalDisk; DELETE FROM dbo.Scan; DELETE FROM dbo.Scans; DELETE FROM dbo.STATUSCHANGES; DELETE FROM dbo.CHECKS")
         Exec(db.Sources, "INSERT INTO dbo.tbComputerTarget (TargetID, ComputerID, LastSyncTime, LastReportedStatusTime, IPAddress, FullDomainName, ComputerMake, ComputerModel, IsRegistered) VALUES (1, 'c1', '2024-05-06 10:00', '2024-05-07 11:00', '10.0.0.1', 'pc01.example.test', 'Make', 'Model', true)")
         Exec(db.Sources, "INSERT INTO dbo.devices VALUES (1, 'PC02', 'g2', 'Server', 'pc02.example.test', 'pc02', 'pc02', 'pc02')")
@@ -132,10 +127,10 @@ Public Class FullSyncTests
         Exec(db.Sources, "INSERT INTO dbo.Scans VALUES ('2024-05-01', 'full', 1, '10.0.0.0/24')")
         Exec(db.Sources, "INSERT INTO dbo.CHECKS VALUES (1, 'PC01 Disk Space C:'), (2, 'PC01 CPU')")
         Exec(db.Sources, "INSERT INTO dbo.STATUSCHANGES VALUES (1, '2024-05-06 08:00', 'Drive C: free space 3000 MB of 10000 MB'), (1, '2024-05-08 08:00', 'Drive C: free space 2000 MB of 10000 MB'), (2, '2024-05-08 09:00', 'CPU free space 5 MB')")
-        For Each table As String In {"systems", "wsus", "insightmanager", "insight_disk_space", "nss", "nss_scans", "nsm_disk", "nsm_disk_space", "disk_space_history", "disk_space_history_im", "disk_stats_nsm", "disk_stats_im", "ad_computers"}
-            Exec(db.PgRepo, "DELETE FROM " & table)
+        For Each table As String In tables
+            Exec(Repo(servertype), "DELETE FROM " & table)
         Next
-        Exec(db.PgRepo, "INSERT INTO systems (name, added, in_ad) VALUES ('PC01', now(), 1)")
+        Exec(Repo(servertype), "INSERT INTO systems (name, added, in_ad) VALUES ('PC01', now(), 1)")
         Dim settings As New config
         settings.UpdateWSUS = True
         settings.UpdateSIM = True
@@ -146,21 +141,29 @@ Public Class FullSyncTests
         settings.IMactive1 = True : settings.IMserver1 = "localhost,1433" : settings.IMdatabase1 = "i6_sources" : settings.IMusername1 = TdsUser : settings.IMpassword1 = TdsPassword
         settings.NSSactive1 = True : settings.NSSserver1 = "localhost" : settings.NSSdatabase1 = "i6_sources" : settings.NSSusername1 = TdsUser : settings.NSSpassword1 = TdsPassword
         settings.NSMactive1 = True : settings.NSMserver1 = "localhost" : settings.NSMdatabase1 = "i6_sources" : settings.NSMusername1 = TdsUser : settings.NSMpassword1 = TdsPassword
-        StoreSettings(settings, NewFolder("i6_settings"))
+        StoreSettings(servertype, settings)
         Dim log As EventLog = NewEventLog()
         Dim since As Integer = log.Entries.Count
         Dim folder As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Try
-            Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("i6_repo"), log, loadsettings:=True)
+            Dim engine As SyncEngineClass = NewEngine(servertype, Repo(servertype), PgNpgsql("i6_repo"), log, loadsettings:=True)
             engine.run_full_sync_safe()
             engine.run_full_sync_safe()
         Finally
             Environment.CurrentDirectory = folder
         End Try
-
         Dim steps As String() = {"Polling WSUS", "Polling HP SIM", "Polling NSS", "Polling NSM", "Running Merge Scripts"}
-        Assert.Equal(steps.Concat(steps).Select(Function(m) "Sync Service: " & m), Messages(log, since))
+        Dim shown As List(Of String) = Messages(log, since)
+        Assert.Equal(steps.Concat(steps).Select(Function(m) "Sync Service: " & m), shown.Where(Function(m) steps.Any(Function(x) m.EndsWith(x))))
+        Return shown.Where(Function(m) Not steps.Any(Function(x) m.EndsWith(x))).ToList()
+    End Function
+
+    ' J7 on PostgreSQL: staging tables, then systems (new names, in_* flags, lastseen, details),
+    ' nsm_disk (whose max(datetime) limits the next run), disk history and disk statistics.
+    <Fact>
+    Public Sub Full_sync_fills_the_staging_tables_and_through_the_scripts_systems_and_disk_tables()
+        NoErrors(RunFullSyncTwice("PostgreSQL", {"systems", "wsus", "insightmanager", "insight_disk_space", "nss", "nss_scans", "nsm_disk", "nsm_disk_space", "disk_space_history", "disk_space_history_im", "disk_stats_nsm", "disk_stats_im", "ad_computers"}))
         Assert.Equal("pc01.example.test|PC02|C:|pc03|1", String.Join("|", Rows(db.PgRepo, "SELECT (SELECT fulldomainname FROM wsus), (SELECT name FROM insightmanager), (SELECT deviceid FROM insight_disk_space), (SELECT hostname FROM nss), (SELECT count(*) FROM nss_scans)")(0)))
         Assert.Equal(0, CInt(Scalar(db.PgRepo, "SELECT count(*) FROM nsm_disk_space")))
         Assert.Equal("C:|3000|10000|2024-05-06,C:|2000|10000|2024-05-08", Scalar(db.PgRepo, "SELECT string_agg(concat_ws('|', drivename, current_space, total_space, dayonly), ',' ORDER BY datetime) FROM nsm_disk"))
@@ -169,6 +172,24 @@ Public Class FullSyncTests
         Assert.Equal(2, CInt(Scalar(db.PgRepo, "SELECT count(*) FROM disk_space_history")))
         Assert.Equal("PC02|C:|5000|10000", Scalar(db.PgRepo, "SELECT DISTINCT concat_ws('|', name, drivename, free_space, total_space) FROM disk_space_history_im"))
         Assert.Equal("PC02|C:|5000|5000|0", Scalar(db.PgRepo, "SELECT concat_ws('|', name, drivename, max_free_space, cur_free_space, daysleft) FROM disk_stats_im"))
+    End Sub
+
+    ' J7 on MariaDB, whose schema keeps systems, nsm_disk and the two history tables (no second
+    ' and third monitor tables: reading nsm2_disk's newest check fails and is shown).
+    <Fact>
+    Public Sub Full_sync_on_MariaDB_runs_the_MySQL_scripts()
+        Dim shown As List(Of String) = RunFullSyncTwice("MySQL", {"systems", "wsus", "insightmanager", "insight_disk_space", "nss", "nss_scans", "nsm_disk", "nsm_disk_space", "disk_space_history", "disk_space_history_im", "ad_computers"})
+        Assert.Equal(2, shown.Count)
+        Assert.All(shown, Sub(m) Assert.Contains("nsm2_disk' doesn't exist", m))
+        Assert.Equal(0, CInt(Scalar(db.MyRepo, "SELECT count(*) FROM nsm_disk_space")))
+        Assert.Equal("C:|3000|10000|2024-05-06,C:|2000|10000|2024-05-08", Scalar(db.MyRepo, "SELECT GROUP_CONCAT(CONCAT_WS('|', drivename, current_space, total_space, dayonly) ORDER BY DATETIME) FROM nsm_disk"))
+        Assert.Equal("PC01|1|0|0|0|2024-05-08 08:00:00|Make,PC02|0|0|0|1||,PC03|0|0|1|0||", Scalar(db.MyRepo, "SELECT GROUP_CONCAT(CONCAT_WS('|', name, in_WSUS, in_AD, in_NSS, in_HP, COALESCE(lastseen, ''), COALESCE(brand, '')) ORDER BY name) FROM systems"))
+        Assert.Equal(2, CInt(Scalar(db.MyRepo, "SELECT count(*) FROM disk_space_history")))
+        Assert.Equal("PC02|C:|5000|10000", Scalar(db.MyRepo, "SELECT DISTINCT CONCAT_WS('|', name, drivename, free_space, total_space) FROM disk_space_history_im"))
+    End Sub
+
+    Private Sub NoErrors(ByVal shown As List(Of String))
+        Assert.True(shown.Count = 0, String.Join(vbLf, shown))
     End Sub
 
 End Class
