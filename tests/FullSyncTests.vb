@@ -27,7 +27,6 @@ Public Class FullSyncFixture
         pg.Run_CreatesPG()
         NewEngine("MySQL", MyOdbc(""), Nothing, NewEventLog())
         Exec(MyOdbc(""), "DROP DATABASE IF EXISTS i6_repo")
-        sqldatabase = "i6_repo"
         Dim my As New Create_Databases(MyRepo, MyOdbc(""))
         my.Run_Creates()
         ' load_messages reads notification templates, a table the MySQL schema does not create.
@@ -53,6 +52,8 @@ Public Class FullSyncTests
         Return If(servertype = "PostgreSQL", db.PgRepo, db.MyRepo)
     End Function
 
+    ' J8: the rows replace the old ones (Deletion); a DateTime arrives as one, a boolean as 1/0, and
+    ' a column the repository table lacks is added from the server's error message.
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MySQL")>
