@@ -33,4 +33,15 @@ if ! mysqladmin ping >/dev/null 2>&1; then
   for i in $(seq 1 30); do mysqladmin ping >/dev/null 2>&1 && break; sleep 1; done
 fi
 mysql -e "CREATE DATABASE IF NOT EXISTS repository; CREATE USER IF NOT EXISTS 'sync'@'localhost' IDENTIFIED BY 'sync'; CREATE USER IF NOT EXISTS 'sync'@'127.0.0.1' IDENTIFIED BY 'sync'; GRANT ALL ON *.* TO 'sync'@'localhost'; GRANT ALL ON *.* TO 'sync'@'127.0.0.1'; FLUSH PRIVILEGES;"
-echo "services: PostgreSQL and MariaDB ready"
+# slapd: the directory stand-in (stubs/slapd) on 127.0.0.1:389, reached as localhost; its own config
+# and data under $REPO_LDAP_RUN; administrator CN=Administrator,CN=Users,DC=ad,DC=local (name Administrator)
+if ! ldapsearch -x -H ldap://localhost -s base -b "" >/dev/null 2>&1; then
+  ldaprun=${REPO_LDAP_RUN:-/tmp/reposync-slapd}; stubs=$(cd "$(dirname "$0")/../stubs/slapd" && pwd)
+  rm -rf "$ldaprun" && mkdir -p "$ldaprun/data"
+  sed -e "s|@STUBS@|$stubs|; s|@RUN@|$ldaprun|; s|@ROOTPW@|$(slappasswd -s "${REPO_LDAP_PASSWORD:-sync}")|" \
+    "$stubs/slapd.conf" >"$ldaprun/slapd.conf"
+  slapadd -f "$ldaprun/slapd.conf" -l "$stubs/base.ldif"
+  slapd -h "ldap://127.0.0.1:389/" -f "$ldaprun/slapd.conf"
+  for i in $(seq 1 30); do ldapsearch -x -H ldap://localhost -s base -b "" >/dev/null 2>&1 && break; sleep 1; done
+fi
+echo "services: PostgreSQL, MariaDB and slapd ready"

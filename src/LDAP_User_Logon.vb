@@ -161,7 +161,7 @@ Partial Public NotInheritable Class LDAP_User_Logon
 				Try
 					If searchresult.GetDirectoryEntry.Properties("LastLogon").Count > 0 Then
 
-						gLastLogon = searchresult.GetDirectoryEntry.Properties("LastLogon")(0).HighPart * CLng(4294967296) + searchresult.GetDirectoryEntry.Properties("LastLogon")(0).LowPart
+						gLastLogon = searchresult.GetDirectoryEntry.Properties("LastLogon")(0).HighPart * CLng(4294967296) + (searchresult.GetDirectoryEntry.Properties("LastLogon")(0).LowPart And &HFFFFFFFFL)
 
 					End If
 				Catch ex As Exception
@@ -173,7 +173,7 @@ Partial Public NotInheritable Class LDAP_User_Logon
 				Try
 					If searchresult.GetDirectoryEntry.Properties("LastLogoff").Count > 0 Then
 
-						glastlogoff = searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).HighPart * CLng(4294967296) + searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).LowPart
+						glastlogoff = searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).HighPart * CLng(4294967296) + (searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).LowPart And &HFFFFFFFFL)
 
 					End If
 				Catch ex As Exception
