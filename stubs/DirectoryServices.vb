@@ -17,9 +17,7 @@ Namespace System.DirectoryServices
 
     Public Enum ReferralChasingOption
         None = 0
-        Subordinate = 32
         External = 64
-        All = 96
     End Enum
 
     Public Class DirectoryEntry

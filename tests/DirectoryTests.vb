@@ -296,7 +296,7 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
-    Public Sub All_last_logons_asks_every_domain_controller()
+    Public Sub All_last_logons_are_read_afresh_from_the_domain_controllers()
         Exec(db, "DELETE FROM ad_logons2")
         Exec(db, "INSERT INTO ad_logons2 (objectguid2,cn2) VALUES ('stale','Gone')")
         Dim since As Integer = LogCount()
