@@ -37,10 +37,21 @@ fi
 # the schema was written for latin1 servers: its key prefixes fit MyISAM's 1000 bytes only in latin1
 mysql -e "SET GLOBAL character_set_server='latin1'; SET GLOBAL collation_server='latin1_swedish_ci';"
 mysql -e "CREATE DATABASE IF NOT EXISTS repository; CREATE USER IF NOT EXISTS 'sync'@'localhost' IDENTIFIED BY 'sync'; CREATE USER IF NOT EXISTS 'sync'@'127.0.0.1' IDENTIFIED BY 'sync'; GRANT ALL ON *.* TO 'sync'@'localhost'; GRANT ALL ON *.* TO 'sync'@'127.0.0.1'; FLUSH PRIVILEGES;"
+# slapd: the directory stand-in (stubs/slapd) on 127.0.0.1:389, reached as localhost; its own config
+# and data under $REPO_LDAP_RUN; administrator CN=Administrator,CN=Users,DC=ad,DC=local (name Administrator)
+if ! ldapsearch -x -H ldap://localhost -s base -b "" >/dev/null 2>&1; then
+  ldaprun=${REPO_LDAP_RUN:-/tmp/reposync-slapd}; stubs=$(cd "$(dirname "$0")/../stubs/slapd" && pwd)
+  rm -rf "$ldaprun" && mkdir -p "$ldaprun/data"
+  sed -e "s|@STUBS@|$stubs|; s|@RUN@|$ldaprun|; s|@ROOTPW@|$(slappasswd -s "${REPO_LDAP_PASSWORD:-sync}")|" \
+    "$stubs/slapd.conf" >"$ldaprun/slapd.conf"
+  slapadd -f "$ldaprun/slapd.conf" -l "$stubs/base.ldif"
+  slapd -h "ldap://127.0.0.1:389/" -f "$ldaprun/slapd.conf"
+  for i in $(seq 1 30); do ldapsearch -x -H ldap://localhost -s base -b "" >/dev/null 2>&1 && break; sleep 1; done
+fi
 # SQL Server stand-in (stubs/TdsServer, see its first lines) on 127.0.0.1:1433, over PostgreSQL
 if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
   dotnet build -c Release -v q "$(dirname "$0")/../stubs/TdsServer/TdsServer.vbproj" >/dev/null
   (nohup mono "$(dirname "$0")/../stubs/TdsServer/bin/Release/net48/TdsServer.exe" >/tmp/tdsserver.log 2>&1 &)
   for i in $(seq 1 30); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 1; done
 fi
-echo "services: PostgreSQL and MariaDB ready"
+echo "services: PostgreSQL, MariaDB, slapd and the SQL Server stand-in ready"
