@@ -146,7 +146,7 @@ Public Class FullSyncTests
         Dim log As EventLog = NewEventLog()
         Dim since As Integer = log.Entries.Count
         Dim folder As String = Environment.CurrentDirectory
-        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+        Environment.CurrentDirectory = IO.Path.GetDirectoryName(GetType(FullSyncTests).Assembly.Location)
         Try
             Dim engine As SyncEngineClass = NewEngine(servertype, Repo(servertype), PgNpgsql("i6_repo"), log, loadsettings:=True)
             engine.run_full_sync_safe()
