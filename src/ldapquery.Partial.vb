@@ -4,61 +4,41 @@ Imports System.DirectoryServices
 Partial Public NotInheritable Class ldapquery
 
     Private Sub GetAllUsers()
-        Dim myusers As New LDAP_Process_Users
-        Dim MyConnection As New OdbcConnection(MyConString)
-        Dim SearchResults As SearchResultCollection = FindAllResults("(&(objectCategory=person)(objectClass=user))")
-
-        MyConnection.Open()
-        myusers.MyConnection = MyConnection
-        For Each oresult As SearchResult In SearchResults
-            myusers.oresult = oresult
-            myusers.process_users()
-        Next
-        SearchResults.Dispose()
-        MyConnection.Close()
+        ProcessAll("(&(objectCategory=person)(objectClass=user))", New LDAP_Process_Users, "process_users")
     End Sub
 
     Private Sub GetAllComputers()
         Dim mycomps As New LDAP_Process_Comps
-        Dim MyConnection As New OdbcConnection(MyConString)
-        Dim SearchResults As SearchResultCollection = FindAllResults("(objectCategory=computer)")
-
-        MyConnection.Open()
-        mycomps.MyConnection = MyConnection
         mycomps.dnsdomain = ldapdomain
-        For Each oresult As SearchResult In SearchResults
-            mycomps.oresult = oresult
-            mycomps.process_comps()
-        Next
-        SearchResults.Dispose()
-        MyConnection.Close()
+        ProcessAll("(objectCategory=computer)", mycomps, "process_comps")
     End Sub
 
     Private Sub GetAllEmails()
-        Dim myemails As New LDAP_Process_Emails
-        Dim MyConnection As New OdbcConnection(MyConString)
-        Dim SearchResults As SearchResultCollection = FindAllResults("(proxyAddresses=*)")
-
-        MyConnection.Open()
-        myemails.MyConnection = MyConnection
-        For Each oresult As SearchResult In SearchResults
-            myemails.oresult = oresult
-            myemails.process_emails()
-        Next
-        SearchResults.Dispose()
-        MyConnection.Close()
+        ProcessAll("(proxyAddresses=*)", New LDAP_Process_Emails, "process_emails")
     End Sub
 
-    Private Function FindAllResults(ByVal filter As String) As SearchResultCollection
+    ' Hands each search result, with one open connection, to the LDAP_Process_* object's processing Sub.
+    Private Sub ProcessAll(ByVal filter As String, ByVal processor As Object, ByVal processname As String)
         Dim oRoot As DirectoryEntry = New DirectoryEntry("LDAP://" & ldapServerName & "/" & ldapdomain, ldapusername, ldappassword)
         Dim oSearcher As DirectorySearcher = New DirectorySearcher(oRoot)
+        Dim SearchResults As SearchResultCollection
+        Dim MyConnection As New OdbcConnection(MyConString)
 
         oSearcher.ReferralChasing = ReferralChasingOption.None
         oSearcher.PageSize = 500
         oSearcher.Filter = filter
-        FindAllResults = oSearcher.FindAll()
+        SearchResults = oSearcher.FindAll()
+
+        MyConnection.Open()
+        processor.MyConnection = MyConnection
+        For Each oresult As SearchResult In SearchResults
+            processor.oresult = oresult
+            CallByName(processor, processname, CallType.Method)
+        Next
+        MyConnection.Close()
+        SearchResults.Dispose()
         oSearcher.Dispose()
         oRoot.Dispose()
-    End Function
+    End Sub
 
 End Class

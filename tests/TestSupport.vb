@@ -72,31 +72,29 @@ Public Module TestSupport
     Public Sub Exec(ByVal constring As String, ByVal sql As String, ParamArray values() As Object)
         Using con As New OdbcConnection(constring)
             con.Open()
-            Using cmd As New OdbcCommand(sql, con)
-                For Each v As Object In values
-                    cmd.Parameters.AddWithValue("p" & cmd.Parameters.Count, v)
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
+            NewCommand(con, sql, values).ExecuteNonQuery()
         End Using
     End Sub
+
+    Private Function NewCommand(ByVal con As OdbcConnection, ByVal sql As String, ByVal values() As Object) As OdbcCommand
+        Dim cmd As New OdbcCommand(sql, con)
+        For Each v As Object In values
+            cmd.Parameters.AddWithValue("p" & cmd.Parameters.Count, v)
+        Next
+        Return cmd
+    End Function
 
     ' The rows of a query, each as an array of its values.
     Public Function Rows(ByVal constring As String, ByVal sql As String, ParamArray values() As Object) As List(Of Object())
         Dim list As New List(Of Object())
         Using con As New OdbcConnection(constring)
             con.Open()
-            Using cmd As New OdbcCommand(sql, con)
-                For Each v As Object In values
-                    cmd.Parameters.AddWithValue("p" & cmd.Parameters.Count, v)
-                Next
-                Using reader As OdbcDataReader = cmd.ExecuteReader()
-                    While reader.Read()
-                        Dim row(reader.FieldCount - 1) As Object
-                        reader.GetValues(row)
-                        list.Add(row)
-                    End While
-                End Using
+            Using reader As OdbcDataReader = NewCommand(con, sql, values).ExecuteReader()
+                While reader.Read()
+                    Dim row(reader.FieldCount - 1) As Object
+                    reader.GetValues(row)
+                    list.Add(row)
+                End While
             End Using
         End Using
         Return list
