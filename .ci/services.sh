@@ -25,13 +25,13 @@ su postgres -c "psql -qAtc \"select 1 from pg_roles where rolname='sync'\"" | gr
 su postgres -c "psql -qAtc \"select 1 from pg_database where datname='repository'\"" | grep -q 1 ||
   su postgres -c "psql -qc 'CREATE DATABASE repository OWNER sync'"
 # the schema's LO type: in the repository database, and in template1 for the databases the library creates
-su postgres -c "psql -q -d repository -c 'CREATE EXTENSION IF NOT EXISTS lo'"
-su postgres -c "psql -q -d template1 -c 'CREATE EXTENSION IF NOT EXISTS lo'"
+su postgres -c "psql -q -d repository -c 'SET client_min_messages=warning; CREATE EXTENSION IF NOT EXISTS lo'"
+su postgres -c "psql -q -d template1 -c 'SET client_min_messages=warning; CREATE EXTENSION IF NOT EXISTS lo'"
 
 # MariaDB
 if ! mysqladmin ping >/dev/null 2>&1; then
   mkdir -p /run/mysqld && chown mysql:mysql /run/mysqld
-  (mysqld_safe --bind-address=127.0.0.1 --character-set-server=latin1 >/dev/null 2>&1 &)
+  (mysqld_safe --bind-address=127.0.0.1 --character-set-server=latin1 --collation-server=latin1_swedish_ci >/dev/null 2>&1 &)
   for i in $(seq 1 30); do mysqladmin ping >/dev/null 2>&1 && break; sleep 1; done
 fi
 # the schema was written for latin1 servers: its key prefixes fit MyISAM's 1000 bytes only in latin1
