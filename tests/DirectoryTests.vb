@@ -120,10 +120,7 @@ uSNCreated: 12300
 "
 
     Public Sub New()
-        Odbc = NewPgDatabase("i4_directory")
-        NewEngine("PostgreSQL", Odbc, PgNpgsql("i4_directory"), NewEventLog())
-        Dim creator As New Create_DatabasesPG(Odbc)
-        creator.Run_CreatesPG()
+        Odbc = NewPgRepository("i4_directory")
         Change(Sub(con)
             DeleteTree(con)
             ' The entries of the LDIF text: "attr: value" or "attr:: base64" lines, records parted by a blank line.

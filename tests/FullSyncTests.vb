@@ -1,16 +1,13 @@
-Imports System.IO
-
 ' The source tables of the full sync, in the PostgreSQL database the SQL Server stand-in
 ' (stubs/TdsServer, started by .ci/services.sh) serves as the SQL Server database "i6_sources",
 ' and one PostgreSQL and one MariaDB repository, made once for the class.
 Public Class FullSyncFixture
 
-    Public ReadOnly PgRepo As String = PgOdbc("i6_repo")
-    Public ReadOnly MyRepo As String = MyOdbc("i6_repo")
+    Public ReadOnly PgRepo As String = NewPgRepository("i6_repo")
+    Public ReadOnly MyRepo As String = NewMyRepository("i6_repo")
     Public ReadOnly Sources As String = PgOdbc("i6_sources")
 
     Public Sub New()
-        NewEngine("PostgreSQL", PgOdbc("postgres"), PgNpgsql("postgres"), NewEventLog())
         NewPgDatabase("i6_sources")
         Exec(Sources, "CREATE SCHEMA dbo")
         Exec(Sources, "CREATE TABLE dbo.tbComputerTarget (TargetID int, ComputerID varchar(255), LastSyncTime timestamp, LastReportedStatusTime timestamp, IPAddress varchar(40), FullDomainName varchar(255), ComputerMake varchar(64), ComputerModel varchar(64), BiosVersion varchar(64), IsRegistered boolean, OSDescription varchar(255))")
@@ -20,17 +17,6 @@ Public Class FullSyncFixture
         Exec(Sources, "CREATE TABLE dbo.Scans (CreatedOn timestamp, Profile varchar(255), ScansID int, ScanTarget varchar(255))")
         Exec(Sources, "CREATE TABLE dbo.STATUSCHANGES (CHECKID int, DATETIME timestamp, EXPLANATION varchar(255))")
         Exec(Sources, "CREATE TABLE dbo.CHECKS (CHECKID int, CHECKNAME varchar(255))")
-        NewPgDatabase("i6_repo")
-        Dim pg As New Create_DatabasesPG(PgRepo)
-        pg.mynpgconstring = PgNpgsql("postgres")
-        pg.mydatabasename = "i6_repo"
-        pg.Run_CreatesPG()
-        NewEngine("MySQL", MyOdbc(""), Nothing, NewEventLog())
-        Exec(MyOdbc(""), "DROP DATABASE IF EXISTS i6_repo")
-        Dim my As New Create_Databases(MyRepo, MyOdbc(""))
-        my.Run_Creates()
-        ' load_messages reads notification templates, a table the MySQL schema does not create.
-        Exec(MyRepo, "CREATE TABLE notifications (notificationid INT PRIMARY KEY, purpose TEXT, subject TEXT, message TEXT)")
     End Sub
 
 End Class
@@ -95,26 +81,6 @@ Public Class FullSyncTests
         Assert.Equal("KEEP", Scalar(db.PgRepo, "SELECT string_agg(name, ',') FROM insightmanager"))
     End Sub
 
-    ' The settings file as the library keeps it: config serialized and encrypted with the password
-    ' SettingsNTT decrypts with, in files row 1 (on PostgreSQL a large object whose oid is the row's
-    ' line); the readers drop the last stored byte, so one extra byte follows.
-    Private Sub StoreSettings(ByVal servertype As String, ByVal settings As config)
-        Dim folder As String = NewFolder("i6_settings")
-        Using writer As New StreamWriter(Path.Combine(folder, "plain.xml"))
-            Dim serializer As New Xml.Serialization.XmlSerializer(GetType(config))
-            serializer.Serialize(writer, settings)
-        End Using
-        Dim crypt As New encrypt
-        crypt.Encrypt_File("MPO.9777", Path.Combine(folder, "plain.xml"), Path.Combine(folder, "sealed.xml"))
-        Dim bytes As Byte() = File.ReadAllBytes(Path.Combine(folder, "sealed.xml")).Concat({CByte(0)}).ToArray()
-        Exec(Repo(servertype), "DELETE FROM files")
-        If servertype = "PostgreSQL" Then
-            Exec(Repo(servertype), "INSERT INTO files (file_id, line) VALUES (1, lo_from_bytea(0, ?))", bytes)
-        Else
-            Exec(Repo(servertype), "INSERT INTO files (file_id, line) VALUES (1, ?)", bytes)
-        End If
-    End Sub
-
     ' Source rows for every source of the full sync, empty repository tables but one known system,
     ' settings that turn on the update server, hardware manager, scanner and monitor sources (all at
     ' the stand-in) and the merge scripts; then two runs, the second finding no newer checks.
@@ -142,7 +108,7 @@ Public Class FullSyncTests
         settings.IMactive1 = True : settings.IMserver1 = "localhost,1433" : settings.IMdatabase1 = "i6_sources" : settings.IMusername1 = TdsUser : settings.IMpassword1 = TdsPassword
         settings.NSSactive1 = True : settings.NSSserver1 = "localhost" : settings.NSSdatabase1 = "i6_sources" : settings.NSSusername1 = TdsUser : settings.NSSpassword1 = TdsPassword
         settings.NSMactive1 = True : settings.NSMserver1 = "localhost" : settings.NSMdatabase1 = "i6_sources" : settings.NSMusername1 = TdsUser : settings.NSMpassword1 = TdsPassword
-        StoreSettings(servertype, settings)
+        StoreSettings(Repo(servertype), servertype, settings)
         Dim log As EventLog = NewEventLog()
         Dim since As Integer = log.Entries.Count
         Dim folder As String = Environment.CurrentDirectory

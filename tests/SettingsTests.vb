@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Xml.Serialization
 
 ' J3, J4, J5, J24: settings, encryption and the helpers of Module1.
 <Collection("i3 repository")>
@@ -20,22 +19,15 @@ Public Class SettingsTests
         Environment.CurrentDirectory = startfolder
     End Sub
 
-    ' The stored settings value: the config serialized and encrypted as the desktop program does,
-    ' plus the one byte both readers drop.
-    Private Function StoredSettings() As Byte()
+    ' The settings the tests store and expect back.
+    Private Function TestSettings() As config
         Dim settings As New config
         settings.MailServerName = "mail.example.test"
         settings.SysCurrency = "EUR"
         settings.aduser1 = "OU=Staff,DC=example,DC=test"
         settings.UpdateADU = True
         settings.NSMserver2 = "nsm2.example.test"
-        Using writer As New StreamWriter("plain.xml")
-            Call New XmlSerializer(GetType(config)).Serialize(writer, settings)
-        End Using
-        Call New encrypt().Encrypt_File("MPO.9777", "plain.xml", "sealed.bin")
-        Dim stored As New List(Of Byte)(File.ReadAllBytes("sealed.bin"))
-        stored.Add(0)
-        Return stored.ToArray()
+        Return settings
     End Function
 
     Private Sub AssertSettingsLoaded()
@@ -58,24 +50,8 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub Pg_settings_load_from_a_large_object_with_the_templates()
-        Exec(repo.Pg, "DELETE FROM files")
+        StoreSettings(repo.Pg, "PostgreSQL", TestSettings())
         Exec(repo.Pg, "UPDATE notifications SET subject='Approved', message='Approved %rfcid%' WHERE notificationid=1")
-        Using con As New Npgsql.NpgsqlConnection(PgNpgsql("i3_repo"))
-            con.Open()
-            Using tran As Npgsql.NpgsqlTransaction = con.BeginTransaction()
-                Dim manager As New Npgsql.NpgsqlLargeObjectManager(con)
-                Dim oid As UInteger = manager.Create()
-                Using stream As Npgsql.NpgsqlLargeObjectStream = manager.OpenReadWrite(oid)
-                    Dim bytes As Byte() = StoredSettings()
-                    stream.Write(bytes, 0, bytes.Length)
-                End Using
-                Using cmd As New Npgsql.NpgsqlCommand("INSERT INTO files (file_id,line) VALUES (1,@oid)", con)
-                    cmd.Parameters.AddWithValue("oid", NpgsqlTypes.NpgsqlDbType.Oid, oid)
-                    cmd.ExecuteNonQuery()
-                End Using
-                tran.Commit()
-            End Using
-        End Using
         ResetGlobals()
         NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log, loadsettings:=True)
         AssertSettingsLoaded()
@@ -83,9 +59,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub My_settings_load_from_the_blob_with_the_templates()
-        Exec(repo.My, "DELETE FROM files")
-        Exec(repo.My, "INSERT INTO files (file_id,line) VALUES (1,?)", StoredSettings())
-        Exec(repo.My, "CREATE TABLE IF NOT EXISTS notifications (notificationid INT PRIMARY KEY,purpose TEXT,subject TEXT,message TEXT)")
+        StoreSettings(repo.My, "MySQL", TestSettings())
         Exec(repo.My, "REPLACE INTO notifications VALUES (1,'RFC','Approved','Approved %rfcid%')")
         ResetGlobals()
         NewEngine("MySQL", repo.My, "", log, loadsettings:=True)

@@ -68,6 +68,42 @@ Public Module TestSupport
         Return MyOdbc(name)
     End Function
 
+    ' A new PostgreSQL repository made by the library's own schema; its ODBC string is returned.
+    Public Function NewPgRepository(ByVal name As String) As String
+        Dim odbc As String = NewPgDatabase(name)
+        NewEngine("PostgreSQL", odbc, PgNpgsql(name), NewEventLog())
+        Call New Create_DatabasesPG(odbc).Run_CreatesPG()
+        Return odbc
+    End Function
+
+    ' A new MariaDB repository made by the library's own schema, with the notification templates table
+    ' that load_messages reads and the MySQL schema lacks; its ODBC string is returned.
+    Public Function NewMyRepository(ByVal name As String) As String
+        Dim odbc As String = NewMyDatabase(name)
+        NewEngine("MySQL", odbc, "", NewEventLog())
+        Call New Create_Databases(odbc, MyOdbc("")).Run_Creates()
+        Exec(odbc, "CREATE TABLE notifications (notificationid INT PRIMARY KEY, purpose TEXT, subject TEXT, message TEXT)")
+        Return odbc
+    End Function
+
+    ' Stores settings as the library keeps them: config serialized and encrypted with the password
+    ' SettingsNTT decrypts with, in files row 1 (on PostgreSQL a large object whose oid is the row's
+    ' line); both readers drop the last stored byte, so one extra byte follows.
+    Public Sub StoreSettings(ByVal odbc As String, ByVal servertype As String, ByVal settings As config)
+        Dim folder As String = NewFolder("settings")
+        Using writer As New StreamWriter(Path.Combine(folder, "plain.xml"))
+            Call New Xml.Serialization.XmlSerializer(GetType(config)).Serialize(writer, settings)
+        End Using
+        Call New encrypt().Encrypt_File("MPO.9777", Path.Combine(folder, "plain.xml"), Path.Combine(folder, "sealed.bin"))
+        Dim bytes As Byte() = File.ReadAllBytes(Path.Combine(folder, "sealed.bin")).Concat({CByte(0)}).ToArray()
+        Exec(odbc, "DELETE FROM files")
+        If servertype = "PostgreSQL" Then
+            Exec(odbc, "INSERT INTO files (file_id, line) VALUES (1, lo_from_bytea(0, ?))", bytes)
+        Else
+            Exec(odbc, "INSERT INTO files (file_id, line) VALUES (1, ?)", bytes)
+        End If
+    End Sub
+
     ' Runs one statement; values go in as ? parameters.
     Public Sub Exec(ByVal constring As String, ByVal sql As String, ParamArray values() As Object)
         Using con As New OdbcConnection(constring)

@@ -2,13 +2,7 @@ Imports System.IO
 
 ' One PostgreSQL repository for the WMI tests.
 Public Class WmiRepository
-    Public ReadOnly Odbc As String = NewPgDatabase("i5_wmi")
-
-    Public Sub New()
-        NewEngine("PostgreSQL", Odbc, PgNpgsql("i5_wmi"), NewEventLog())
-        Dim creator As New Create_DatabasesPG(Odbc)
-        creator.Run_CreatesPG()
-    End Sub
+    Public ReadOnly Odbc As String = NewPgRepository("i5_wmi")
 End Class
 
 ' J12-J17, J23: the WMI jobs, on computers described in files of the WMI stand-in (REPO_WMI_DATA).
