@@ -20,6 +20,8 @@ Module Program
         Dim log As New EventLog("Application", ".", "RepositorySyncExample")
         Dim firstentry As Integer = log.Entries.Count
 
+        ' The engine hands the library the event log, so a creation error is logged, not shown in a box.
+        Dim engine As New SyncEngineClass(servertype, odbc("Server"), odbc("Uid"), odbc("Pwd"), odbc.ConnectionString, odbc.ConnectionString, npgsql.ConnectionString, log, 2, False)
         If servertype = "PostgreSQL" Then
             Dim creator As New Create_DatabasesPG(odbc.ConnectionString)
             creator.mynpgconstring = npgsql.ConnectionString
@@ -35,7 +37,7 @@ Module Program
 
         ' The merge scripts (final\*.txt) lie beside the program.
         IO.Directory.SetCurrentDirectory(AppDomain.CurrentDomain.BaseDirectory)
-        Dim engine As New SyncEngineClass(servertype, odbc("Server"), odbc("Uid"), odbc("Pwd"), odbc.ConnectionString, odbc.ConnectionString, npgsql.ConnectionString, log, 2, True)
+        engine = New SyncEngineClass(servertype, odbc("Server"), odbc("Uid"), odbc("Pwd"), odbc.ConnectionString, odbc.ConnectionString, npgsql.ConnectionString, log, 2, True)
         Dim valid As Boolean = engine.valid_license(False, "baselicense")
         Console.WriteLine("licence valid: " & valid & ", trial days: " & engine.trialdaysleftpub)
         If valid Then

@@ -4,8 +4,8 @@
 ' - Paths: "LDAP://server[:port]/DN"; every search runs over the whole subtree below DN.
 ' - Credentials: a user name holding "=" is the bind DN; any other name ("name", "DOMAIN\name" or
 '   "name@domain") is looked up anonymously as sAMAccountName below the server's naming contexts, and
-'   the DN found is bound with the password. A failed connect or bind raises the LdapException, whose
-'   Message is the error text.
+'   the DN found is bound with the password; a named account with an empty password is refused as a
+'   wrong password is. A failed connect or bind raises the LdapException, whose Message is the error text.
 ' - Values come as the Windows client gives them, typed by the syntax the server's schema names for
 '   the attribute: Octet String as Byte(), Large Integer (1.2.840.113556.1.4.906) as an object with
 '   HighPart and LowPart, Integer as Integer, Boolean as Boolean, others as String. Value is the only
@@ -70,7 +70,13 @@ Namespace System.DirectoryServices
             Dim con As New LdapConnection
             con.Connect(server, port)
             Try
-                con.Bind(LdapConnection.Ldap_V3, BindDN(con), password)
+                Dim name As String = BindDN(con)
+                ' A named account with no password is refused, as the Windows client's secure bind
+                ' refuses it; Novell would send it as an anonymous bind.
+                If Not String.IsNullOrEmpty(name) AndAlso String.IsNullOrEmpty(password) Then
+                    Throw New LdapException(LdapException.resultCodeToString(LdapException.INVALID_CREDENTIALS), LdapException.INVALID_CREDENTIALS, "")
+                End If
+                con.Bind(LdapConnection.Ldap_V3, name, password)
             Catch
                 Release(con)
                 Throw

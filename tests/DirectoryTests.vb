@@ -312,7 +312,9 @@ Public Class DirectoryTests
     Public Sub Credentials_test_gives_empty_text_when_good_and_the_error_otherwise()
         Dim query As New ldapquery
         Assert.Equal("", query.test_ldapcredentials(DirectoryFixture.LdapHost, DirectoryFixture.Domain, "Administrator", DirectoryFixture.LdapPassword))
-        Assert.NotEqual("", query.test_ldapcredentials(DirectoryFixture.LdapHost, DirectoryFixture.Domain, "Administrator", "wrong"))
+        Dim wrong As String = query.test_ldapcredentials(DirectoryFixture.LdapHost, DirectoryFixture.Domain, "Administrator", "wrong")
+        Assert.NotEqual("", wrong)
+        Assert.Equal(wrong, query.test_ldapcredentials(DirectoryFixture.LdapHost, DirectoryFixture.Domain, "Administrator", ""))
         Assert.NotEqual("", query.test_ldapcredentials(DirectoryFixture.LdapHost & ":1", DirectoryFixture.Domain, "Administrator", DirectoryFixture.LdapPassword))
     End Sub
 
@@ -322,10 +324,12 @@ Public Class DirectoryTests
         Dim since As Integer = LogCount()
         NewQuery(DirectoryFixture.LdapHost, "wrong").GetAllUsersSafe()
         NewQuery(DirectoryFixture.LdapHost & ":1", DirectoryFixture.LdapPassword).GetAllComputersSafe()
+        NewQuery(DirectoryFixture.LdapHost, "").GetAllUsersSafe()
         Dim errors As List(Of String) = Messages(log, since)
-        Assert.Equal(2, errors.Count)
+        Assert.Equal(3, errors.Count)
         Assert.Contains("Invalid Credentials", errors(0))
         Assert.Contains("Connect Error", errors(1))
+        Assert.Contains("Invalid Credentials", errors(2))
         Assert.Equal(0, CInt(Scalar(db, "SELECT count(*) FROM ad_users")))
     End Sub
 
