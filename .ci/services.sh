@@ -24,6 +24,8 @@ su postgres -c "psql -qAtc \"select 1 from pg_roles where rolname='sync'\"" | gr
   su postgres -c "psql -qc \"CREATE ROLE sync LOGIN SUPERUSER PASSWORD 'sync'\""
 su postgres -c "psql -qAtc \"select 1 from pg_database where datname='repository'\"" | grep -q 1 ||
   su postgres -c "psql -qc 'CREATE DATABASE repository OWNER sync'"
+# the code escapes text as MySQL does (\' and \\), which PostgreSQL reads so with standard_conforming_strings off
+su postgres -c "psql -qc 'ALTER SYSTEM SET standard_conforming_strings = off' -c 'SELECT pg_reload_conf()'" >/dev/null
 # the schema's LO type: in the repository database, and in template1 for the databases the library creates
 su postgres -c "psql -q -d repository -c 'SET client_min_messages=warning; CREATE EXTENSION IF NOT EXISTS lo'"
 su postgres -c "psql -q -d template1 -c 'SET client_min_messages=warning; CREATE EXTENSION IF NOT EXISTS lo'"
@@ -31,11 +33,12 @@ su postgres -c "psql -q -d template1 -c 'SET client_min_messages=warning; CREATE
 # MariaDB
 if ! mysqladmin ping >/dev/null 2>&1; then
   mkdir -p /run/mysqld && chown mysql:mysql /run/mysqld
-  (mysqld_safe --bind-address=127.0.0.1 --character-set-server=latin1 --collation-server=latin1_swedish_ci >/dev/null 2>&1 &)
+  (mysqld_safe --bind-address=127.0.0.1 --character-set-server=latin1 --collation-server=latin1_swedish_ci --sql-mode= >/dev/null 2>&1 &)
   for i in $(seq 1 30); do mysqladmin ping >/dev/null 2>&1 && break; sleep 1; done
 fi
-# the schema was written for latin1 servers: its key prefixes fit MyISAM's 1000 bytes only in latin1
-mysql -e "SET GLOBAL character_set_server='latin1'; SET GLOBAL collation_server='latin1_swedish_ci';"
+# the schema was written for latin1 servers: its key prefixes fit MyISAM's 1000 bytes only in latin1;
+# the code was written for the non-strict SQL mode (it sends '' for a NULL number and passes "adjusted" warnings)
+mysql -e "SET GLOBAL character_set_server='latin1'; SET GLOBAL collation_server='latin1_swedish_ci'; SET GLOBAL sql_mode='';"
 mysql -e "CREATE DATABASE IF NOT EXISTS repository; CREATE USER IF NOT EXISTS 'sync'@'localhost' IDENTIFIED BY 'sync'; CREATE USER IF NOT EXISTS 'sync'@'127.0.0.1' IDENTIFIED BY 'sync'; GRANT ALL ON *.* TO 'sync'@'localhost'; GRANT ALL ON *.* TO 'sync'@'127.0.0.1'; FLUSH PRIVILEGES;"
 # slapd: the directory stand-in (stubs/slapd) on 127.0.0.1:389, reached as localhost; its own config
 # and data under $REPO_LDAP_RUN; administrator CN=Administrator,CN=Users,DC=ad,DC=local (name Administrator)

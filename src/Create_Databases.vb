@@ -457,7 +457,7 @@ Public Class Create_Databases
         End Try
 
         'ad computers
-        sqlstatement = "CREATE TABLE " & backquotedb & backquote & "ad_computers" & backquote & " (  " & backquote & "DN" & backquote & " mediumtext default NULL,  " & backquote & "accountExpires" & backquote & " varchar(19) default NULL,  " & backquote & "codePage" & backquote & " char(1) default NULL,  " & backquote & "cn" & backquote & " varchar(15) default NULL,  " & backquote & "countryCode" & backquote & " char(1) default NULL,  " & backquote & "displayName" & backquote & " varchar(16) default NULL,  " & backquote & "dNSHostName" & backquote & " varchar(46) default NULL,  " & backquote & "dSCorePropagationData" & backquote & " varchar(89) default NULL,  " & backquote & "instanceType" & backquote & " char(1) default NULL,  " & backquote & "localPolicyFlags" & backquote & " char(1) default NULL,  " & backquote & "distinguishedName" & backquote & " varchar(94) default NULL,  " & backquote & "objectCategory" & backquote & " varchar(58) default NULL,  " & backquote & "objectClass" & backquote & " varchar(8) default NULL,  " & backquote & "operatingSystem" & backquote & " varchar(25) default NULL,  " & backquote & "operatingSystemServicePack" & backquote & " varchar(14) default NULL,  " & backquote & "operatingSystemVersion" & backquote & " varchar(10) default NULL,  " & backquote & "primaryGroupID" & backquote & " char(3) default NULL,  " & backquote & "name" & backquote & " varchar(15) default NULL,  " & backquote & "rIDSetReferences" & backquote & " varchar(199) default NULL,  " & backquote & "sAMAccountName" & backquote & " varchar(16) default NULL,  " & backquote & "servicePrincipalName" & backquote & " text,  " & backquote & "userAccountControl" & backquote & " varchar(6) default NULL,  " & backquote & "uSNChanged" & backquote & " varchar(8) default NULL,  " & backquote & "uSNCreated" & backquote & " varchar(8) default NULL,  " & backquote & "whenChanged" & backquote & " varchar(17) default NULL,  " & backquote & "whenCreated" & backquote & " varchar(17) default NULL,  " & backquote & "userCertificate" & backquote & " text,  " & backquote & "managedBy" & backquote & " varchar(111) default NULL,  " & backquote & "adminCount" & backquote & " char(1) default NULL,  " & backquote & "location" & backquote & " varchar(28) default NULL,  " & backquote & "description" & backquote & " varchar(39) default NULL,  " & backquote & "mS_DS_CreatorSID" & backquote & " varchar(59) default NULL,  " & backquote & "netbootGUID" & backquote & " varchar(35) default NULL,  " & backquote & "netbootInitialization" & backquote & " varchar(60) default NULL,  " & backquote & "logonHours" & backquote & " varchar(45) default NULL) " & enginestring
+        sqlstatement = "CREATE TABLE " & backquotedb & backquote & "ad_computers" & backquote & " (  " & backquote & "DN" & backquote & " mediumtext default NULL,  " & backquote & "accountExpires" & backquote & " varchar(19) default NULL,  " & backquote & "codePage" & backquote & " char(1) default NULL,  " & backquote & "cn" & backquote & " varchar(15) default NULL,  " & backquote & "countryCode" & backquote & " char(1) default NULL,  " & backquote & "displayName" & backquote & " varchar(16) default NULL,  " & backquote & "dNSHostName" & backquote & " varchar(46) default NULL,  " & backquote & "dSCorePropagationData" & backquote & " varchar(89) default NULL,  " & backquote & "instanceType" & backquote & " char(1) default NULL,  " & backquote & "localPolicyFlags" & backquote & " char(1) default NULL,  " & backquote & "distinguishedName" & backquote & " varchar(94) default NULL,  " & backquote & "objectCategory" & backquote & " varchar(58) default NULL,  " & backquote & "objectClass" & backquote & " varchar(8) default NULL,  " & backquote & "operatingSystem" & backquote & " varchar(255) default NULL,  " & backquote & "operatingSystemServicePack" & backquote & " varchar(14) default NULL,  " & backquote & "operatingSystemVersion" & backquote & " varchar(10) default NULL,  " & backquote & "primaryGroupID" & backquote & " char(3) default NULL,  " & backquote & "name" & backquote & " varchar(15) default NULL,  " & backquote & "rIDSetReferences" & backquote & " varchar(199) default NULL,  " & backquote & "sAMAccountName" & backquote & " varchar(16) default NULL,  " & backquote & "servicePrincipalName" & backquote & " text,  " & backquote & "userAccountControl" & backquote & " varchar(6) default NULL,  " & backquote & "uSNChanged" & backquote & " varchar(8) default NULL,  " & backquote & "uSNCreated" & backquote & " varchar(8) default NULL,  " & backquote & "whenChanged" & backquote & " varchar(17) default NULL,  " & backquote & "whenCreated" & backquote & " varchar(17) default NULL,  " & backquote & "userCertificate" & backquote & " text,  " & backquote & "managedBy" & backquote & " varchar(111) default NULL,  " & backquote & "adminCount" & backquote & " char(1) default NULL,  " & backquote & "location" & backquote & " varchar(28) default NULL,  " & backquote & "description" & backquote & " varchar(39) default NULL,  " & backquote & "mS_DS_CreatorSID" & backquote & " varchar(59) default NULL,  " & backquote & "netbootGUID" & backquote & " varchar(35) default NULL,  " & backquote & "netbootInitialization" & backquote & " varchar(60) default NULL,  " & backquote & "logonHours" & backquote & " varchar(45) default NULL,  " & backquote & "objectGUID" & backquote & " varchar(255) default NULL) " & enginestring
 
         Try
             mycommand.Connection = myConnection
@@ -581,6 +581,21 @@ Public Class Create_Databases
                 showmessage(ex.Message)
             End If
         End Try
+        ' The second and third sources' tables are copies of their first-source twins, so they run
+        ' after the twins exist.
+        For Each twins As String() In New String()() {New String() {"nss2", "nss"}, New String() {"nss3", "nss"}, New String() {"nss2_scans", "nss_scans"}, New String() {"nss3_scans", "nss_scans"}, New String() {"nsm2_disk", "nsm_disk"}, New String() {"nsm3_disk", "nsm_disk"}, New String() {"nsm2_disk_space", "nsm_disk_space"}, New String() {"nsm3_disk_space", "nsm_disk_space"}, New String() {"insight2_disk_space", "insight_disk_space"}}
+            sqlstatement = "CREATE TABLE " & backquotedb & twins(0) & " like " & backquotedb & twins(1)
+            Try
+                mycommand.Connection = myConnection
+                mycommand.CommandText = sqlstatement
+                mycommand.ExecuteNonQuery()
+            Catch ex As OdbcException
+
+                If ex.Message.IndexOf(" exists") = -1 Then
+                    showmessage(ex.Message)
+                End If
+            End Try
+        Next
         sqlstatement = "CREATE TABLE " & backquotedb & "staticiprange (" & _
                         "ID int(10) unsigned NOT NULL auto_increment," & _
                         "ip1 int(10) unsigned NOT NULL default '0'," & _
@@ -1172,6 +1187,67 @@ Public Class Create_Databases
         Catch ex As OdbcException
 
             If ex.Message.IndexOf("Duplicate") = -1 Then
+                showmessage(ex.Message)
+            End If
+        End Try
+
+        ' The notification templates load_messages reads by notificationid; no rows are seeded here.
+        sqlstatement = "CREATE TABLE " & backquotedb & backquote & "notifications" & backquote & " (  " & backquote & "notificationid" & backquote & " int(10) unsigned default NULL auto_increment,  " & backquote & "purpose" & backquote & " mediumtext default NULL,  " & backquote & "subject" & backquote & " mediumtext default NULL,  " & backquote & "message" & backquote & " mediumtext default NULL,  PRIMARY KEY  (" & backquote & "notificationid" & backquote & ")) " & enginestring
+        Try
+            mycommand.Connection = myConnection
+            mycommand.CommandText = sqlstatement
+            mycommand.ExecuteNonQuery()
+        Catch ex As OdbcException
+
+            If ex.Message.IndexOf(" exists") = -1 Then
+                showmessage(ex.Message)
+            End If
+        End Try
+        ' The directories sync_ldap polls.
+        sqlstatement = "CREATE TABLE " & backquotedb & backquote & "ldap" & backquote & " (  " & backquote & "id" & backquote & " int(10) unsigned default NULL auto_increment,  " & backquote & "servername" & backquote & " mediumtext default NULL,  " & backquote & "domainname" & backquote & " mediumtext default NULL,  " & backquote & "username" & backquote & " mediumtext default NULL,  " & backquote & "password" & backquote & " mediumtext default NULL,  " & backquote & "synctype" & backquote & " mediumtext default NULL,  " & backquote & "dnsdomain" & backquote & " mediumtext default NULL,  PRIMARY KEY  (" & backquote & "id" & backquote & ")) " & enginestring
+        Try
+            mycommand.Connection = myConnection
+            mycommand.CommandText = sqlstatement
+            mycommand.ExecuteNonQuery()
+        Catch ex As OdbcException
+
+            If ex.Message.IndexOf(" exists") = -1 Then
+                showmessage(ex.Message)
+            End If
+        End Try
+        ' The staging table of the directory's e-mail addresses; the columns carry a 2 suffix.
+        sqlstatement = "CREATE TABLE " & backquotedb & backquote & "emailaddresses2" & backquote & " (  " & backquote & "id2" & backquote & " int(10) unsigned default NULL auto_increment,  " & backquote & "objectClass2" & backquote & " mediumtext default NULL,  " & backquote & "dn2" & backquote & " mediumtext default NULL,  " & backquote & "cn2" & backquote & " mediumtext default NULL,  " & backquote & "displayName2" & backquote & " mediumtext default NULL,  " & backquote & "distinguishedName2" & backquote & " mediumtext default NULL,  " & backquote & "msExchHideFromAddressLists2" & backquote & " varchar(5) default NULL,  " & backquote & "givenName2" & backquote & " mediumtext default NULL,  " & backquote & "sn2" & backquote & " mediumtext default NULL,  " & backquote & "folderpathname2" & backquote & " mediumtext default NULL,  " & backquote & "emailaddress2" & backquote & " mediumtext default NULL,  PRIMARY KEY  (" & backquote & "id2" & backquote & ")) " & enginestring
+        Try
+            mycommand.Connection = myConnection
+            mycommand.CommandText = sqlstatement
+            mycommand.ExecuteNonQuery()
+        Catch ex As OdbcException
+
+            If ex.Message.IndexOf(" exists") = -1 Then
+                showmessage(ex.Message)
+            End If
+        End Try
+        ' The staging table of the last logons, one row per directory object (objectGUID2).
+        sqlstatement = "CREATE TABLE " & backquotedb & backquote & "ad_logons2" & backquote & " (  " & backquote & "id2" & backquote & " int(10) unsigned NOT NULL auto_increment,  " & backquote & "objectGUID2" & backquote & " varchar(255) NOT NULL default '',  " & backquote & "dn2" & backquote & " mediumtext default NULL,  " & backquote & "cn2" & backquote & " mediumtext default NULL,  " & backquote & "displayName2" & backquote & " mediumtext default NULL,  " & backquote & "distinguishedName2" & backquote & " mediumtext default NULL,  " & backquote & "givenName2" & backquote & " mediumtext default NULL,  " & backquote & "sn2" & backquote & " mediumtext default NULL,  " & backquote & "LastLogon2" & backquote & " datetime default NULL,  " & backquote & "LogonServer2" & backquote & " mediumtext default NULL,  " & backquote & "LastLogoff2" & backquote & " datetime default NULL,  " & backquote & "LogoffServer2" & backquote & " mediumtext default NULL,  PRIMARY KEY  (" & backquote & "objectGUID2" & backquote & "),KEY id2 (" & backquote & "id2" & backquote & ")) " & enginestring
+        Try
+            mycommand.Connection = myConnection
+            mycommand.CommandText = sqlstatement
+            mycommand.ExecuteNonQuery()
+        Catch ex As OdbcException
+
+            If ex.Message.IndexOf(" exists") = -1 Then
+                showmessage(ex.Message)
+            End If
+        End Try
+        ' The RADIUS log files imported per server, as iisimported keeps the web-server logs.
+        sqlstatement = "CREATE TABLE " & backquotedb & "iasimported (servername MEDIUMTEXT default NULL,filename MEDIUMTEXT default NULL,numlines INTEGER default 0,KEY  (filename(600))) ENGINE=MyISAM;"
+        Try
+            mycommand.Connection = myConnection
+            mycommand.CommandText = sqlstatement
+            mycommand.ExecuteNonQuery()
+        Catch ex As OdbcException
+
+            If ex.Message.IndexOf(" exists") = -1 Then
                 showmessage(ex.Message)
             End If
         End Try

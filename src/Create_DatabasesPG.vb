@@ -1130,7 +1130,7 @@ Public Class Create_DatabasesPG
           qflag & "distinguishedName" & qflag & " varchar(94) default NULL,  " & _
           qflag & "objectCategory" & qflag & " varchar(58) default NULL,  " & _
           qflag & "objectClass" & qflag & " varchar(8) default NULL,  " & _
-          qflag & "operatingSystem" & qflag & " varchar(25) default NULL,  " & _
+          qflag & "operatingSystem" & qflag & " varchar(255) default NULL,  " & _
           qflag & "operatingSystemServicePack" & qflag & " varchar(14) default NULL,  " & _
           qflag & "operatingSystemVersion" & qflag & " varchar(10) default NULL,  " & _
           qflag & "primaryGroupID" & qflag & " char(3) default NULL,  " & _

@@ -359,10 +359,10 @@ Public Class IIS_Sync
                 If lasttime <> 999 Then
                     If hasDateColumn Then
                         ' Finds the first '-' and steps back 4 characters to the start of a
-                        ' yyyy-mm-dd value. filedate is replaced only when that start lies after
-                        ' position 0.
+                        ' yyyy-mm-dd value. filedate is replaced when that start lies at or after
+                        ' position 0, the line's first field in the W3C layout.
                         lastminutes = mystr.IndexOf("-") - 4 ' there's room here for error, but if we have 4 digit years...and the year is 2000-2009, we've got a problem!
-                        If lastminutes > 0 Then filedate = mystr.Substring(lastminutes, 10)
+                        If lastminutes >= 0 Then filedate = mystr.Substring(lastminutes, 10)
                     End If
                     ' The time value starts 2 characters before the first ':'. filedate and a
                     ' space are inserted there, so the time column receives "yyyy-mm-dd hh:mm:ss",
@@ -607,6 +607,10 @@ L0:     ImportrunGlobal = Importrun
         'first, delete items older than RetainDays days
         If RetainDays > 2 Then
             deletecommand = "DELETE FROM " & desttable & " WHERE ""time""<now()-interval '" & RetainDays & " days'"
+            If sqlservertype <> "PostgreSQL" Then
+                deletecommand = "DELETE FROM " & desttable & " WHERE `time`<now()-interval ? day"
+                mycmd.Parameters.AddWithValue("RetainDays", RetainDays)
+            End If
             Try
                 mycmd.CommandText = deletecommand
                 numdeleted = mycmd.ExecuteNonQuery()
@@ -614,6 +618,7 @@ L0:     ImportrunGlobal = Importrun
             Catch ex As Exception
                 showmessage("Error during purge of old log entries: " & ex.Message)
             End Try
+            mycmd.Parameters.Clear()
 
         End If
         If DeleteALL And NoDeleteALL = False Then

@@ -351,6 +351,8 @@ Partial Public NotInheritable Class SyncEngineClass
                         vals += "1" & ","
                     ElseIf temptext2 = "False" Then
                         vals += "0" & ","
+                    ElseIf sqlservertype = "PostgreSQL" And IsDBNull(dt.Rows(i).Item(j)) Then
+                        vals += "NULL" & ","
                     Else
                         vals += "?" & ","
                         rowvalues.Add(temptext2)

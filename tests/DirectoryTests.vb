@@ -76,7 +76,7 @@ objectClass: computer
 cn: PC1
 name: PC1
 dNSHostName: pc1.ad.local
-operatingSystem: Windows 10 Pro
+operatingSystem: Windows Server 2008 R2 Enterprise
 operatingSystemServicePack: SP1
 objectCategory: computer
 userAccountControl: 4096
@@ -242,7 +242,7 @@ Public Class DirectoryTests
 
         Dim comps = Rows(db, "SELECT name,dnshostname,operatingsystem,operatingsystemservicepack,usncreated,objectguid FROM ad_computers ORDER BY name")
         Assert.Equal(4, comps.Count)
-        Assert.Equal(New Object() {"PC1", "pc1.ad.local", "Windows 10 Pro", "SP1", "20481", "4f5997201a4d46e9958eed1dfc20c233"}, comps(2))
+        Assert.Equal(New Object() {"PC1", "pc1.ad.local", "Windows Server 2008 R2 Enterprise", "SP1", "20481", "4f5997201a4d46e9958eed1dfc20c233"}, comps(2))
         Assert.Equal(New Object() {"PC2", "pc2.ad.local", "", "", "20490", "7c44f571f5544ce8b0ed8c321f4c47f0"}, comps(3))
     End Sub
 
@@ -306,6 +306,23 @@ Public Class DirectoryTests
         Assert.Equal(FileTimeText(133537536000000000), LastLogon("154563a77bd24869a109c6609bc962bd"))
         Dim servers = Rows(db, "SELECT DISTINCT logonserver2 FROM ad_logons2").Select(Function(r) r(0)).ToArray()
         Assert.Equal("localhost", servers.Single().ToString().ToLower())
+    End Sub
+
+    ' The directory jobs on a MariaDB repository made by the MySQL schema: computers with their
+    ' objectGUID, e-mail addresses and last logons reach their tables.
+    <Fact>
+    Public Sub Directory_jobs_write_their_rows_into_a_MariaDB_repository()
+        Dim my As String = NewMyRepository("i4_directory")
+        NewEngine("MySQL", my, "", log)
+        Dim since As Integer = LogCount()
+        NewQuery(DirectoryFixture.LdapHost, DirectoryFixture.LdapPassword).GetAllComputersSafe()
+        NewQuery(DirectoryFixture.LdapHost, DirectoryFixture.LdapPassword).GetAllEmailsSafe()
+        NewLogon(DirectoryFixture.LdapHost).GetLastLogonSafe()
+
+        Assert.Equal(New List(Of String), Messages(log, since))
+        Assert.Equal(New Object() {"PC1", "Windows Server 2008 R2 Enterprise", "4f5997201a4d46e9958eed1dfc20c233"}, Rows(my, "SELECT name,operatingSystem,objectGUID FROM ad_computers WHERE name='PC1'").Single())
+        Assert.Equal(New Object() {"a.lee@ad.local", "ann@ad.local", "bob@ad.local", "cal@ad.local"}, Rows(my, "SELECT emailaddress2 FROM emailaddresses2 ORDER BY 1").Select(Function(r) r(0)).ToArray())
+        Assert.Equal(New Object() {"Administrator", "Ann Lee", "Bob Ray"}, Rows(my, "SELECT cn2 FROM ad_logons2 ORDER BY 1").Select(Function(r) r(0)).ToArray())
     End Sub
 
     <Fact>

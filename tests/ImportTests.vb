@@ -83,26 +83,28 @@ Public Class ImportTests
         Exec(MyConString, "DROP TABLE IF EXISTS i3_web")
         Exec(MyConString, "DELETE FROM iisimported")
         Dim lines As New List(Of String) From {"#Software: web server", "#Version: 1.0", "#Date: 2026-12-01 00:00:00",
-            "#Fields: date time c-ip cs-method cs-uri-stem cs(User-Agent) sc-status ",
-            "2026-12-01 10:00:01 10.0.0.1 GET /index.htm Mozilla/5.0 200",
-            "2026-12-01 10:00:02 10.0.0.2 GET /logo.gif Googlebot/2.1 200"}
+            "#Fields: date time c-ip cs-username cs-method cs-uri-stem cs(User-Agent) sc-status ",
+            "2026-12-01 10:00:01 10.0.0.1 PLANT\jsmith GET /index.htm Mozilla/5.0 200",
+            "2026-12-01 10:00:02 10.0.0.2 - GET /logo.gif Googlebot/2.1 200"}
         Dim logfile As String = WriteFile("ex261201.log", lines.ToArray())
         Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "i3_web"}
         sync.Sync_IIS_safe()
-        lines.Add("2026-12-01 10:05:00 10.0.0.3 POST /form.asp Mozilla/5.0 302")
+        lines.Add("2026-12-02 00:04:51 10.0.0.3 - POST /form.asp Mozilla/5.0 302")
         File.WriteAllLines(logfile, lines)
         sync.Sync_IIS_safe()
-        Assert.Equal({"10.0.0.1|/index.htm|2026-12-01 10:00:01", "10.0.0.2|/logo.gif|2026-12-01 10:00:02", "10.0.0.3|/form.asp|2026-12-01 10:05:00"},
-                     Values(MyConString, "SELECT c_ip,cs_uri_stem,time FROM i3_web ORDER BY time").Select(Function(v) v.Replace("/32", "")).ToArray())
+        Assert.Equal({"10.0.0.1|plant\jsmith|/index.htm|2026-12-01 10:00:01", "10.0.0.2|-|/logo.gif|2026-12-01 10:00:02", "10.0.0.3|-|/form.asp|2026-12-02 00:04:51"},
+                     Values(MyConString, "SELECT c_ip,lower(cs_username),cs_uri_stem,time FROM i3_web ORDER BY time").Select(Function(v) v.Replace("/32", "")).ToArray())
         Assert.Equal({"i3_web|" & logfile & "|2"}, Values(MyConString, "SELECT webname,filename,updatecount FROM iisimported"))
         Assert.Equal(0, sync.numerrors)
     End Sub
 
-    <Fact>
-    Public Sub Web_log_cleanup_removes_old_crawler_and_image_rows_and_keeps_image_visitors()
-        Dim engine As SyncEngineClass = Me.Engine("PostgreSQL")
-        Exec(repo.Pg, "DROP TABLE IF EXISTS i3_clean")
-        Exec(repo.Pg, "DROP TABLE IF EXISTS i3_clean_rv")
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MySQL")>
+    Public Sub Web_log_cleanup_removes_old_crawler_and_image_rows_and_keeps_image_visitors(ByVal servertype As String)
+        Dim engine As SyncEngineClass = Me.Engine(servertype)
+        Exec(MyConString, "DROP TABLE IF EXISTS i3_clean")
+        Exec(MyConString, "DROP TABLE IF EXISTS i3_clean_rv")
         Dim today As String = Date.Today.ToString("yyyy-MM-dd")
         Dim logfile As String = WriteFile("ex_clean.log", "#Date: 2020-01-01 00:00:00", "#Fields: date time c-ip cs-uri-stem cs(User-Agent) ",
             "2020-01-01 09:00:00 10.0.0.2 /index.htm Mozilla/5.0", "#Date: " & today & " 00:00:00",
@@ -110,18 +112,20 @@ Public Class ImportTests
             today & " 09:00:02 10.0.0.9 /index.htm Googlebot/2.1")
         Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "i3_clean", .DeleteALL = True, .RetainDays = 60, .excludeJPG = True}
         sync.Sync_IIS_safe()
-        Assert.Equal(4L, Convert.ToInt64(Scalar(repo.Pg, "SELECT count(*) FROM i3_clean")))
+        Assert.Equal(4L, Convert.ToInt64(Scalar(MyConString, "SELECT count(*) FROM i3_clean")))
         sync.run_cleanups_safe()
-        Assert.Equal({"10.0.0.1|/index.htm"}, Values(repo.Pg, "SELECT c_ip,cs_uri_stem FROM i3_clean").Select(Function(v) v.Replace("/32", "")).ToArray())
-        Assert.Equal({"10.0.0.1"}, Values(repo.Pg, "SELECT host(ipaddressrv) FROM i3_clean_rv"))
+        Assert.Equal({"10.0.0.1|/index.htm"}, Values(MyConString, "SELECT c_ip,cs_uri_stem FROM i3_clean").Select(Function(v) v.Replace("/32", "")).ToArray())
+        Assert.Equal({"10.0.0.1"}, Values(MyConString, If(servertype = "PostgreSQL", "SELECT host(ipaddressrv) FROM i3_clean_rv", "SELECT ipaddressrv FROM i3_clean_rv")))
     End Sub
 
-    <Fact>
-    Public Sub Radius_log_lines_land_in_their_tables_and_a_rerun_imports_only_new_lines()
-        Dim engine As SyncEngineClass = Me.Engine("PostgreSQL")
-        Exec(repo.Pg, "DROP TABLE IF EXISTS iaslogs, iasdblogs")
-        Exec(repo.Pg, "DELETE FROM iasimported")
-        Dim lines As New List(Of String) From {"10.0.0.5,alice,12/01/2026,10:00:00,IAS,SRV1,4,10.0.0.5,6,2,4136,1,4142,0",
+    <Theory>
+    <InlineData("PostgreSQL")>
+    <InlineData("MySQL")>
+    Public Sub Radius_log_lines_land_in_their_tables_and_a_rerun_imports_only_new_lines(ByVal servertype As String)
+        Dim engine As SyncEngineClass = Me.Engine(servertype)
+        Exec(MyConString, "DROP TABLE IF EXISTS iaslogs, iasdblogs")
+        Exec(MyConString, "DELETE FROM iasimported")
+        Dim lines As New List(Of String) From {"10.0.0.5,PLANT\alice,12/01/2026,10:00:00,IAS,SRV1,4,10.0.0.5,6,2,4136,1,4142,0",
             """SRV1"",""IAS"",12/01/2026,10:00:01,2,""bob"""}
         Dim logfile As String = WriteFile("IN2612.log", lines.ToArray())
         Dim sync As New IAS_Sync With {.srcfile = logfile}
@@ -129,9 +133,9 @@ Public Class ImportTests
         lines.Add("10.0.0.6,carol,12/01/2026,10:00:02,IAS,SRV1,4142,16")
         File.WriteAllLines(logfile, lines)
         sync.Sync_IAS_safe()
-        Assert.Equal({"alice|10.0.0.5|12/01/2026|10:00:00|IAS|SRV1|Framed|Accept-Request|IAS_SUCCESS", "carol|10.0.0.6|12/01/2026|10:00:02|IAS|SRV1|||IAS_AUTH_FAILURE"},
-                     Values(repo.Pg, "SELECT user_name,nas_ip_address,record_date,record_time,service_name,computer_name,service_type,packet_type,reason_code FROM iaslogs ORDER BY id"))
-        Assert.Equal({"SRV1|IAS|12/01/2026|10:00:01|Access-Accept|bob"}, Values(repo.Pg, "SELECT computername,servicename,record_date,record_time,packet_type,user_name FROM iasdblogs"))
-        Assert.Equal({logfile & "|4"}, Values(repo.Pg, "SELECT filename,numlines FROM iasimported"))
+        Assert.Equal({"PLANT\alice|10.0.0.5|12/01/2026|10:00:00|IAS|SRV1|Framed|Accept-Request|IAS_SUCCESS", "carol|10.0.0.6|12/01/2026|10:00:02|IAS|SRV1|||IAS_AUTH_FAILURE"},
+                     Values(MyConString, "SELECT user_name,nas_ip_address,record_date,record_time,service_name,computer_name,service_type,packet_type,reason_code FROM iaslogs ORDER BY id"))
+        Assert.Equal({"SRV1|IAS|12/01/2026|10:00:01|Access-Accept|bob"}, Values(MyConString, "SELECT computername,servicename,record_date,record_time,packet_type,user_name FROM iasdblogs"))
+        Assert.Equal({logfile & "|4"}, Values(MyConString, "SELECT filename,numlines FROM iasimported"))
     End Sub
 End Class

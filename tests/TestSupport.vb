@@ -76,13 +76,11 @@ Public Module TestSupport
         Return odbc
     End Function
 
-    ' A new MariaDB repository made by the library's own schema, with the notification templates table
-    ' that load_messages reads and the MySQL schema lacks; its ODBC string is returned.
+    ' A new MariaDB repository made by the library's own schema; its ODBC string is returned.
     Public Function NewMyRepository(ByVal name As String) As String
         Dim odbc As String = NewMyDatabase(name)
         NewEngine("MySQL", odbc, "", NewEventLog())
         Call New Create_Databases(odbc, MyOdbc("")).Run_Creates()
-        Exec(odbc, "CREATE TABLE notifications (notificationid INT PRIMARY KEY, purpose TEXT, subject TEXT, message TEXT)")
         Return odbc
     End Function
 

@@ -43,9 +43,9 @@ Public Class WmiTests
     Private Sub AddSystem(ByVal name As String, ByVal viaLdap As Boolean, Optional ByVal monitoringlevel As String = Nothing)
         Exec(odbc, "INSERT INTO systems (name,added,dnshostname) VALUES (?,now(),?)", name, name & ".i5.test")
         If viaLdap Then
-            Exec(odbc, "INSERT INTO ldap (dnsdomain,username,password) VALUES ('i5.test','I5\admin',?)", secret)
+            Exec(odbc, "INSERT INTO ldap (dnsdomain,username,password) VALUES ('i5.test',?,?)", "I5\admin", secret)
         Else
-            Exec(odbc, "INSERT INTO systemsadvanced (systemname,username,password,monitoringlevel) VALUES (?,'I5\admin',?,?)", name.ToUpper, secret, If(monitoringlevel, DBNull.Value))
+            Exec(odbc, "INSERT INTO systemsadvanced (systemname,username,password,monitoringlevel) VALUES (?,?,?,?)", name.ToUpper, "I5\admin", secret, If(monitoringlevel, DBNull.Value))
         End If
     End Sub
 
@@ -74,12 +74,12 @@ Public Class WmiTests
     <Fact>
     Public Sub Software_sync_reads_the_uninstall_keys_into_software_and_softwarenew()
         Dim key As String = "[HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\"
-        Localhost("LOCALHOST", key & "App1]", "DisplayName=Editor 1.0", key & "App2]", "Publisher=Acme", key & "App3]", "Version=1")
+        Localhost("LOCALHOST", key & "App1]", "DisplayName=Editor 1.0", key & "App2]", "Publisher=Acme", key & "App3]", "Version=1", key & "App4]", "DisplayName=Tom's Planner 3")
         AddSystem("localhost", True)
         engine.software_sync("localhost")
         engine.software_sync("localhost")
-        Assert.Equal({"Acme", "Editor 1.0"}, Column("SELECT software FROM software WHERE system='localhost' ORDER BY software"))
-        Assert.Equal({"Acme", "Editor 1.0"}, Column("SELECT software FROM softwarenew ORDER BY software"))
+        Assert.Equal({"Acme", "Editor 1.0", "Tom's Planner 3"}, Column("SELECT software FROM software WHERE system='localhost' ORDER BY software"))
+        Assert.Equal({"Acme", "Editor 1.0", "Tom's Planner 3"}, Column("SELECT software FROM softwarenew ORDER BY software"))
         Assert.Equal(0, CInt(Scalar(odbc, "SELECT count(*) FROM software2") + Scalar(odbc, "SELECT count(*) FROM softwarescan")))
         Assert.Equal({"127.0.0.1", "127.0.0.1", "::1", "::1"}, Column("SELECT ipaddress FROM iphistory WHERE systemname='LOCALHOST' ORDER BY 1"))
         Assert.Equal({"00:11:22:33:44:55"}, Column("SELECT macaddress FROM machistory WHERE systemname='LOCALHOST'"))
@@ -89,7 +89,7 @@ Public Class WmiTests
     Public Sub Software_sync_records_why_a_computer_could_not_be_scanned()
         Localhost("LOCALHOST")
         Computer(Environment.MachineName, "[Win32_OperatingSystem]", "CSName=OTHERPC")
-        Exec(odbc, "INSERT INTO ldap (dnsdomain,username,password) VALUES ('i5.test','I5\admin',?)", New LicenseCrypt(pass2).DoEncoding("wrong"))
+        Exec(odbc, "INSERT INTO ldap (dnsdomain,username,password) VALUES ('i5.test',?,?)", "I5\admin", New LicenseCrypt(pass2).DoEncoding("wrong"))
         For Each name As String In {Gone, "localhost", Environment.MachineName.ToLower}
             Exec(odbc, "INSERT INTO systems (name,added,dnshostname) VALUES (?,now(),?)", name, name & ".i5.test")
             engine.software_sync(name)
