@@ -638,7 +638,7 @@ Public Class Create_Databases
         ' Seeds the three private IPv4 blocks. Column order is ID, four start octets, four end
         ' octets, startip, endip, and ID 0 takes the next auto_increment value. On a rerun the
         ' rows hit Index_2, and INSERT IGNORE drops them without an error.
-        sqlstatement = "INSERT IGNORE INTO " & backquotedb & "internaliprange values (0,10,0,0,0,10,255,255,255,'10.0.0.0','10.255.255.255'),(0,172,16,0,0,172,16,255,255,'172.16.0.0','172.16.255.255'),(0,192,168,0,0,192,168,255,255,'192.168.0.0','192.168.255.255') "
+        sqlstatement = "INSERT IGNORE INTO " & backquotedb & "internaliprange values (0,10,0,0,0,10,255,255,255,'10.0.0.0','10.255.255.255'),(0,172,16,0,0,172,31,255,255,'172.16.0.0','172.31.255.255'),(0,192,168,0,0,192,168,255,255,'192.168.0.0','192.168.255.255') "
         Try
             mycommand.Connection = myConnection
             mycommand.CommandText = sqlstatement

@@ -889,7 +889,7 @@ Public Class Create_DatabasesPG
         createstring = "CREATE INDEX cshim on " & psp & qflag & "disk_space_history" & qflag & " (name(255))"
         send_query(MyConnection, MyCommand, createstring)
 
-        createstring = "CREATE INDEX cd1 on " & psp & qflag & "disk_space_history" & qflag & " (checkdate)"
+        createstring = "CREATE INDEX cd2 on " & psp & qflag & "disk_space_history" & qflag & " (checkdate)"
         send_query(MyConnection, MyCommand, createstring)
 
 
@@ -1169,7 +1169,7 @@ Public Class Create_DatabasesPG
         ' current_space is double precision while total_space is a bigint. dayonly holds a day as
         ' text of up to 10 characters.
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX chkname on " & psp & qflag & "nsm_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
+        createstring = "CREATE INDEX chkname on " & psp & qflag & "nsm_disk" & qflag & " (" & qflag & "CHECKNAME" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
         createstring = "CREATE INDEX cs1 on " & psp & qflag & "nsm_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
@@ -1182,26 +1182,26 @@ Public Class Create_DatabasesPG
         ' indexes that follow are created again for this table.
         createstring = "CREATE TABLE " & psp & "nsm2_disk (like " & psp & "nsm_disk including defaults)"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX chkname on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
+        createstring = "CREATE INDEX chkname_2 on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "CHECKNAME" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX cs1 on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
+        createstring = "CREATE INDEX cs1_2 on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX cs2 on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "dayonly" & qflag & ")"
+        createstring = "CREATE INDEX cs2_2 on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "dayonly" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX cs3 on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "drivename" & qflag & ")"
+        createstring = "CREATE INDEX cs3_2 on " & psp & qflag & "nsm2_disk" & qflag & " (" & qflag & "drivename" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
         ' nsm3_disk is created the same way as nsm2_disk, and its indexes are likewise added
         ' explicitly below.
         createstring = "CREATE TABLE " & psp & "nsm3_disk (like " & psp & "nsm_disk including defaults)"
         send_query(MyConnection, MyCommand, createstring)
 
-        createstring = "CREATE INDEX chkname on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
+        createstring = "CREATE INDEX chkname_3 on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "CHECKNAME" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX cs1 on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
+        createstring = "CREATE INDEX cs1_3 on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "current_space" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX cs2 on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "dayonly" & qflag & ")"
+        createstring = "CREATE INDEX cs2_3 on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "dayonly" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX cs3 on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "drivename" & qflag & ")"
+        createstring = "CREATE INDEX cs3_3 on " & psp & qflag & "nsm3_disk" & qflag & " (" & qflag & "drivename" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
 
         createstring = "CREATE TABLE " & psp & qflag & "nsm_disk_space" & qflag & " (  " & _
@@ -1252,7 +1252,7 @@ Public Class Create_DatabasesPG
 
         createstring = "INSERT INTO " & psp & "internaliprange values (DEFAULT,10,0,0,0,10,255,255,255,'10.0.0.0','10.255.255.255')"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "INSERT INTO " & psp & "internaliprange values (DEFAULT,172,16,0,0,172,16,255,255,'172.16.0.0','172.16.255.255')"
+        createstring = "INSERT INTO " & psp & "internaliprange values (DEFAULT,172,16,0,0,172,31,255,255,'172.16.0.0','172.31.255.255')"
         send_query(MyConnection, MyCommand, createstring)
 
         createstring = "INSERT INTO " & psp & "internaliprange values (DEFAULT,192,168,0,0,192,168,255,255,'192.168.0.0','192.168.255.255') "
@@ -1472,13 +1472,14 @@ Public Class Create_DatabasesPG
         send_query(MyConnection, MyCommand, createstring)
 
         ' The FTP reply codes share the statuscode key with the HTTP codes. A code that appears in
-        ' both lists can only be stored once.
+        ' both lists can only be stored once, so a repeated code is skipped rather than failing
+        ' the batch.
         createstring = "INSERT INTO " & psp & "iiserrors VALUES ('150','File status okay, about to open data connection.');" & _
         "INSERT INTO " & psp & "iiserrors VALUES ('110','Restart marker reply.');" & _
         "INSERT INTO " & psp & "iiserrors VALUES ('120','Service ready in nnn minutes.');" & _
         "INSERT INTO " & psp & "iiserrors VALUES ('125','Data connection already open, transfer starting.');" & _
-        "INSERT INTO " & psp & "iiserrors VALUES ('150','Sending over port 20.');" & _
-        "INSERT INTO " & psp & "iiserrors VALUES ('200','Command okay.');" & _
+        "INSERT INTO " & psp & "iiserrors VALUES ('150','Sending over port 20.') ON CONFLICT DO NOTHING;" & _
+        "INSERT INTO " & psp & "iiserrors VALUES ('200','Command okay.') ON CONFLICT DO NOTHING;" & _
         "INSERT INTO " & psp & "iiserrors VALUES ('202','Command not implemented, superfluous at this site.');" & _
         "INSERT INTO " & psp & "iiserrors VALUES ('211','System status, or system help reply.');" & _
         "INSERT INTO " & psp & "iiserrors VALUES ('212','Directory status.');" & _
@@ -1545,9 +1546,9 @@ Public Class Create_DatabasesPG
         send_query(MyConnection, MyCommand, createstring)
         createstring = "CREATE INDEX SCANSID4 on " & psp & qflag & "nss_scans" & qflag & " (" & qflag & "ScansID" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX SCANSID1 on " & psp & qflag & "nss2_scans" & qflag & " (" & qflag & "ScansID" & qflag & ")"
+        createstring = "CREATE INDEX SCANSID5 on " & psp & qflag & "nss2_scans" & qflag & " (" & qflag & "ScansID" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
-        createstring = "CREATE INDEX SCANSID1 on " & psp & qflag & "nss3_scans" & qflag & " (" & qflag & "ScansID" & qflag & ")"
+        createstring = "CREATE INDEX SCANSID6 on " & psp & qflag & "nss3_scans" & qflag & " (" & qflag & "ScansID" & qflag & ")"
         send_query(MyConnection, MyCommand, createstring)
 
         createstring = "CREATE INDEX HOSTNAMENSS on " & psp & qflag & "nss" & qflag & " (" & qflag & "HostName" & qflag & ")"

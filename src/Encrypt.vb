@@ -14,10 +14,12 @@ Public NotInheritable Class encrypt
             in_stream = New FileStream(in_file, FileMode.Open, FileAccess.Read)
             out_stream = New FileStream(out_file, FileMode.Create, FileAccess.Write)
         Catch ex As Exception
+            showmessage(ex.Message)
+            If in_stream IsNot Nothing Then in_stream.Close()
             Return
         End Try
-        Dim file_size As Integer
-        file_size = CType(in_stream.Length, Integer)
+        Dim file_size As Long
+        file_size = in_stream.Length
 
         Try
             crypto_provider = New TripleDESCryptoServiceProvider()

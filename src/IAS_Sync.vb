@@ -830,6 +830,7 @@ Public Class IAS_Sync
             myCon.Open()
         Catch ex As OdbcException
             showmessage(ex.Message)
+            FS.Close()
             Exit Sub
         End Try
 
@@ -845,6 +846,9 @@ Public Class IAS_Sync
         Catch ex As OdbcException
             showmessage(ex.Message)
             showmessage("The query was: " & vbCr & sql)
+            FS.Close()
+            myCon.Close()
+            Exit Sub
         End Try
 
 
@@ -1111,9 +1115,9 @@ Public Class IAS_Sync
 
             For Each v In vals
                 ' Names containing "Unknown" or "Ascend" have no column and are left out. A name
-                ' already present in the column text is skipped along with its value, so an
-                ' attribute repeated in one line keeps its first value.
-                If mysql.IndexOf(v(0).Replace("-", "_")) = -1 And v(0).IndexOf("Unknown") = -1 And v(0).IndexOf("Ascend") = -1 Then
+                ' already in the column list is skipped along with its value, so an attribute
+                ' repeated in one line keeps its first value.
+                If mysql.IndexOf("," & v(0).Replace("-", "_") & ",") = -1 And v(0).IndexOf("Unknown") = -1 And v(0).IndexOf("Ascend") = -1 Then
                     mysql = mysql & mysql_escape_string(v(0).Replace("-", "_")) & ","
                     insertstring = insertstring & mysql_escape_string(v(1)) & "','"
                 End If
@@ -1167,6 +1171,8 @@ Public Class IAS_Sync
                     ' commas; the quotes are not kept. Example: "a,b",c yields a,b and leaves c
                     ' for the next field.
                     If namevalue(1).Substring(0, 1) = """" Then
+                        ' With no quote-comma after it, the quoted field is the last one.
+                        If ch.IndexOf(""",") = -1 Then Exit Do
                         namevalue(1) = ch.Substring(1, ch.IndexOf(""",") - 1)
 
 
@@ -1215,7 +1221,7 @@ Public Class IAS_Sync
             insertstring = "(default,'" & mysql_escape_string(My.Computer.Name) & "','"
 
             For Each v In vals
-                If mysql.IndexOf(v(0).Replace("-", "_")) = -1 And v(0).IndexOf("Unknown") = -1 And v(0).IndexOf("Ascend") = -1 Then
+                If mysql.IndexOf("," & v(0).Replace("-", "_") & ",") = -1 And v(0).IndexOf("Unknown") = -1 And v(0).IndexOf("Ascend") = -1 Then
                     mysql = mysql & mysql_escape_string(v(0).Replace("-", "_")) & ","
                     insertstring = insertstring & mysql_escape_string(v(1)) & "','"
                 End If

@@ -99,6 +99,7 @@ Public Class IIS_Sync
             sqlconn.Open()
         Catch myerror As Odbc.OdbcException
             showmessage(myerror.Message)
+            myreader.Close()
             Exit Sub
         End Try
         Dim datecommand As String = "SELECT numlines,updatecount from iisimported WHERE filename = '" & mysql_escape_string(srcfile) & "' AND webname='" & mysql_escape_string(desttable) & "'"
@@ -109,6 +110,9 @@ Public Class IIS_Sync
         Catch ex As Odbc.OdbcException
             showmessage(ex.Message)
             showmessage("The query was: " & vbCr & datecommand)
+            myreader.Close()
+            sqlconn.Close()
+            Exit Sub
         End Try
 
         numlines = 0
@@ -242,6 +246,8 @@ Public Class IIS_Sync
             'Create Table Error!
             If myerror.Message.IndexOf("already exists") = -1 Then
                 showmessage(myerror.Message)
+                myreader.Close()
+                sqlconn.Close()
                 Exit Sub
             End If
         End Try
@@ -463,8 +469,13 @@ Public Class IIS_Sync
                         showmessage("Adding column " & myerror.Message.Substring(k, val - k) & " for the web.")
                         mycmd.Connection = sqlconn
                         mycmd.CommandText = strcreateme
-                        mycmd.ExecuteNonQuery()
-                        readercounter = 500
+                        Try
+                            mycmd.ExecuteNonQuery()
+                            readercounter = 500
+                        Catch ex As Odbc.OdbcException
+                            showmessage(ex.Message)
+                            numerrors += 1
+                        End Try
                     ElseIf myerror.Message.IndexOf("column ") <> -1 And myerror.Message.IndexOf("too long") = -1 Then
                         'add the column...then try again.
                         strcreateme = "ALTER TABLE " & desttable & " ADD COLUMN "
@@ -483,8 +494,13 @@ Public Class IIS_Sync
                         showmessage("Adding column " & myerror.Message.Substring(k, val - k) & " for the web.")
                         mycmd.Connection = sqlconn
                         mycmd.CommandText = strcreateme
-                        mycmd.ExecuteNonQuery()
-                        readercounter = 500
+                        Try
+                            mycmd.ExecuteNonQuery()
+                            readercounter = 500
+                        Catch ex As Odbc.OdbcException
+                            showmessage(ex.Message)
+                            numerrors += 1
+                        End Try
                     ElseIf myerror.Message.IndexOf("column ") <> -1 And myerror.Message.IndexOf("too long") <> -1 Then
                         'String Data, right truncated
                         strcreateme = "ALTER TABLE " & desttable & " MODIFY COLUMN " & backquote
@@ -711,6 +727,8 @@ L0:     ImportrunGlobal = Importrun
                 showmessage("Error during crawler deletion: optimizing the log table failed: " & ex.Message)
             End Try
         End If
+        sqlconn.Close()
+        mycmd.Dispose()
     End Sub
 
 

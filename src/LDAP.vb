@@ -330,9 +330,9 @@ Public NotInheritable Class LDAP_Process_Comps
         Try
 
             ' uSNCreated is a large integer split into two 32-bit halves, so the value is
-            ' HighPart * 2^32 + LowPart. For example, HighPart 1 and LowPart 5 give
-            ' 4294967301. If the read fails, USNCreated stays "".
-            serial = CLng(oresult.GetDirectoryEntry().Properties("uSNCreated")(0).HighPart * 4294967296 + oresult.GetDirectoryEntry().Properties("uSNCreated")(0).LowPart)
+            ' HighPart * 2^32 + LowPart, with LowPart read as unsigned. For example, HighPart 1
+            ' and LowPart 5 give 4294967301. If the read fails, USNCreated stays "".
+            serial = CLng(oresult.GetDirectoryEntry().Properties("uSNCreated")(0).HighPart * 4294967296 + (oresult.GetDirectoryEntry().Properties("uSNCreated")(0).LowPart And &HFFFFFFFFL))
             ' Stored as a decimal string.
             USNCreated = Convert.ToString((serial))
         Catch ex As Exception

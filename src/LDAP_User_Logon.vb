@@ -129,13 +129,16 @@ Partial Public NotInheritable Class LDAP_User_Logon
 			Catch asqlEx As OdbcException
 				'catches errors and displays a message to the user.
 				showmessage(asqlEx.Message)
-				'exits the subroutine if an error occurs and displays the error to the user.
-				Exit Sub
+				'leaves the search if an error occurs and displays the error to the user.
+				GoTo cleanup
 			End Try
 
 			oSearcher.Filter = "(&(objectCategory=person)(objectClass=user)(!useraccountcontrol:1.2.840.113556.1.4.803:=2))"
 			If pingsystem(ldapServerName) = False Then
 
+				oSearcher.Dispose()
+				oRoot.Dispose()
+				Findusercommand.Dispose()
 				oSearcher = Nothing
 				oRoot = Nothing
 				Mydbconnection.Close()
@@ -253,7 +256,7 @@ Partial Public NotInheritable Class LDAP_User_Logon
 			showmessage("Error during LDAP processing of server " + ldapServerName + ": " + generalex.Message)
 
 		End Try
-
+cleanup:
 		Try
 			If Not IsNothing(SearchResults) Then
 				SearchResults.Dispose()

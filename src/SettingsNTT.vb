@@ -53,6 +53,8 @@
             End If
         Catch myerror As Exception
             showmessage("Error in settings decryption: " & myerror.Message)
+            If mystreamreader IsNot Nothing Then mystreamreader.Close()
+            System.IO.File.Delete("itrsettings.xml")
             If fileresult = 0 Then
                 Exit Sub
             Else
@@ -222,7 +224,7 @@
             'Open file for writing
             strquery = Cursor.GetString(0)
 
-            fsVirusDb = New System.IO.FileStream(destfile, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write)
+            fsVirusDb = New System.IO.FileStream(destfile, System.IO.FileMode.Create, System.IO.FileAccess.Write)
             bwVirusDb = New System.IO.BinaryWriter(fsVirusDb)
             startindex = 0 'Reset the starting byte.
             ' Read the bytes into outbuf.
@@ -272,8 +274,8 @@
     End Function
     ''' <summary>
     ''' Reads the large-object oid from files row 1 and hands it to PG_RetrieveUsingLOM. Returns 1
-    ''' when the row is missing and 0 otherwise, because errors from the large-object read are only
-    ''' reported, not returned.
+    ''' when the row is missing or cannot be read and 0 otherwise, because errors from the
+    ''' large-object read are only reported, not returned.
     ''' </summary>
     Private Function PG_RetrieveBinFile(ByVal destfilepath As String) As Integer
         Dim retvalue As Integer
@@ -289,7 +291,7 @@
             Catch dberror As Odbc.OdbcException
                 showmessage("Error retrieving the LOM value: " & dberror.Message)
             Finally
-                If myreader.Read() = False Then retvalue = 1
+                If myreader Is Nothing OrElse myreader.Read() = False Then retvalue = 1
             End Try
             If retvalue = 0 Then
                 PG_RetrieveUsingLOM(CInt(myreader.GetValue(0)), destfilepath)
@@ -299,6 +301,7 @@
             myconnection.Close()
         Catch ex As Exception
             showmessage("Error in retrieving LOM number: " & ex.Message)
+            retvalue = 1
         End Try
         Return retvalue
     End Function

@@ -285,6 +285,7 @@ Partial Public NotInheritable Class SyncEngineClass
             da.Fill(dt)
         Catch ex As Exception
             mystring = ex.ToString()
+            showmessage(ex.Message & vbCr & "Server: " & server1 & vbCr & "Database: " & database1)
             GoTo cleanup2
         End Try
 
@@ -302,6 +303,7 @@ Partial Public NotInheritable Class SyncEngineClass
                 mycommand.ExecuteNonQuery()
             Catch ex As Exception
                 showmessage("An error has occured: " & ex.Message)
+                myconnection.Close()
                 Exit Sub
             End Try
         End If
@@ -406,7 +408,12 @@ retrycolumn:
                             tempstring = tempstring.Replace("`", Chr(34))
                         End If
                         mycommand.CommandText = tempstring
-                        mycommand.ExecuteNonQuery()
+                        Try
+                            mycommand.ExecuteNonQuery()
+                        Catch AlterExcp As OdbcException
+                            showmessage(OdbcExcp.Message & vbCr & mystring & vbCr & "Server: " & server1 & vbCr & "Database: " & database1)
+                            Continue For
+                        End Try
                         mycommand.Connection = myconnection
                         GoTo retrycolumn
                     End If
@@ -439,7 +446,7 @@ cleanup2:
         mycommand.Connection = myconnection
         Dim strFile As System.IO.StreamReader = System.IO.File.OpenText(FileName)
         strLine = strFile.ReadLine 'Read a line from file
-        Do Until strLine = Nothing
+        Do Until strLine Is Nothing
             If strLine.EndsWith(";") Then
                 Try
                     mycommand.CommandText = strLine
@@ -497,6 +504,7 @@ cleanup2:
         Dim cntr As Integer
         Dim quotebeg As Integer
         Dim temps2 As String
+        Dim csvvalues() As String = {}
         Dim myreader As System.IO.StreamReader
 
         quotebeg = 0
@@ -515,6 +523,7 @@ cleanup2:
             myconnection.Open()
         Catch OdbcExcp As OdbcException
             showmessage(OdbcExcp.Message)
+            myreader.Close()
             Exit Sub
         End Try
 
@@ -644,9 +653,10 @@ cleanup2:
                         initiallineslast = initiallineslast + 1
                         templong = templong + 1
                     Loop
-                    temps2 = tempstring.Substring(0, tempstring.Length - 1) & temps2
+                    temps2 = tempstring.Substring(0, tempstring.Length - 1) & temps2 & "'"
                     tempstring = temps2
                     temps2 = Nothing
+                    cnt2 = 1
                     GoTo nextline2
                 End If
 
@@ -656,6 +666,9 @@ nextline2:
 done2:
             tempstring = tempstring.Replace(",", "','")
             tempstring = tempstring.Replace("@10@", ",")
+            ' The values, which hold no apostrophe, go in as parameters: one ? for each.
+            csvvalues = Split(tempstring.Substring(1, tempstring.Length - 2), "','")
+            tempstring = String.Join(",", Enumerable.Repeat("?", csvvalues.Length))
 
 checkloop:
 
@@ -679,11 +692,16 @@ checkloop:
                 Try
                     mycommand.Connection = myconnection
                     mycommand.CommandText = insertquery
+                    mycommand.Parameters.Clear()
+                    For Each csvvalue As String In csvvalues
+                        mycommand.Parameters.AddWithValue("@p", csvvalue)
+                    Next
                     If cnt2 >= MaxLines Then
                         mycommand.ExecuteNonQuery()
                     End If
                     quotebeg = 0
                 Catch OdbcExcp As OdbcException
+                    mycommand.Parameters.Clear()
                     mysql = OdbcExcp.Message
                     If OdbcExcp.Message.Substring(OdbcExcp.Message.IndexOf("]") + 1, 17) = " Unknown column '" Then
                         mysql = "ALTER TABLE " & desttable & " ADD COLUMN `"
@@ -1061,13 +1079,13 @@ checkloop:
                             mycommand.CommandText = myobj.CommandText2
                             mycommand.ExecuteNonQuery()
                         Catch OdbcExcp2 As OdbcException
-                            If OdbcExcp2.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp2.Message.IndexOf("[]") <> -1 Then
+                            If OdbcExcp2.Message.ToLower.IndexOf("duplicate") = -1 Or OdbcExcp2.Message.IndexOf("[]") <> -1 Then
                                 showmessage(jobname & ": Error during query 2: " & myobj.CommandText2 & vbCr & OdbcExcp2.Message)
                             End If
                         End Try
                     End If
                 Else
-                    If OdbcExcp.Message.ToLower.IndexOf("duplicate") <> -1 Or OdbcExcp.Message.IndexOf("[]") <> -1 Then
+                    If OdbcExcp.Message.ToLower.IndexOf("duplicate") = -1 Or OdbcExcp.Message.IndexOf("[]") <> -1 Then
                         showmessage(jobname & ": Error during query: " & myobj.CommandText1 & vbCr & OdbcExcp.Message)
                     End If
                 End If

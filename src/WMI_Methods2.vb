@@ -927,6 +927,7 @@ Imports System.Net.Mail
             Catch exodbc As OdbcException
                 showmessage("Error retrieving current date from repository server!")
                 currentdate = Nothing
+                MyConnection.Close()
                 Exit Sub
             End Try
 
@@ -968,7 +969,7 @@ Imports System.Net.Mail
                         tempsql.ExecuteNonQuery()
                     Catch exodbc As Exception
                         showmessage("An error has occured during the deletion of old values: " & exodbc.Message)
-
+                        MyConnection.Close()
                         Exit Sub
                     End Try
                     swused = True
@@ -2097,7 +2098,7 @@ Skip1:
             swmyreader = swmycommand.ExecuteReader(CommandBehavior.SingleResult)
         Catch ex As OdbcException
             showmessage(ex.Message)
-            GoTo Skip1
+            GoTo Skip2
         End Try
 
         Do While swmyreader.Read
@@ -2180,7 +2181,12 @@ Skip1:
         End Try
         swQuery = New ObjectQuery("SELECT CSName FROM Win32_OperatingSystem")
         swsearcher = New ManagementObjectSearcher(scope, swQuery)
-        swResults = swsearcher.Get
+        Try
+            swResults = swsearcher.Get
+        Catch ex As Exception
+            showmessage(ex.Message)
+            GoTo Skip2
+        End Try
         Try
             For Each swObj In swResults
                 cs_test = swObj("csname").ToString.ToLower

@@ -74,10 +74,10 @@ Partial Public NotInheritable Class ldapquery
         Return stringBuilder.ToString()
     End Function
     Sub Pause(ByVal Seconds As Single)
-        Dim Duration As Single = Seconds * 1000
-        Dim StartTime As Single = GetTickCount()
-        Dim CurrentTime As Single = GetTickCount()
-        Do Until CurrentTime - StartTime >= Duration
+        Dim Duration As Long = CLng(Seconds * 1000)
+        Dim StartTime As Long = GetTickCount()
+        Dim CurrentTime As Long = GetTickCount()
+        Do Until ((CurrentTime - StartTime) And &HFFFFFFFFL) >= Duration
             'loop to keep the pause going
             CurrentTime = GetTickCount()
         Loop
@@ -105,6 +105,8 @@ Partial Public NotInheritable Class ldapquery
         Catch ex As Exception
 
             mystring = ex.Message
+            If oSearcher IsNot Nothing Then oSearcher.Dispose()
+            If oRoot IsNot Nothing Then oRoot.Dispose()
             Return mystring
 
         End Try

@@ -66,6 +66,24 @@ Public Class FullSyncTests
         Assert.Equal("", got(1)(5).ToString())
     End Sub
 
+    ' J8 on PostgreSQL: a row the repository table refuses (a NULL in a NOT NULL column) is reported
+    ' and the rows after it are still copied.
+    <Fact>
+    Public Sub Sync_up_generic_reports_a_refused_row_and_copies_the_others()
+        Dim log As EventLog = NewEventLog()
+        Dim since As Integer = log.Entries.Count
+        Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("i6_repo"), log)
+        Exec(db.Sources, "DELETE FROM dbo.devices")
+        Exec(db.Sources, "INSERT INTO dbo.devices (DeviceKey, Name) VALUES (1, 'A'), (2, NULL), (3, 'C')")
+        Exec(db.PgRepo, "DROP TABLE IF EXISTS i6_strict")
+        Exec(db.PgRepo, "CREATE TABLE i6_strict (devicekey int, name varchar(255) NOT NULL)")
+
+        engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword, "SELECT DeviceKey, Name FROM dbo.devices ORDER BY DeviceKey", "i6_strict", True)
+
+        Assert.Equal("1|A,3|C", Scalar(db.PgRepo, "SELECT string_agg(devicekey || '|' || name, ',' ORDER BY devicekey) FROM i6_strict"))
+        Assert.Contains("not-null", Messages(log, since).Single())
+    End Sub
+
     ' A source that refuses the connection (after the client's 60 s of retries), refuses the
     ' login or fails the query leaves the repository table as it was, even with Deletion.
     <Fact>

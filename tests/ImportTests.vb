@@ -44,8 +44,8 @@ Public Class ImportTests
         Exec(MyConString, "DROP TABLE IF EXISTS i3_csv")
         Exec(MyConString, "CREATE TABLE i3_csv (name varchar(255),city varchar(255))")
         Exec(MyConString, "INSERT INTO i3_csv VALUES ('old','gone')")
-        engine.Sync_CSV(WriteFile("people.csv", "name,city,phone-no", "Alice,""Paris, France"",555", "Bob,Rome,556"), "i3_csv", True)
-        Assert.Equal({"Alice|Paris, France|555", "Bob|Rome|556"}, Values(MyConString, "SELECT name,city,phone_no FROM i3_csv ORDER BY name"))
+        engine.Sync_CSV(WriteFile("people.csv", "name,city,phone-no", "Alice,""Paris, France"",555", "Dave,""Line one ", "line two ", "line three"",558", "Bob,Rome,556", "Carol,C:\temp,557"), "i3_csv", True)
+        Assert.Equal({"Alice|Paris, France|555", "Bob|Rome|556", "Carol|C:\temp|557", "Dave|Line one line two line three|558"}, Values(MyConString, "SELECT name,city,phone_no FROM i3_csv ORDER BY name"))
     End Sub
 
     <Fact>
@@ -98,6 +98,18 @@ Public Class ImportTests
         Assert.Equal(0, sync.numerrors)
     End Sub
 
+    <Fact>
+    Public Sub Web_log_import_stops_with_its_error_when_the_repository_has_no_import_record()
+        NewEngine("PostgreSQL", NewPgDatabase("i3_bare"), PgNpgsql("i3_bare"), log)
+        Dim since As Integer = log.Entries.Count
+        Dim sync As New IIS_Sync With {.srcfile = WriteFile("ex_bare.log", "#Fields: date time c-ip ", "2026-12-01 10:00:01 10.0.0.1"), .desttable = "i3_web"}
+        sync.Sync_IIS_safe()
+        Dim shown As List(Of String) = Messages(log, since)
+        Assert.Equal(2, shown.Count)
+        Assert.Contains("iisimported", shown(0))
+        Assert.StartsWith("Sync Service: The query was: ", shown(1))
+    End Sub
+
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MySQL")>
@@ -113,7 +125,14 @@ Public Class ImportTests
         Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "i3_clean", .DeleteALL = True, .RetainDays = 60, .excludeJPG = True}
         sync.Sync_IIS_safe()
         Assert.Equal(4L, Convert.ToInt64(Scalar(MyConString, "SELECT count(*) FROM i3_clean")))
+        Dim sessions As String = If(servertype = "PostgreSQL", "SELECT count(*) FROM pg_stat_activity WHERE datname='i3_repo'", "SELECT count(*) FROM information_schema.processlist WHERE db='i3_repo'")
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Threading.Thread.Sleep(500)
+        Dim opened As Long = Convert.ToInt64(Scalar(MyConString, sessions))
         sync.run_cleanups_safe()
+        Threading.Thread.Sleep(500)
+        Assert.Equal(opened, Convert.ToInt64(Scalar(MyConString, sessions)))
         Assert.Equal({"10.0.0.1|/index.htm"}, Values(MyConString, "SELECT c_ip,cs_uri_stem FROM i3_clean").Select(Function(v) v.Replace("/32", "")).ToArray())
         Assert.Equal({"10.0.0.1"}, Values(MyConString, If(servertype = "PostgreSQL", "SELECT host(ipaddressrv) FROM i3_clean_rv", "SELECT ipaddressrv FROM i3_clean_rv")))
     End Sub
@@ -125,17 +144,17 @@ Public Class ImportTests
         Dim engine As SyncEngineClass = Me.Engine(servertype)
         Exec(MyConString, "DROP TABLE IF EXISTS iaslogs, iasdblogs")
         Exec(MyConString, "DELETE FROM iasimported")
-        Dim lines As New List(Of String) From {"10.0.0.5,PLANT\alice,12/01/2026,10:00:00,IAS,SRV1,4,10.0.0.5,6,2,4136,1,4142,0",
-            """SRV1"",""IAS"",12/01/2026,10:00:01,2,""bob"""}
+        Dim lines As New List(Of String) From {"10.0.0.5,PLANT\alice,12/01/2026,10:00:00,IAS,SRV1,4,10.0.0.5,6,2,4136,1,4142,0,61,15,5,7",
+            """SRV1"",""IAS"",12/01/2026,10:00:01,2,""bob""", """SRV1"",""IAS"",12/01/2026,10:00:03,2,""smith, dave"""}
         Dim logfile As String = WriteFile("IN2612.log", lines.ToArray())
         Dim sync As New IAS_Sync With {.srcfile = logfile}
         sync.Sync_IAS_safe()
         lines.Add("10.0.0.6,carol,12/01/2026,10:00:02,IAS,SRV1,4142,16")
         File.WriteAllLines(logfile, lines)
         sync.Sync_IAS_safe()
-        Assert.Equal({"PLANT\alice|10.0.0.5|12/01/2026|10:00:00|IAS|SRV1|Framed|Accept-Request|IAS_SUCCESS", "carol|10.0.0.6|12/01/2026|10:00:02|IAS|SRV1|||IAS_AUTH_FAILURE"},
-                     Values(MyConString, "SELECT user_name,nas_ip_address,record_date,record_time,service_name,computer_name,service_type,packet_type,reason_code FROM iaslogs ORDER BY id"))
-        Assert.Equal({"SRV1|IAS|12/01/2026|10:00:01|Access-Accept|bob"}, Values(MyConString, "SELECT computername,servicename,record_date,record_time,packet_type,user_name FROM iasdblogs"))
-        Assert.Equal({logfile & "|4"}, Values(MyConString, "SELECT filename,numlines FROM iasimported"))
+        Assert.Equal({"PLANT\alice|10.0.0.5|12/01/2026|10:00:00|IAS|SRV1|Framed|Accept-Request|IAS_SUCCESS|7", "carol|10.0.0.6|12/01/2026|10:00:02|IAS|SRV1|||IAS_AUTH_FAILURE|"},
+                     Values(MyConString, "SELECT user_name,nas_ip_address,record_date,record_time,service_name,computer_name,service_type,packet_type,reason_code,nas_port FROM iaslogs ORDER BY id"))
+        Assert.Equal({"SRV1|IAS|12/01/2026|10:00:01|Access-Accept|bob", "SRV1|IAS|12/01/2026|10:00:03|Access-Accept|smith, dave"}, Values(MyConString, "SELECT computername,servicename,record_date,record_time,packet_type,user_name FROM iasdblogs ORDER BY id"))
+        Assert.Equal({logfile & "|5"}, Values(MyConString, "SELECT filename,numlines FROM iasimported"))
     End Sub
 End Class

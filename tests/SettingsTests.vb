@@ -84,6 +84,16 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub Settings_that_decrypt_to_no_config_leave_no_plain_copy()
+        StoreSettings(repo.Pg, "PostgreSQL", "not the settings")
+        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log)
+        Dim since As Integer = log.Entries.Count
+        Call New SettingsNTT().load_parameters()
+        Assert.StartsWith("Sync Service: Error in settings decryption: ", Messages(log, since).Single())
+        Assert.False(File.Exists("itrsettings.xml"))
+    End Sub
+
+    <Fact>
     Public Sub Encrypted_file_decrypts_to_the_original()
         File.WriteAllText("plain.txt", "line one" & vbCrLf & New String("x"c, 3000))
         Dim crypt As New encrypt
@@ -91,6 +101,10 @@ Public Class SettingsTests
         Assert.NotEqual(File.ReadAllBytes("plain.txt"), File.ReadAllBytes("sealed.bin"))
         crypt.Decrypt_File("secret", "sealed.bin", "open.txt")
         Assert.Equal(File.ReadAllBytes("plain.txt"), File.ReadAllBytes("open.txt"))
+        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log)
+        Dim since As Integer = log.Entries.Count
+        crypt.Encrypt_File("secret", "missing.txt", "none.bin")
+        Assert.Single(Messages(log, since))
     End Sub
 
     <Fact>

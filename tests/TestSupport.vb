@@ -87,10 +87,10 @@ Public Module TestSupport
     ' Stores settings as the library keeps them: config serialized and encrypted with the password
     ' SettingsNTT decrypts with, in files row 1 (on PostgreSQL a large object whose oid is the row's
     ' line); both readers drop the last stored byte, so one extra byte follows.
-    Public Sub StoreSettings(ByVal odbc As String, ByVal servertype As String, ByVal settings As config)
+    Public Sub StoreSettings(ByVal odbc As String, ByVal servertype As String, ByVal settings As Object)
         Dim folder As String = NewFolder("settings")
         Using writer As New StreamWriter(Path.Combine(folder, "plain.xml"))
-            Call New Xml.Serialization.XmlSerializer(GetType(config)).Serialize(writer, settings)
+            Call New Xml.Serialization.XmlSerializer(settings.GetType()).Serialize(writer, settings)
         End Using
         Call New encrypt().Encrypt_File("MPO.9777", Path.Combine(folder, "plain.xml"), Path.Combine(folder, "sealed.bin"))
         Dim bytes As Byte() = File.ReadAllBytes(Path.Combine(folder, "sealed.bin")).Concat({CByte(0)}).ToArray()
