@@ -41,8 +41,8 @@ Public Class Create_Databases
         Dim enginestring As String
         mycommand = New OdbcCommand
         Dim mydriveinfocheck As New DriveInfoCheck
-        Dim mydatabase As New OdbcConnectionStringBuilder(myconstring)
-        If mydatabase.ContainsKey("Database") Then sqldatabase = mydatabase("Database")
+        Dim constringbuilder As New OdbcConnectionStringBuilder(myconstring)
+        If constringbuilder.ContainsKey("Database") Then sqldatabase = constringbuilder("Database")
         ' Quotes the database name in backquotes and doubles any backquote inside it. A name like
         ' my`db becomes `my``db`, so it cannot end the identifier early.
         sqlstatement = "CREATE DATABASE `" & Replace(sqldatabase, "`", "``") & "`"

@@ -25,10 +25,10 @@ Public NotInheritable Class encrypt
             crypto_provider = New TripleDESCryptoServiceProvider()
 
             ' Find a valid key size for this provider.
-            Dim key_size_bytes As Integer = 0
+            Dim key_size_bits As Integer = 0
             For bits As Integer = 1024 To 1 Step -1
                 If crypto_provider.ValidKeySize(bits) Then
-                    key_size_bytes = bits
+                    key_size_bits = bits
                     Exit For
                 End If
             Next
@@ -37,7 +37,7 @@ Public NotInheritable Class encrypt
             ' Generate the key and initialization vector.
             Dim key As Byte() = Nothing
             Dim iv As Byte() = Nothing
-            MakeKeyAndIV(password, key_size_bytes, block_size_bits, key, iv)
+            MakeKeyAndIV(password, key_size_bits, block_size_bits, key, iv)
 
             ' Create the stream.
             Dim crypto_stream As CryptoStream

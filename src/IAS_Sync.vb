@@ -875,19 +875,19 @@ Public Class IAS_Sync
                 ' The fixed columns hold the server name and the six leading fields of an
                 ' IAS-format line. Their names match what ias_log produces once "-" becomes "_".
                 mysql = "CREATE TABLE iaslogs (id SERIAL,servername text,NAS_IP_Address text,User_Name text,Record_Date text,Record_Time text,Service_Name text,Computer_Name text,"
-                Dim jk As Integer = 0
+                Dim fieldnum As Integer = 0
                 Dim rstring As String
                 Dim rstring2 As String
                 ' Every attribute number up to 4500 that ias_resolve can name gets a text column;
                 ' 4500 is above the highest number it knows. Numbers 107 to 255 and "Unknown" get
                 ' no column, matching the names that ias_log leaves out.
-                For jk = 0 To 4500
+                For fieldnum = 0 To 4500
                     ' This is a placeholder, because ias_resolve needs a value to translate. The
                     ' translated value is discarded.
                     rstring2 = "1"
 
-                    rstring = ias_resolve(jk.ToString, rstring2)
-                    If rstring <> jk.ToString And (jk < 107 Or jk > 255) And Not rstring = "Unknown" Then
+                    rstring = ias_resolve(fieldnum.ToString, rstring2)
+                    If rstring <> fieldnum.ToString And (fieldnum < 107 Or fieldnum > 255) And Not rstring = "Unknown" Then
                         ' Names are searched in the SQL text built so far, which keeps
                         ' NAS_IP_Address and User_Name from the fixed list from being added twice.
                         ' "-" and "#" become "_" so the names can be used as unquoted column
@@ -916,14 +916,14 @@ Public Class IAS_Sync
                 End Try
 
                 mysql = "CREATE TABLE iasdblogs (id SERIAL,servername text,"
-                jk = 1
+                fieldnum = 1
                 Dim rstring3 As String
                 ' One column is created for each field position from 1 to 60 that ias_resolvedb
                 ' names, in position order.
-                For jk = 1 To 60
+                For fieldnum = 1 To 60
                     rstring2 = "1"
-                    rstring3 = ias_resolvedb(jk, rstring2)
-                    If rstring3 <> jk.ToString And Not rstring3 = "Unknown" Then
+                    rstring3 = ias_resolvedb(fieldnum, rstring2)
+                    If rstring3 <> fieldnum.ToString And Not rstring3 = "Unknown" Then
                         If mysql.IndexOf(rstring3.Replace("-", "_").Replace("#", "_")) = -1 Then
                             mysql = mysql & mysql_escape_string(rstring3.Replace("-", "_").Replace("#", "_")) & " text,"
 
@@ -1032,45 +1032,45 @@ Public Class IAS_Sync
     ''' Builds the INSERT for one IAS-format line: six fixed fields (NAS IP address, user name,
     ''' date, time, service name, computer name) followed by attribute-number,value pairs.
     ''' </summary>
-    Private Function ias_log(ByVal ch As String) As String
+    Private Function ias_log(ByVal logline As String) As String
         ' This stays the returned text if building fails before the INSERT is started, so the
         ' caller then runs a statement that changes nothing.
         Dim mysql As String = "SELECT 1+1"
 
         Dim retVal As String
-        Dim jk As Integer = 0
+        Dim fieldnum As Integer = 0
         Dim vals As New ArrayList
         Dim v() As String
         Dim insertstring As String = ""
 
         retVal = ""
         Try
-            Do While ch.IndexOf(",") <> -1
+            Do While logline.IndexOf(",") <> -1
                 Dim namevalue(1) As String
                 Try
-                    namevalue(0) = ch.Substring(0, ch.IndexOf(","))
+                    namevalue(0) = logline.Substring(0, logline.IndexOf(","))
                 Catch ex As Exception
 
                 End Try
                 Try
-                    ch = ch.Substring(ch.IndexOf(",") + 1)
+                    logline = logline.Substring(logline.IndexOf(",") + 1)
                 Catch ex As Exception
 
                 End Try
-                ' The first six fields (jk 0 to 5) are single values with fixed names. After
+                ' The first six fields (fieldnum 0 to 5) are single values with fixed names. After
                 ' those, each step takes two fields: an attribute number and its value.
-                If jk > 5 Then
+                If fieldnum > 5 Then
 
                     Try
-                        If ch.IndexOf(",") <> -1 Then
-                            namevalue(1) = ch.Substring(0, ch.IndexOf(","))
-                            ch = ch.Substring(ch.IndexOf(",") + 1)
+                        If logline.IndexOf(",") <> -1 Then
+                            namevalue(1) = logline.Substring(0, logline.IndexOf(","))
+                            logline = logline.Substring(logline.IndexOf(",") + 1)
 
                         Else
                             ' The last value has no trailing comma, so it takes the rest of the
                             ' line.
-                            namevalue(1) = ch
-                            ch = ""
+                            namevalue(1) = logline
+                            logline = ""
                         End If
 
                     Catch ex As Exception
@@ -1084,28 +1084,28 @@ Public Class IAS_Sync
                 Else
                     namevalue(1) = namevalue(0)
 
-                    If jk = 0 Then
+                    If fieldnum = 0 Then
                         namevalue(0) = "NAS-IP-Address"
                     End If
-                    If jk = 1 Then
+                    If fieldnum = 1 Then
                         namevalue(0) = "User-Name"
                     End If
-                    If jk = 2 Then
+                    If fieldnum = 2 Then
                         namevalue(0) = "Record-Date"
                     End If
-                    If jk = 3 Then
+                    If fieldnum = 3 Then
                         namevalue(0) = "Record-Time"
                     End If
-                    If jk = 4 Then
+                    If fieldnum = 4 Then
                         namevalue(0) = "Service-Name"
                     End If
-                    If jk = 5 Then
+                    If fieldnum = 5 Then
                         namevalue(0) = "Computer-Name"
 
                     End If
                 End If
                 vals.Add(namevalue)
-                jk = jk + 1
+                fieldnum = fieldnum + 1
             Loop
 
 
@@ -1141,11 +1141,11 @@ Public Class IAS_Sync
     ''' named by its position through ias_resolvedb. Positions above 60 resolve to "Unknown" and are
     ''' dropped.
     ''' </summary>
-    Private Function iasdb_log(ByVal ch As String) As String
+    Private Function iasdb_log(ByVal logline As String) As String
         Dim mysql As String = "SELECT 1+1"
 
         Dim retVal As String
-        Dim jk As Integer = 0
+        Dim fieldnum As Integer = 0
         Dim vals As New ArrayList
         Dim v() As String
         Dim insertstring As String = ""
@@ -1153,13 +1153,13 @@ Public Class IAS_Sync
         retVal = ""
         Try
             ' Positions start at 1 to match the numbering in ias_resolvedb.
-            jk = 1
-            Do While ch.IndexOf(",") <> -1
+            fieldnum = 1
+            Do While logline.IndexOf(",") <> -1
                 Dim namevalue(1) As String
                 namevalue(0) = "Unknown"
                 namevalue(1) = "Unknown"
                 Try
-                    namevalue(1) = ch.Substring(0, ch.IndexOf(","))
+                    namevalue(1) = logline.Substring(0, logline.IndexOf(","))
 
                     ' An empty field becomes a space only so that the first-character test below
                     ' cannot fail. It is turned back into an empty value afterwards.
@@ -1172,13 +1172,13 @@ Public Class IAS_Sync
                     ' for the next field.
                     If namevalue(1).Substring(0, 1) = """" Then
                         ' With no quote-comma after it, the quoted field is the last one.
-                        If ch.IndexOf(""",") = -1 Then Exit Do
-                        namevalue(1) = ch.Substring(1, ch.IndexOf(""",") - 1)
+                        If logline.IndexOf(""",") = -1 Then Exit Do
+                        namevalue(1) = logline.Substring(1, logline.IndexOf(""",") - 1)
 
 
-                        ch = ch.Substring(ch.IndexOf(""",") + 2)
+                        logline = logline.Substring(logline.IndexOf(""",") + 2)
                     Else
-                        ch = ch.Substring(ch.IndexOf(",") + 1)
+                        logline = logline.Substring(logline.IndexOf(",") + 1)
                     End If
 
                     If namevalue(1) = " " Then
@@ -1191,25 +1191,25 @@ Public Class IAS_Sync
                 ' For code fields such as Packet-Type, Service-Type, Authentication-Type and
                 ' Reason-Code, the number is replaced by its text. An empty value fails to parse
                 ' and stays empty.
-                namevalue(0) = ias_resolvedb(jk, namevalue(1))
+                namevalue(0) = ias_resolvedb(fieldnum, namevalue(1))
                 vals.Add(namevalue)
-                jk = jk + 1
+                fieldnum = fieldnum + 1
             Loop
             Try
                 ' The last field has no trailing comma, and any surrounding quotes are removed. An
                 ' empty last field is still stored as an empty value.
-                If ch.Length > 0 Then
-                    If ch.Substring(0, 1) = """" Then
-                        ch = ch.Substring(1, ch.Length - 2)
+                If logline.Length > 0 Then
+                    If logline.Substring(0, 1) = """" Then
+                        logline = logline.Substring(1, logline.Length - 2)
                     End If
                     Dim tmp(1) As String
-                    tmp(1) = ch
-                    tmp(0) = ias_resolvedb(jk, tmp(1))
+                    tmp(1) = logline
+                    tmp(0) = ias_resolvedb(fieldnum, tmp(1))
                     vals.Add(tmp)
                 Else
                     Dim tmp(1) As String
-                    tmp(1) = ch
-                    tmp(0) = ias_resolvedb(jk, tmp(1))
+                    tmp(1) = logline
+                    tmp(0) = ias_resolvedb(fieldnum, tmp(1))
                     vals.Add(tmp)
                 End If
 

@@ -43,7 +43,7 @@ Public Class IIS_Sync
 
 
         'I want to take the specified file and import it into the log table.
-        Dim mydb As String
+        Dim columnlist As String
         Dim colcounter, commacounter, looper As Integer
         Dim firstline As String
         Dim tmpsql As String
@@ -52,10 +52,10 @@ Public Class IIS_Sync
         Dim strcreateme As String
         Dim tmpchar As Char
 
-        Dim lastdate As Integer = 999
-        Dim lasttime As Integer = 999
-        Dim lasthours As Integer = 999
-        Dim lastminutes As Integer = 999
+        Dim datecolumn As Integer = 999
+        Dim timecolumn As Integer = 999
+        Dim timepos As Integer = 999
+        Dim datepos As Integer = 999
         Dim mycounter As Integer
         Dim sqlconn As New Odbc.OdbcConnection(MyConString)
         Dim mycmd As New Odbc.OdbcCommand
@@ -83,7 +83,7 @@ Public Class IIS_Sync
         alpha = Chr(13)
         numerrors = 0
 
-        mydb = ""
+        columnlist = ""
         Dim numlines As Integer = 0
         Dim mycounter2 As Integer = 0
         'incase the file exists...try to open it
@@ -172,7 +172,7 @@ Public Class IIS_Sync
         commacounter = 0
         strcreateme = "CREATE TABLE IF NOT EXISTS " & desttable & " ("
         Dim tmppos As Integer = 0
-        mydb = "("
+        columnlist = "("
         ' Each space ends a field name: it is swapped for the quote character in firstline, and
         ' the name between tmppos and it is added to both the column list and the CREATE
         ' statement. A name is emitted only when a following space is reached, so the last field
@@ -183,7 +183,7 @@ Public Class IIS_Sync
             If firstline.Substring(looper - 1, 1) = " " Then
                 If looper > 1 Then
                     firstline = firstline.Substring(0, looper - 1) & backquote & firstline.Substring(looper, Len(firstline) - looper)
-                    mydb = mydb & backquote & EscapeIdentifier(firstline.Substring(tmppos, looper - tmppos - 1)) & backquote & ","
+                    columnlist = columnlist & backquote & EscapeIdentifier(firstline.Substring(tmppos, looper - tmppos - 1)) & backquote & ","
 
                     If commacounter = 0 Then
                         ' No comma before the first column, while tmppos is still 0 or 1.
@@ -191,13 +191,13 @@ Public Class IIS_Sync
                         ' The "date" field is stored under the name "mate"; the line's date is
                         ' also put in front of the time value further down.
                         If firstline.Substring(tmppos, looper - tmppos - 1) = "date" Then
-                            lastdate = colcounter - 1
+                            datecolumn = colcounter - 1
                             strcreateme = strcreateme & backquote & "mate" & backquote & " " & Nullstr
                             'replace the date column name
-                            mydb = mydb.Substring(0, mydb.Length - 6) & "mate" & backquote & ","
+                            columnlist = columnlist.Substring(0, columnlist.Length - 6) & "mate" & backquote & ","
                             hasDateColumn = True
                         ElseIf firstline.Substring(tmppos, looper - tmppos - 1) = "time" Then
-                            lasttime = colcounter - 1
+                            timecolumn = colcounter - 1
                             strcreateme = strcreateme & backquote & "time" & backquote & " " & LogDateStr
                         Else
                             strcreateme = strcreateme & backquote & EscapeIdentifier(firstline.Substring(tmppos, looper - tmppos - 1)) & backquote & " " & Nullstr
@@ -271,18 +271,18 @@ Public Class IIS_Sync
 
 
         colcounter = 0
-        If mydb.EndsWith(",") Then mydb = mydb.Substring(0, mydb.Length - 1)
-        mydb &= ")"
+        If columnlist.EndsWith(",") Then columnlist = columnlist.Substring(0, columnlist.Length - 1)
+        columnlist &= ")"
 
         'rename any hyphens in the field names to underscores
-        tmppos = mydb.IndexOf("-")
+        tmppos = columnlist.IndexOf("-")
         Do While tmppos <> -1
             If tmppos > 0 Then
-                mydb = mydb.Substring(0, tmppos) & "_" & mydb.Substring(tmppos + 1)
+                columnlist = columnlist.Substring(0, tmppos) & "_" & columnlist.Substring(tmppos + 1)
             Else
-                mydb = "_" & mydb.Substring(tmppos + 1)
+                columnlist = "_" & columnlist.Substring(tmppos + 1)
             End If
-            tmppos = mydb.IndexOf("-")
+            tmppos = columnlist.IndexOf("-")
         Loop
 
 
@@ -362,20 +362,20 @@ Public Class IIS_Sync
                 ' After escaping, each space becomes "','", so once wrapped in "('" and "')" below
                 ' every field is a quoted value: "a b c" becomes ('a','b','c').
                 mystr = mystr.Replace(" ", "','")
-                If lasttime <> 999 Then
+                If timecolumn <> 999 Then
                     If hasDateColumn Then
                         ' Finds the first '-' and steps back 4 characters to the start of a
                         ' yyyy-mm-dd value. filedate is replaced when that start lies at or after
                         ' position 0, the line's first field in the W3C layout.
-                        lastminutes = mystr.IndexOf("-") - 4 ' there's room here for error, but if we have 4 digit years...and the year is 2000-2009, we've got a problem!
-                        If lastminutes >= 0 Then filedate = mystr.Substring(lastminutes, 10)
+                        datepos = mystr.IndexOf("-") - 4 ' there's room here for error, but if we have 4 digit years...and the year is 2000-2009, we've got a problem!
+                        If datepos >= 0 Then filedate = mystr.Substring(datepos, 10)
                     End If
                     ' The time value starts 2 characters before the first ':'. filedate and a
                     ' space are inserted there, so the time column receives "yyyy-mm-dd hh:mm:ss",
                     ' which fits its DATETIME/timestamp type.
-                    lasthours = mystr.IndexOf(":") - 2 ' there's room here for error, but if we have 4 digit years... 
-                    If lasthours > 0 Then
-                        mystr = mystr.Substring(0, lasthours) & filedate & " " & mystr.Substring(lasthours)
+                    timepos = mystr.IndexOf(":") - 2 ' there's room here for error, but if we have 4 digit years... 
+                    If timepos > 0 Then
+                        mystr = mystr.Substring(0, timepos) & filedate & " " & mystr.Substring(timepos)
                     Else
                         mystr = filedate & " " & mystr
                     End If
@@ -423,8 +423,8 @@ Public Class IIS_Sync
             secondline = Nothing
 
             tmpsql = "insert into " & desttable & " "
-            'mydb is column part of table structure
-            tmpsql = tmpsql & mydb & " VALUES " & "('" & firstline
+            'columnlist is column part of table structure
+            tmpsql = tmpsql & columnlist & " VALUES " & "('" & firstline
             tmpsql = tmpsql & "');"
 
             ' readercounter = 500 means the schema was just changed and this insert should be

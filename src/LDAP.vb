@@ -272,24 +272,24 @@ Public NotInheritable Class LDAP_Process_Comps
     Public Sub process_comps()
         Dim sqlstring As String = ""
         Dim MyCommand2 As New OdbcCommand
-        Dim y As String = ""
-        Dim z As String = ""
+        Dim compname As String = ""
+        Dim dnshostname As String = ""
         Dim dnssuffix As String = ""
         Dim objGUIDstring As String = ""
         Dim serial As Long
         Dim OS As String = ""
-        Dim OSTime As String = ""
+        Dim OSServicePack As String = ""
         Dim USNCreated As String = ""
 
         ' Each read is guarded, so a failure leaves the field as "" and the row is still
         ' inserted. An empty name produces a host name that starts with ".".
         Try
-            y = Convert.ToString(oresult.GetDirectoryEntry().Properties("name").Value)
+            compname = Convert.ToString(oresult.GetDirectoryEntry().Properties("name").Value)
         Catch ex As Exception
         End Try
 
         Try
-            z = Convert.ToString(oresult.GetDirectoryEntry().Properties("dNSHostName").Value)
+            dnshostname = Convert.ToString(oresult.GetDirectoryEntry().Properties("dNSHostName").Value)
         Catch ex As Exception
         End Try
 
@@ -299,23 +299,23 @@ Public NotInheritable Class LDAP_Process_Comps
         End Try
 
         Try
-            OSTime = Convert.ToString(oresult.GetDirectoryEntry().Properties("operatingSystemServicePack").Value)
+            OSServicePack = Convert.ToString(oresult.GetDirectoryEntry().Properties("operatingSystemServicePack").Value)
         Catch ex As Exception
         End Try
 
         ' With no usable dNSHostName, the name is built from the name attribute and the domain
         ' DN. For example, "PC1" with "DC=ad,DC=local" gives "pc1.ad.local". ",dc=" must be
         ' replaced before "dc=" is stripped, or the separators stay as commas.
-        If z = Nothing Or z = "" Then
+        If dnshostname = Nothing Or dnshostname = "" Then
             dnssuffix = dnsdomain.ToLower.Replace(",dc=", ".")
             dnssuffix = dnssuffix.Replace("dc=", "")
-            z = y.ToLower & "." & dnssuffix
+            dnshostname = compname.ToLower & "." & dnssuffix
         Else
             ' A one-character host name is treated as missing and rebuilt the same way.
-            If z.Length < 2 Then
+            If dnshostname.Length < 2 Then
                 dnssuffix = dnsdomain.ToLower.Replace(",dc=", ".")
                 dnssuffix = dnssuffix.Replace("dc=", "")
-                z = y.ToLower & "." & dnssuffix
+                dnshostname = compname.ToLower & "." & dnssuffix
             End If
 
         End If
@@ -351,10 +351,10 @@ Public NotInheritable Class LDAP_Process_Comps
         MyCommand2.Connection = MyConnection
         MyCommand2.CommandText = sqlstring
         MyCommand2.Parameters.Clear()
-        MyCommand2.Parameters.AddWithValue("name", y)
-        MyCommand2.Parameters.AddWithValue("dNSHostName", z)
+        MyCommand2.Parameters.AddWithValue("name", compname)
+        MyCommand2.Parameters.AddWithValue("dNSHostName", dnshostname)
         MyCommand2.Parameters.AddWithValue("operatingSystem", OS)
-        MyCommand2.Parameters.AddWithValue("operatingSystemServicePack", OSTime)
+        MyCommand2.Parameters.AddWithValue("operatingSystemServicePack", OSServicePack)
         MyCommand2.Parameters.AddWithValue("USNCreated", USNCreated)
         MyCommand2.Parameters.AddWithValue("objectGUID", objGUIDstring)
 

@@ -45,8 +45,8 @@
                 mystreamreader = New System.IO.StreamReader("itrsettings.xml")
                 ' By default XmlSerializer matches XML elements to config's public member names,
                 ' so renaming a member stops existing settings files from filling it.
-                Dim myreader As New System.Xml.Serialization.XmlSerializer(GetType(config))
-                settings = CType(myreader.Deserialize(mystreamreader), config)
+                Dim myserializer As New System.Xml.Serialization.XmlSerializer(GetType(config))
+                settings = CType(myserializer.Deserialize(mystreamreader), config)
                 mystreamreader.Close()
             Else
                 Exit Sub
@@ -200,8 +200,8 @@
         Const ChunkSize As Integer = 100
         Dim outbuf(ChunkSize - 1) As Byte
         Dim bytesRead As Int64
-        Dim fsVirusDb As System.IO.FileStream
-        Dim bwVirusDb As System.IO.BinaryWriter
+        Dim fsDestFile As System.IO.FileStream
+        Dim bwDestFile As System.IO.BinaryWriter
         Dim startindex As Int64 = 0
         Dim strquery As String = ""
         Dim fileresult As Integer = 999
@@ -224,8 +224,8 @@
             'Open file for writing
             strquery = Cursor.GetString(0)
 
-            fsVirusDb = New System.IO.FileStream(destfile, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            bwVirusDb = New System.IO.BinaryWriter(fsVirusDb)
+            fsDestFile = New System.IO.FileStream(destfile, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+            bwDestFile = New System.IO.BinaryWriter(fsDestFile)
             startindex = 0 'Reset the starting byte.
             ' Read the bytes into outbuf.
             Try
@@ -241,8 +241,8 @@
             Do While bytesRead = ChunkSize
 
                 ' Write the buffer to the file.
-                bwVirusDb.Write(outbuf)
-                bwVirusDb.Flush()
+                bwDestFile.Write(outbuf)
+                bwDestFile.Flush()
 
                 ' Reset the starting byte for the next call to GetBytes.
                 startindex += ChunkSize
@@ -253,15 +253,15 @@
 
             ' Write the remaining buffer.
             Try
-                bwVirusDb.Write(outbuf, 0, CInt(bytesRead - 1))
+                bwDestFile.Write(outbuf, 0, CInt(bytesRead - 1))
             Catch
             End Try
-            bwVirusDb.Flush()
+            bwDestFile.Flush()
 
             ' Close the output file.
 
-            bwVirusDb.Close()
-            fsVirusDb.Close()
+            bwDestFile.Close()
+            fsDestFile.Close()
             'Close File for writing
             fileresult = 0
         Loop
@@ -308,7 +308,7 @@
     Private Function PG_RetrieveUsingLOM(ByVal oid As Integer, ByVal DestFilePath As String) As Integer
         Try
             Dim myconnection As New Npgsql.NpgsqlConnection
-            Dim theirfile() As Byte
+            Dim filebytes() As Byte
             Dim mystream As IO.MemoryStream = New IO.MemoryStream
             Dim mycount As Integer = 0
             myconnection.ConnectionString = npgconstring
@@ -319,11 +319,11 @@
             Dim myTran As Npgsql.NpgsqlTransaction = myconnection.BeginTransaction
             Dim lm As NpgsqlTypes.LargeObjectManager = New NpgsqlTypes.LargeObjectManager(myconnection)
             Dim myLo As NpgsqlTypes.LargeObject = lm.Open(oid, NpgsqlTypes.LargeObjectManager.READWRITE)
-            ReDim theirfile(myLo.Size())
+            ReDim filebytes(myLo.Size())
             Dim OutFile As IO.FileStream
             mycount = myLo.Size
-            theirfile = myLo.Read(myLo.Size() - 1)
-            mystream.Write(theirfile, 0, myLo.Size - 1)
+            filebytes = myLo.Read(myLo.Size() - 1)
+            mystream.Write(filebytes, 0, myLo.Size - 1)
             myLo.Close()
             myTran.Commit()
             myconnection.Close()
@@ -331,7 +331,7 @@
             ' FileMode.Create truncates any older copy, so no bytes from a previous, longer file
             ' remain.
             OutFile = New System.IO.FileStream(DestFilePath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
-            OutFile.Write(theirfile, 0, theirfile.Length)
+            OutFile.Write(filebytes, 0, filebytes.Length)
             OutFile.Close()
 
         Catch ex As Exception

@@ -54,9 +54,9 @@ Partial Public NotInheritable Class SyncEngineClass
         Dim myconnection As New OdbcConnection(MyConString)
         Dim mycommand As New OdbcCommand
         Dim myreader As OdbcDataReader
-        Dim lastsynctime As String = ""
-        Dim lastreportedstatustime As String = ""
-        Dim lastreportclient As String = ""
+        Dim lastnsm3date As String = ""
+        Dim lastnsm2date As String = ""
+        Dim lastnsmdate As String = ""
 
         Dim mystring As String
         Try
@@ -70,30 +70,30 @@ Partial Public NotInheritable Class SyncEngineClass
             'GET MAX DATETIME FOR DISK SPACE ENTRIES FROM NSM FOR QUICKER DISK SPACE MERGE
             mycommand.CommandText = "SELECT max(datetime) FROM nsm_disk"
             myreader = mycommand.ExecuteReader
-            lastreportclient = "1980-01-01 01:00:00"
+            lastnsmdate = "1980-01-01 01:00:00"
             If myreader.Read Then
                 If Not myreader.IsDBNull(0) Then
-                    lastreportclient = myreader.GetValue(0)
+                    lastnsmdate = myreader.GetValue(0)
                 End If
             End If
             myreader.Close()
 
             mycommand.CommandText = "SELECT max(datetime) FROM nsm2_disk"
             myreader = mycommand.ExecuteReader
-            lastreportedstatustime = "1980-01-01 01:00:00"
+            lastnsm2date = "1980-01-01 01:00:00"
             If myreader.Read Then
                 If Not myreader.IsDBNull(0) Then
-                    lastreportedstatustime = myreader.GetValue(0)
+                    lastnsm2date = myreader.GetValue(0)
                 End If
             End If
             myreader.Close()
 
             mycommand.CommandText = "SELECT max(datetime) FROM nsm3_disk"
             myreader = mycommand.ExecuteReader
-            lastsynctime = "1980-01-01 01:00:00"
+            lastnsm3date = "1980-01-01 01:00:00"
             If myreader.Read Then
                 If Not myreader.IsDBNull(0) Then
-                    lastsynctime = myreader.GetValue(0)
+                    lastnsm3date = myreader.GetValue(0)
                 End If
             End If
             myreader.Close()
@@ -184,15 +184,15 @@ Partial Public NotInheritable Class SyncEngineClass
 
             Dim sqlcommand As String
             Dim sqlcommandstart As String = "SELECT STATUSCHANGES.CHECKID, STATUSCHANGES.DATETIME, STATUSCHANGES.EXPLANATION,CHECKS.CHECKNAME FROM STATUSCHANGES LEFT OUTER JOIN CHECKS ON CHECKS.CHECKID = STATUSCHANGES.CHECKID WHERE (CHECKS.CHECKNAME LIKE '%Disk Space%') AND (STATUSCHANGES.EXPLANATION LIKE '%free space%')"
-            sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastreportclient & "'"
+            sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastnsmdate & "'"
             If NSMactive1 Then
                 sync_up_generic(NSMserver1, NSMdatabase1, NSMusername1, NSMpassword1, sqlcommand, "nsm_disk_space", False)
             End If
-            sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastreportedstatustime & "'"
+            sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastnsm2date & "'"
             If NSMactive2 Then
                 sync_up_generic(NSMserver2, NSMdatabase2, NSMusername2, NSMpassword2, sqlcommand, "nsm2_disk_space", False)
             End If
-            sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastsynctime & "'"
+            sqlcommand = sqlcommandstart & " AND STATUSCHANGES.DATETIME>'" & lastnsm3date & "'"
             If NSMactive3 Then
                 sync_up_generic(NSMserver3, NSMdatabase3, NSMusername3, NSMpassword3, sqlcommand, "nsm3_disk_space", False)
             End If
@@ -259,8 +259,8 @@ Partial Public NotInheritable Class SyncEngineClass
         Dim i, j As Integer
         Dim tempdate As Date
         Dim temptext As String
-        Dim tu As String = "varchar(255)"
-        Dim uqtu As Char = Chr(34)
+        Dim columntype As String = "varchar(255)"
+        Dim doublequote As Char = Chr(34)
         Dim itemp As Integer
         Dim tempstring As String
         Dim temptext2 As String
@@ -387,22 +387,22 @@ retrycolumn:
                     itemp = OdbcExcp.Message.IndexOf("'") + 1
                     FirstSpace2 = OdbcExcp.Message.IndexOf("'", itemp)
                     tempstring = tempstring & OdbcExcp.Message.Substring(itemp, FirstSpace2 - itemp)
-                    tempstring = tempstring & "` " & tu & ";"
+                    tempstring = tempstring & "` " & columntype & ";"
                     mycommand.CommandText = tempstring
                     mycommand.ExecuteNonQuery()
                     GoTo retrycolumn
                 ElseIf OdbcExcp.Message.IndexOf("column ") <> -1 And OdbcExcp.Message.IndexOf("adjusted") = -1 Then
                     tempstring = "ALTER TABLE " & desttable1 & " ADD COLUMN `"
-                    itemp = OdbcExcp.Message.IndexOf(uqtu) + 1
+                    itemp = OdbcExcp.Message.IndexOf(doublequote) + 1
                     If itemp < 1 Then
                         itemp = OdbcExcp.Message.IndexOf("'") + 1
                         FirstSpace2 = OdbcExcp.Message.IndexOf("'", itemp)
                     Else
-                        FirstSpace2 = OdbcExcp.Message.IndexOf(uqtu, itemp)
+                        FirstSpace2 = OdbcExcp.Message.IndexOf(doublequote, itemp)
                     End If
                     If itemp > 0 And FirstSpace2 > 0 Then
                         tempstring = tempstring & OdbcExcp.Message.Substring(itemp, FirstSpace2 - itemp)
-                        tempstring = tempstring & "` " & tu & ";"
+                        tempstring = tempstring & "` " & columntype & ";"
                         If sqlservertype = "PostgreSQL" Then
                             tempstring = tempstring.ToLower
                             tempstring = tempstring.Replace("`", Chr(34))
@@ -489,7 +489,7 @@ cleanup2:
         Dim firstdelimiterchar As Char = "'"
         Dim seconddelimiterchar As Char = Chr(96)
         Dim OldQuoteType As String
-        Dim MaxLines As Integer = 0
+        Dim headercommas As Integer = 0
         Dim cnt As Integer
         Dim initiallineslast As Integer
         Dim templong As Integer = 0
@@ -499,7 +499,7 @@ cleanup2:
         Dim thirddelimiterchar As Char = Chr(34)
         Dim cnt2 As Integer
         Dim commabeg As Integer
-        Dim initiallines As String
+        Dim columnlist As String
         Dim inblock As Integer
         Dim cntr As Integer
         Dim quotebeg As Integer
@@ -545,7 +545,7 @@ cleanup2:
         For i = 1 To Len(initialstring)
             If initialstring.Substring(i - 1, 1) = "," Then
                 cnt = cnt + 1
-                MaxLines = cnt
+                headercommas = cnt
             End If
             If initialstring.Substring(i - 1, 1) = """" Then
                 If quotebeg = 0 Then
@@ -574,15 +574,15 @@ cleanup2:
         Next
         mysql = mysql + ")"
         quotebeg = 0
-        initiallines = "(" & initialstring & ")"
-        inblock = initiallines.IndexOf("-")
+        columnlist = "(" & initialstring & ")"
+        inblock = columnlist.IndexOf("-")
         Do Until inblock = -1
             If inblock > 0 Then
-                initiallines = initiallines.Substring(0, inblock) & "_" & initiallines.Substring(inblock + 1)
+                columnlist = columnlist.Substring(0, inblock) & "_" & columnlist.Substring(inblock + 1)
             Else
-                initiallines = "_" & initiallines.Substring(inblock + 1)
+                columnlist = "_" & columnlist.Substring(inblock + 1)
             End If
-            inblock = initiallines.IndexOf("-")
+            inblock = columnlist.IndexOf("-")
         Loop
         tempstring = myreader.ReadLine
         temps2 = Nothing
@@ -646,9 +646,9 @@ cleanup2:
                         inblock = inblock + cntr + 1
                     End If
                 Loop
-                If cnt2 < MaxLines Then
+                If cnt2 < headercommas Then
                     initiallineslast = 0
-                    Do While initiallineslast < 30 And temps2 = Nothing Or MaxLines >= templong And temps2 = Nothing
+                    Do While initiallineslast < 30 And temps2 = Nothing Or headercommas >= templong And temps2 = Nothing
                         temps2 = myreader.ReadLine
                         initiallineslast = initiallineslast + 1
                         templong = templong + 1
@@ -662,7 +662,7 @@ cleanup2:
 
                 GoTo done2
 nextline2:
-            Loop Until cnt2 >= MaxLines
+            Loop Until cnt2 >= headercommas
 done2:
             tempstring = tempstring.Replace(",", "','")
             tempstring = tempstring.Replace("@10@", ",")
@@ -673,7 +673,7 @@ done2:
 checkloop:
 
             initiallineslast = 0
-            Do While initiallineslast < 30 And temps2 = Nothing Or MaxLines >= templong And temps2 = Nothing
+            Do While initiallineslast < 30 And temps2 = Nothing Or headercommas >= templong And temps2 = Nothing
                 temps2 = myreader.ReadLine
                 initiallineslast = initiallineslast + 1
                 templong = templong + 1
@@ -682,7 +682,7 @@ checkloop:
             initialstring = tempstring
             tempstring = temps2
             temps2 = Nothing
-            insertquery = "insert into " & desttable & " " & initiallines & " VALUES (" & initialstring
+            insertquery = "insert into " & desttable & " " & columnlist & " VALUES (" & initialstring
             If insertquery.EndsWith(",'") Then
                 insertquery = insertquery.Substring(0, insertquery.Length - 2) & ",'');"
             Else
@@ -696,7 +696,7 @@ checkloop:
                     For Each csvvalue As String In csvvalues
                         mycommand.Parameters.AddWithValue("@p", csvvalue)
                     Next
-                    If cnt2 >= MaxLines Then
+                    If cnt2 >= headercommas Then
                         mycommand.ExecuteNonQuery()
                     End If
                     quotebeg = 0
@@ -786,7 +786,7 @@ checkloop:
             Loop Until quotebeg <> 500
             quotebeg = 0
             cnt2 = 0
-            If initiallineslast = 30 And (MaxLines <= templong And tempstring = Nothing) Then
+            If initiallineslast = 30 And (headercommas <= templong And tempstring = Nothing) Then
                 Exit Do
             End If
         Loop

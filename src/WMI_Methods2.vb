@@ -643,10 +643,10 @@ Imports System.Net.Mail
     End Sub
     ''' <summary>
     ''' Writes the failure row only when software holds no rows for the system. If the count fails,
-    ''' iswerror stays 0 and the row is still written.
+    ''' swsoftwarecount stays 0 and the row is still written.
     ''' </summary>
     Public Sub StopWMIOld(ByVal swmisysname As String, ByRef swmimyconnection2 As OdbcConnection, ByRef swmimycommand2 As OdbcCommand, ByVal ermessage As String)
-        Dim iswerror As Integer = 0
+        Dim swsoftwarecount As Integer = 0
         swmilist_software_wmi = ermessage
         swmimycommand2.Connection = swmimyconnection2
         swmimycommand2.CommandText = "SELECT COUNT(*) FROM software WHERE system='" & mysql_escape_string(swmiswsysname) & "'"
@@ -655,7 +655,7 @@ Imports System.Net.Mail
             Do While swmimyconnection2.State = ConnectionState.Executing
             Loop
             Try
-                iswerror = swmimycommand2.ExecuteScalar
+                swsoftwarecount = swmimycommand2.ExecuteScalar
             Catch exodbc As OdbcException
                 ' A message containing both "executing" and "busy" repeats the statement. Any
                 ' other error ends the loop after one attempt, and duplicates are not shown.
@@ -675,7 +675,7 @@ Imports System.Net.Mail
             Do While swmimyconnection2.State = ConnectionState.Executing
             Loop
             Try
-                If iswerror = 0 Then
+                If swsoftwarecount = 0 Then
                     swmimycommand2.ExecuteNonQuery()
                 End If
             Catch ex2 As OdbcException
@@ -809,7 +809,7 @@ Imports System.Net.Mail
         Dim swmcomputer As String
         Dim swmusername, swmpassword As String
         Dim sw_wmi_query As Object
-        Dim swm_newuser As Object
+        Dim swm_locator As Object
         Dim swm_objWMIService_mbx As Object
         Dim colItems As Object
         Dim objItem As Object
@@ -830,9 +830,9 @@ Imports System.Net.Mail
                 swm_objWMIService_mbx = GetObject(sw_wmi_query)
             Else
                 ' Connect to the default namespace on the named computer using specified credentials
-                swm_newuser = CreateObject("WbemScripting.SWbemLocator")
+                swm_locator = CreateObject("WbemScripting.SWbemLocator")
                 ' Connect using WMI and the connection arguments
-                swm_objWMIService_mbx = swm_newuser.ConnectServer(swmcomputer, "root/MicrosoftExchangeV2", swmusername, swmpassword)
+                swm_objWMIService_mbx = swm_locator.ConnectServer(swmcomputer, "root/MicrosoftExchangeV2", swmusername, swmpassword)
                 ' Make the proxy impersonate
                 swm_objWMIService_mbx.Security_.ImpersonationLevel = 3
             End If
