@@ -5,7 +5,6 @@ Public Class IAS_Sync
     Public srcfile As String = ""
     Public numerrors As Integer = 0
 
-    Private ImportrunGlobal As Boolean = False
     ''' <summary>
     ''' Any exception escaping the import is shown as a message and is not passed to the caller.
     ''' srcfile has to be set before this is called.
@@ -781,24 +780,15 @@ Public Class IAS_Sync
     ''' far the file has been read on this computer.
     ''' </summary>
     Private Sub Sync_IAS()
-        Dim bytBuffer() As Byte
-        Dim lngLen As Long
-        Dim iFileNo As Integer
         Dim mystr As String
-        Dim i, j, mycount As Integer
+        Dim j As Integer
         Dim mysql As String
         Dim myCon As New OdbcConnection(MyConString)
         Dim Mycommand As New OdbcCommand
         Dim MyDR As OdbcDataReader = Nothing
         Dim imported As Integer = 0
-        Dim importedold As Integer = 0
         Dim sql As String = ""
         Dim totallines As Long = 0
-        iFileNo = 0
-
-        iFileNo = 512000
-        lngLen = 0
-        ReDim bytBuffer(iFileNo)
         Try
             ' The copy left by the previous run is removed first. The two-argument File.Copy does
             ' not overwrite, so it would fail while the old copy exists.
@@ -853,7 +843,6 @@ Public Class IAS_Sync
 
 
         imported = 0
-        importedold = 0
 
         ' If several records match, the last non-null one wins. If none match, the count stays 0,
         ' which is treated as a first run.
@@ -971,17 +960,14 @@ Public Class IAS_Sync
             End Try
 
         End If
-        Dim doublelog As Integer = 0
         sql = ""
         While Not mystr Is Nothing
-            doublelog = 0
             ' A line containing a quote, comma, quote sequence is taken as the database-compatible
             ' format and goes to iasdblogs. Any other line is parsed as number/value pairs into
             ' iaslogs.
             If mystr.IndexOf(""",""") = -1 Then
                 sql = ias_log(mystr)
             Else
-                doublelog = 1
                 sql = iasdb_log(mystr)
             End If
             Mycommand.CommandText = sql
@@ -1037,13 +1023,11 @@ Public Class IAS_Sync
         ' caller then runs a statement that changes nothing.
         Dim mysql As String = "SELECT 1+1"
 
-        Dim retVal As String
         Dim fieldnum As Integer = 0
         Dim vals As New ArrayList
         Dim v() As String
         Dim insertstring As String = ""
 
-        retVal = ""
         Try
             Do While logline.IndexOf(",") <> -1
                 Dim namevalue(1) As String
@@ -1131,9 +1115,8 @@ Public Class IAS_Sync
         Catch ex As Exception
 
         End Try
-        retVal = mysql
 
-        Return retVal
+        Return mysql
 
     End Function
     ''' <summary>
@@ -1144,13 +1127,11 @@ Public Class IAS_Sync
     Private Function iasdb_log(ByVal logline As String) As String
         Dim mysql As String = "SELECT 1+1"
 
-        Dim retVal As String
         Dim fieldnum As Integer = 0
         Dim vals As New ArrayList
         Dim v() As String
         Dim insertstring As String = ""
 
-        retVal = ""
         Try
             ' Positions start at 1 to match the numbering in ias_resolvedb.
             fieldnum = 1
@@ -1232,9 +1213,8 @@ Public Class IAS_Sync
         Catch ex As Exception
 
         End Try
-        retVal = mysql
 
-        Return retVal
+        Return mysql
 
     End Function
 

@@ -50,9 +50,7 @@ Public Class IIS_Sync
         Dim k, val As Integer
         Dim filedate As String = ""
         Dim strcreateme As String
-        Dim tmpchar As Char
 
-        Dim datecolumn As Integer = 999
         Dim timecolumn As Integer = 999
         Dim timepos As Integer = 999
         Dim datepos As Integer = 999
@@ -62,7 +60,6 @@ Public Class IIS_Sync
         Dim myda As Odbc.OdbcDataReader = Nothing
         Dim quotechar As Char
         Dim backquote As Char = "`"
-        Dim alpha As Char = New Char
         ' Default type for log columns. The time column uses LogDateStr, and long values are
         ' widened to MemoStr on demand.
         Dim Nullstr As String = "char(255)"
@@ -76,11 +73,9 @@ Public Class IIS_Sync
         End If
         quotechar = "'"
 
-        Dim Importcount As Integer = 0
         Dim Importrun As Boolean = False
         Dim hasDateColumn As Boolean = False
 
-        alpha = Chr(13)
         numerrors = 0
 
         columnlist = ""
@@ -179,7 +174,6 @@ Public Class IIS_Sync
         ' is included only if the header ends with a space.
         For looper = 1 To Len(firstline)
             If firstline.Substring(looper - 1, 1) = " " Then colcounter += 1
-            If firstline.Substring(looper - 1, 1) = " " Then Importcount = colcounter
             If firstline.Substring(looper - 1, 1) = " " Then
                 If looper > 1 Then
                     firstline = firstline.Substring(0, looper - 1) & backquote & firstline.Substring(looper, Len(firstline) - looper)
@@ -191,7 +185,6 @@ Public Class IIS_Sync
                         ' The "date" field is stored under the name "mate"; the line's date is
                         ' also put in front of the time value further down.
                         If firstline.Substring(tmppos, looper - tmppos - 1) = "date" Then
-                            datecolumn = colcounter - 1
                             strcreateme = strcreateme & backquote & "mate" & backquote & " " & Nullstr
                             'replace the date column name
                             columnlist = columnlist.Substring(0, columnlist.Length - 6) & "mate" & backquote & ","
@@ -208,8 +201,6 @@ Public Class IIS_Sync
                     firstline = backquote & firstline.Substring(looper, Len(firstline) - looper)
                     tmppos = 1
                 End If
-            Else
-                tmpchar = Mid(firstline, looper, 1)
             End If
         Next
         If sqlservertype = "MySQL" Then
@@ -288,7 +279,6 @@ Public Class IIS_Sync
 
         'we've just looked at the first line..now we go back to reading through the file 
         Dim secondline As String = Nothing
-        Dim thirdline As String = Nothing
 
         Dim readercounter As Integer = 0
         mycounter = 0
@@ -351,7 +341,6 @@ Public Class IIS_Sync
         Dim mystr As String = secondline
         If mystr = Nothing Then GoTo L0
         secondline = Nothing
-        thirdline = Nothing
         Do 'This is where we do most of our handling now... There is some handling before the loop for things like date exceptions (they should only happen once or twice)
             readercounter = 0
             colcounter = 0
@@ -605,7 +594,6 @@ L0:     ImportrunGlobal = Importrun
         Dim mycmd As New Odbc.OdbcCommand
         Dim deletecommand As String
         Dim backquote As Char = "`"
-        Dim alpha As Char = Chr(13)
         ' NoDeleteALL is never set True here, so the steps it guards always run.
         Dim NoDeleteALL As Boolean = False
         Dim numdeleted As Integer = 0

@@ -85,7 +85,6 @@ Partial Public NotInheritable Class LDAP_User_Logon
 
 		Dim SearchResults As SearchResultCollection = Nothing
 		Dim searchresult As SearchResult = Nothing
-		Dim usedkey As Boolean = False
 
 		Try
 

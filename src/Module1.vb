@@ -421,7 +421,6 @@ Module Module1
     ''' eventlogmod is set, it is written to that log prefixed with "Sync Service: ".
     ''' </summary>
     Public Sub showmessage(ByVal msg As String)
-        Dim notify As String = "FactotumNOW Notification"
         If eventlogmod Is Nothing = True Then
             MsgBox(msg)
         Else

@@ -10,9 +10,7 @@
         Dim mystreamwriter As System.IO.StreamWriter
         Dim mystreamreader As System.IO.StreamReader
         Dim fileresult As Integer
-        Dim retvalue As Integer = 0
         Try
-            retvalue = 0
             fileresult = 0
             ' Files are read and written by relative name, so they land in the process's current
             ' directory. The non-PostgreSQL path streams row file_id 1 over ODBC. The PostgreSQL
@@ -205,8 +203,6 @@
         Dim startindex As Int64 = 0
         Dim strquery As String = ""
         Dim fileresult As Integer = 999
-        Connection = New Odbc.OdbcConnection(MyConString)
-
 
         Connection = New Odbc.OdbcConnection(MyConString)
         Connection.Open()
@@ -310,7 +306,6 @@
             Dim myconnection As New Npgsql.NpgsqlConnection
             Dim filebytes() As Byte
             Dim mystream As IO.MemoryStream = New IO.MemoryStream
-            Dim mycount As Integer = 0
             myconnection.ConnectionString = npgconstring
             myconnection.Open()
 
@@ -321,7 +316,6 @@
             Dim myLo As NpgsqlTypes.LargeObject = lm.Open(oid, NpgsqlTypes.LargeObjectManager.READWRITE)
             ReDim filebytes(myLo.Size())
             Dim OutFile As IO.FileStream
-            mycount = myLo.Size
             filebytes = myLo.Read(myLo.Size() - 1)
             mystream.Write(filebytes, 0, myLo.Size - 1)
             myLo.Close()

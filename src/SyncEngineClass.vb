@@ -58,7 +58,6 @@ Partial Public NotInheritable Class SyncEngineClass
         Dim lastnsm2date As String = ""
         Dim lastnsmdate As String = ""
 
-        Dim mystring As String
         Try
             myconnection.Open()
             mycommand.Connection = myconnection
@@ -108,7 +107,6 @@ Partial Public NotInheritable Class SyncEngineClass
             Else
                 showmessage("Polling WSUS")
             End If
-            mystring = "SELECT max(lastsynctime) as lastsynctime, max(lastreportedstatustime) as lastreportedstatustime,max(lastreportedreboottime) as lastreportedreboottime, FROM dbo.tbComputerTarget"
             If WSUSactive1 = True Then
                 sync_up_generic(WSUSserver1, WSUSdatabase1, WSUSusername1, WSUSpassword1, "dbo.tbComputerTarget", "wsus", True)
             End If
@@ -487,15 +485,11 @@ cleanup2:
         Dim myconnection As New OdbcConnection(MyConString)
         Dim mycommand As New OdbcCommand
         Dim firstdelimiterchar As Char = "'"
-        Dim seconddelimiterchar As Char = Chr(96)
         Dim OldQuoteType As String
         Dim headercommas As Integer = 0
         Dim cnt As Integer
         Dim initiallineslast As Integer
         Dim templong As Integer = 0
-        Dim commacnt As Integer
-        Dim commacnt2 As Integer
-        Dim tempchar As Char
         Dim thirddelimiterchar As Char = Chr(34)
         Dim cnt2 As Integer
         Dim commabeg As Integer
@@ -508,7 +502,6 @@ cleanup2:
         Dim myreader As System.IO.StreamReader
 
         quotebeg = 0
-        seconddelimiterchar = "`"
         OldQuoteType = "MEDIUMTEXT"
         templong = 0
         initiallineslast = 0
@@ -539,7 +532,6 @@ cleanup2:
 
         initialstring = myreader.ReadLine
         cnt = 1
-        commacnt = 0
         mysql = "CREATE TABLE " & desttable & " ("
         quotebeg = 0
         For i = 1 To Len(initialstring)
@@ -568,8 +560,6 @@ cleanup2:
                     initialstring = quote & initialstring.Substring(i, Len(initialstring) - i)
                     commabeg = 1
                 End If
-            Else
-                tempchar = Mid(initialstring, i, 1)
             End If
         Next
         mysql = mysql + ")"
@@ -606,8 +596,6 @@ cleanup2:
             'REMOVE ' CHARACTERS
 
             'IMPORTANT: LINE-BREAKING COLUMNS MUST BE SURROUNDED BY QUOTES
-            commacnt = tempstring.IndexOf(",", 0)
-            commacnt2 = tempstring.IndexOf(thirddelimiterchar, 0)
             quotebeg = 0
             tempstring = "'" & tempstring
             tempstring = tempstring & "'"
@@ -968,17 +956,10 @@ checkloop:
         Dim wmiusername As String
         Dim wmipassword As String
         Dim decryptpassword As LicenseCrypt
-        Dim issuccess As Boolean = True
-        Dim wmilist_software_wmi As String
         Dim listsoft As String
         Dim myconnection As New OdbcConnection(MyConString)
         Dim mycommand As New OdbcCommand
-        Dim mythreads((Max_Threads)) As System.Threading.Thread
-        Dim threadcnt As Integer = 0
         Dim myreader As OdbcDataReader
-        Dim deletetext As String = ""
-        Dim insertstr As String = ""
-        Dim myobj As MySQLCommandDefinition
 
         decryptpassword = New LicenseCrypt(pass2)
 
@@ -1029,17 +1010,14 @@ checkloop:
             Try
                 wmipassword = decryptpassword.DoDecoding(wmipassword)
             Catch e As Exception
-                wmipassword = wmipassword
             End Try
 
-            wmilist_software_wmi = Nothing
             mywmi = New WMI_Methods2
             mywmi.swmiswsysname = wmisysname
             mywmi.swmiswusername = wmiusername
             mywmi.swmiswpassword = wmipassword
             mywmi.CommandList = ArrayList.Synchronized(CommandListSoft)
             mywmi.list_software_wmi_safe()
-            listsoft = mywmi.swmilist_software_wmi
             mywmi = Nothing
             wmisysname = Nothing
             wmiusername = Nothing

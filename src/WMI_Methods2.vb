@@ -67,7 +67,6 @@ Imports System.Net.Mail
         Dim swsubkeys() As String
         Dim swsubkeyloop As String
         Dim swSoftwareDisplayName As String
-        Dim swerror As Integer
         Dim swPingstatus As Boolean = False
         Dim scope As ManagementScope
         Dim cs_test As String
@@ -331,7 +330,6 @@ Imports System.Net.Mail
             End If
 
             swsubkeyloop = Nothing
-            swerror = 0
         Next
         swsubkeys = Nothing
         If swgetsoftware IsNot Nothing Then
@@ -348,7 +346,6 @@ Imports System.Net.Mail
         swsubkeyloop = Nothing
         swSoftwareDisplayName = Nothing
         swsubkeys = Nothing
-        swerror = 0
         If swmycommand2 IsNot Nothing Then
             swmycommand2.Dispose()
         End If
@@ -368,7 +365,6 @@ Imports System.Net.Mail
         Dim swsubkeyloop As String
         Dim swSoftwareDisplayName As String
         Dim tempsetting As MySQLCommandDefinition
-        Dim swerror As Integer
         Dim swPingstatus As Boolean = False
         Dim scope As ManagementScope
         Dim cs_test As String
@@ -609,7 +605,6 @@ Imports System.Net.Mail
             End If
 
             swsubkeyloop = Nothing
-            swerror = 0
         Next
         swsubkeys = Nothing
         If swgetsoftware IsNot Nothing Then
@@ -627,7 +622,6 @@ Imports System.Net.Mail
         swsubkeyloop = Nothing
         swSoftwareDisplayName = Nothing
         swsubkeys = Nothing
-        swerror = 0
 
     End Sub
     ''' <summary>
@@ -747,13 +741,12 @@ Imports System.Net.Mail
     Public Function test_wmi_credentials(ByVal swsysname As String, ByVal swusername As String, ByVal swpassword As String) As Integer
         Dim i As Integer
         Dim scope As ManagementScope
-        Dim swprocessedname As String = swsysname
         scope = New ManagementScope
-        scope.Path.Server = swprocessedname
+        scope.Path.Server = swsysname
         scope.Path.NamespacePath = "root\default"
         scope.Options.EnablePrivileges = True
         scope.Options.Impersonation = ImpersonationLevel.Impersonate
-        If swprocessedname.ToLower <> My.Computer.Name.ToLower Then
+        If swsysname.ToLower <> My.Computer.Name.ToLower Then
             scope.Options.Username = swusername
             scope.Options.Password = swpassword
         End If
@@ -1118,13 +1111,11 @@ Imports System.Net.Mail
         Dim scope As ManagementScope
         Dim driveletter As String = ""
         Dim driveletter_space As String = ""
-        Dim driveletterc As Integer = 0
         Dim ServiceName, ServiceStatus As String
 
         ServiceName = ""
         ServiceStatus = ""
         Dim checkservices As Boolean = False
-        Dim ServCount As Integer = 0
         Dim tempobj As MySQLCommandDefinition
         Try
             tempobj = New MySQLCommandDefinition
@@ -1138,8 +1129,7 @@ Imports System.Net.Mail
         End Try
 
         Try
-            ServCount = ServiceCount
-            If ServCount > 0 Then
+            If ServiceCount > 0 Then
                 checkservices = True
             End If
             ' DISK overrides a positive ServiceCount. SERVICE, checked further down, skips the
@@ -2064,9 +2054,6 @@ Skip1:
         Dim swResults As ManagementObjectCollection = Nothing
         Dim swObj As ManagementObject = Nothing
         Dim cs_test As String = ""
-        Dim driveletter As String = ""
-        Dim driveletter_space As String = ""
-        Dim driveletterc As Integer = 0
         Dim ServiceName, ServiceStatus As String
         Dim swmyreader As OdbcDataReader
         swsearcher = Nothing
