@@ -163,7 +163,7 @@ Partial Public NotInheritable Class LDAP_User_Logon
 				Try
 					If searchresult.GetDirectoryEntry.Properties("LastLogon").Count > 0 Then
 
-						gLastLogon = searchresult.GetDirectoryEntry.Properties("LastLogon")(0).HighPart * CLng(4294967296) + (searchresult.GetDirectoryEntry.Properties("LastLogon")(0).LowPart And &HFFFFFFFFL)
+						gLastLogon = searchresult.GetDirectoryEntry.Properties("LastLogon")(0).HighPart * 4294967296 + (searchresult.GetDirectoryEntry.Properties("LastLogon")(0).LowPart And &HFFFFFFFFL)
 
 					End If
 				Catch ex As Exception
@@ -175,7 +175,7 @@ Partial Public NotInheritable Class LDAP_User_Logon
 				Try
 					If searchresult.GetDirectoryEntry.Properties("LastLogoff").Count > 0 Then
 
-						glastlogoff = searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).HighPart * CLng(4294967296) + (searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).LowPart And &HFFFFFFFFL)
+						glastlogoff = searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).HighPart * 4294967296 + (searchresult.GetDirectoryEntry.Properties("LastLogoff")(0).LowPart And &HFFFFFFFFL)
 
 					End If
 				Catch ex As Exception
@@ -212,7 +212,7 @@ Partial Public NotInheritable Class LDAP_User_Logon
 				Catch mysqlex As OdbcException
 					'catches errors and displays a message to the user.
 					Dim myposition As Integer = mysqlex.Message.IndexOf("duplicate")
-					If myposition = CInt(-1) Then
+					If myposition = -1 Then
 						showmessage(mysqlex.Message)
 					Else
 						SQLcmdstr = "UPDATE ad_logons2 set LastLogon2='" & mydatestring & "', LogonServer2=? WHERE objectGUID2=? AND LastLogon2<'" & mydatestring & "'"
@@ -312,7 +312,7 @@ cleanup:
 
 		Try
 
-			stringBuilder = New StringBuilder(CInt((value.GetUpperBound(0) + 1) * 2))
+			stringBuilder = New StringBuilder((value.GetUpperBound(0) + 1) * 2)
 			For i As Integer = 0 To value.GetUpperBound(0)
 				stringBuilder.Append(value(i).ToString("x2"))
 			Next

@@ -421,7 +421,7 @@ Module Module1
     ''' eventlogmod is set, it is written to that log prefixed with "Sync Service: ".
     ''' </summary>
     Public Sub showmessage(ByVal msg As String)
-        If eventlogmod Is Nothing = True Then
+        If eventlogmod Is Nothing Then
             MsgBox(msg)
         Else
             eventlogmod.WriteEntry("Sync Service: " & msg)

@@ -25,7 +25,7 @@
             ' reported only when an event log is attached. RetrieveBinFile returns 999 when no row
             ' matched; PG_RetrieveBinFile returns 1.
             If fileresult <> 0 Then
-                If eventlogmod Is Nothing = False Then
+                If eventlogmod IsNot Nothing Then
                     showmessage("Loading synchronization parameters failed with result: " & fileresult)
                 End If
                 Exit Sub

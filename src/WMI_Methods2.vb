@@ -1151,7 +1151,7 @@ Imports System.Net.Mail
         ' The DNS name is tried only when the plain name does not answer. In every other case
         ' swmiswdnsname is cleared, so the scope below uses the DNS name only when it was the one
         ' that answered. This changes the public field.
-        If swPingstatus = False And swmiswdnsname Is Nothing = False Then
+        If swPingstatus = False And swmiswdnsname IsNot Nothing Then
             Try
                 swPingstatus = My.Computer.Network.Ping(swmiswdnsname)
             Catch ex As Exception
@@ -1167,7 +1167,7 @@ Imports System.Net.Mail
         Try
             scope = New ManagementScope()
             scope.Path.Server = swmiswsysname
-            If swmiswdnsname Is Nothing = False Then
+            If swmiswdnsname IsNot Nothing Then
                 scope.Path.Server = swmiswdnsname
             End If
             scope.Path.NamespacePath = "root\cimv2"
@@ -1187,7 +1187,7 @@ Imports System.Net.Mail
             GoTo Skip1
         End Try
 
-        If swResults IsNot Nothing = True Then
+        If swResults IsNot Nothing Then
             Try
                 For Each obj In swResults
                     cs_test = obj("csname").ToString.ToLower
@@ -1220,7 +1220,7 @@ Imports System.Net.Mail
             GoTo Skip1
         End Try
         Try
-            If swResults IsNot Nothing = True Then
+            If swResults IsNot Nothing Then
 
                 For Each obj In swResults
 
@@ -1308,7 +1308,7 @@ Skip0:
             End Try
             Try
 
-                If swResults IsNot Nothing = True Then
+                If swResults IsNot Nothing Then
 
                     For Each obj In swResults
 
@@ -1452,7 +1452,7 @@ Skip1:
                 GoTo Skip1
             End Try
 
-            If swResults IsNot Nothing = True Then
+            If swResults IsNot Nothing Then
                 Try
                     For Each obj In swResults
                         cs_test = obj("csname").ToString.ToLower
@@ -1478,7 +1478,7 @@ Skip1:
                 GoTo Skip1
             End Try
             Try
-                If swResults IsNot Nothing = True Then
+                If swResults IsNot Nothing Then
 
                     For Each obj In swResults
 
@@ -1564,7 +1564,7 @@ Skip0:
                 End Try
                 Try
 
-                    If swResults IsNot Nothing = True Then
+                    If swResults IsNot Nothing Then
 
                         For Each obj In swResults
 
@@ -1786,7 +1786,7 @@ Skip1:
 
                 For Each obj In swResults
 
-                    If obj IsNot Nothing = True Then
+                    If obj IsNot Nothing Then
                         swipaddress = CType(obj("IPAddress"), String())
                         ' Adapters that are not IP-enabled return Nothing for IPAddress and are
                         ' skipped. Each address in the array, IPv4 or IPv6, gets its own row.
@@ -1805,7 +1805,7 @@ Skip1:
                         swMACAddress = obj("MACAddress")
                         ' MACAddress may be null and is then skipped. An existing pair of system
                         ' and MAC only gets its lastseen moved through CommandText2.
-                        If swMACAddress Is Nothing = False Then
+                        If swMACAddress IsNot Nothing Then
                             Try
                                 tempsql = New MySQLCommandDefinition
                                 tempsql.CommandText1 = "INSERT INTO machistory (systemname,macaddress,discovered,lastseen) VALUES ('" & mysql_escape_string(swmiswsysname.ToUpper) & "','" & mysql_escape_string(swMACAddress) & "',now(),now())"
@@ -1964,7 +1964,7 @@ Skip1:
             Try
                 For Each obj In swResults
 
-                    If obj IsNot Nothing = True Then
+                    If obj IsNot Nothing Then
                         swipaddress = CType(obj("IPAddress"), String())
                         If swipaddress IsNot Nothing Then
                             For Each tempstring1 In swipaddress
@@ -1978,7 +1978,7 @@ Skip1:
                             Next
                         End If
                         swMACAddress = obj("MACAddress")
-                        If swMACAddress Is Nothing = False Then
+                        If swMACAddress IsNot Nothing Then
                             Try
                                 swmimycommand2.CommandText = "INSERT INTO machistory (systemname,macaddress,discovered,lastseen) VALUES ('" & mysql_escape_string(swmiswsysname.ToUpper) & "','" & mysql_escape_string(swMACAddress) & "',now(),now())"
                                 ' run_query2 returns True only when the insert failed as a

@@ -67,7 +67,7 @@ Partial Public NotInheritable Class ldapquery
     End Sub
 
     Private Function ConvertToOctetString(ByVal value As Byte()) As String
-        Dim stringBuilder As StringBuilder = New StringBuilder(CInt((value.GetUpperBound(0) + 1) * 2))
+        Dim stringBuilder As StringBuilder = New StringBuilder((value.GetUpperBound(0) + 1) * 2)
         For i As Integer = 0 To value.GetUpperBound(0)
             stringBuilder.Append(value(i).ToString("x2"))
         Next
