@@ -403,7 +403,7 @@ retrycolumn:
                         tempstring = tempstring & "` " & columntype & ";"
                         If sqlservertype = "PostgreSQL" Then
                             tempstring = tempstring.ToLower
-                            tempstring = tempstring.Replace("`", Chr(34))
+                            tempstring = tempstring.Replace("`", doublequote)
                         End If
                         mycommand.CommandText = tempstring
                         Try
@@ -622,7 +622,7 @@ cleanup2:
                         inblock = -1
                     End If
                 Loop
-                tempstring = tempstring.Replace(Chr(34), "")
+                tempstring = tempstring.Replace(thirddelimiterchar, "")
 
                 'COUNT THE NUMBER OF COMMAS IN THE ROW TO DETERMINE WHETHER ALL COLUMNS EXIST
                 inblock = tempstring.IndexOf(",")
