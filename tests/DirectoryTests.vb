@@ -120,7 +120,7 @@ uSNCreated: 12300
 "
 
     Public Sub New()
-        Odbc = NewPgRepository("i4_directory")
+        Odbc = NewPgRepository("directory_repo")
         Change(Sub(con)
             DeleteTree(con)
             ' The entries of the LDIF text: "attr: value" or "attr:: base64" lines, records parted by a blank line.
@@ -174,7 +174,7 @@ uSNCreated: 12300
 
 End Class
 
-' J7 (directory part), J20, J21, J22: directory users, computers, e-mail addresses, logons and
+' Directory users, computers, e-mail addresses, logons and
 ' credentials, read from slapd through the System.DirectoryServices stand-in.
 Public Class DirectoryTests
     Implements IClassFixture(Of DirectoryFixture)
@@ -186,7 +186,7 @@ Public Class DirectoryTests
     Public Sub New(ByVal fixture As DirectoryFixture)
         db = fixture.Odbc
         log = NewEventLog()
-        engine = NewEngine("PostgreSQL", db, PgNpgsql("i4_directory"), log)
+        engine = NewEngine("PostgreSQL", db, PgNpgsql("directory_repo"), log)
     End Sub
 
     ' The directory of table ldap, its password encoded as the library stores it.
@@ -312,7 +312,7 @@ Public Class DirectoryTests
     ' objectGUID, e-mail addresses and last logons reach their tables.
     <Fact>
     Public Sub Directory_jobs_write_their_rows_into_a_MariaDB_repository()
-        Dim my As String = NewMyRepository("i4_directory")
+        Dim my As String = NewMyRepository("directory_repo")
         NewEngine("MySQL", my, "", log)
         Dim since As Integer = LogCount()
         NewQuery(DirectoryFixture.LdapHost, DirectoryFixture.LdapPassword).GetAllComputersSafe()

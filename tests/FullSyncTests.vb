@@ -1,14 +1,14 @@
 ' The source tables of the full sync, in the PostgreSQL database the SQL Server stand-in
-' (stubs/TdsServer, started by .ci/services.sh) serves as the SQL Server database "i6_sources",
+' (stubs/TdsServer, started by .ci/services.sh) serves as the SQL Server database "fullsync_sources",
 ' and one PostgreSQL and one MariaDB repository, made once for the class.
 Public Class FullSyncFixture
 
-    Public ReadOnly PgRepo As String = NewPgRepository("i6_repo")
-    Public ReadOnly MyRepo As String = NewMyRepository("i6_repo")
-    Public ReadOnly Sources As String = PgOdbc("i6_sources")
+    Public ReadOnly PgRepo As String = NewPgRepository("fullsync_repo")
+    Public ReadOnly MyRepo As String = NewMyRepository("fullsync_repo")
+    Public ReadOnly Sources As String = PgOdbc("fullsync_sources")
 
     Public Sub New()
-        NewPgDatabase("i6_sources")
+        NewPgDatabase("fullsync_sources")
         Exec(Sources, "CREATE SCHEMA dbo")
         Exec(Sources, "CREATE TABLE dbo.tbComputerTarget (TargetID int, ComputerID varchar(255), LastSyncTime timestamp, LastReportedStatusTime timestamp, IPAddress varchar(40), FullDomainName varchar(255), ComputerMake varchar(64), ComputerModel varchar(64), BiosVersion varchar(64), IsRegistered boolean, OSDescription varchar(255))")
         Exec(Sources, "CREATE TABLE dbo.devices (DeviceKey int, Name varchar(255), GUID varchar(128), ProductName varchar(100), fullDNSName varchar(255), discoveredName varchar(255), durableName varchar(255), wwName varchar(255))")
@@ -21,7 +21,7 @@ Public Class FullSyncFixture
 
 End Class
 
-' J7 and J8: SQL Server tables copied into the repository (sync_up_generic), then the whole run
+' SQL Server tables copied into the repository (sync_up_generic), then the whole run
 ' (run_full_sync_safe) with its merge scripts.
 Public Class FullSyncTests
     Implements IClassFixture(Of FullSyncFixture)
@@ -38,7 +38,7 @@ Public Class FullSyncTests
         Return If(servertype = "PostgreSQL", db.PgRepo, db.MyRepo)
     End Function
 
-    ' J8: the rows replace the old ones (Deletion); a DateTime arrives as one, a boolean as 1/0, and
+    ' The rows replace the old ones (Deletion); a DateTime arrives as one, a boolean as 1/0, and
     ' a column the repository table lacks is added from the server's error message.
     <Theory>
     <InlineData("PostgreSQL")>
@@ -46,13 +46,13 @@ Public Class FullSyncTests
     Public Sub Sync_up_generic_replaces_a_repository_table_with_the_source_rows_and_adds_missing_columns(ByVal servertype As String)
         Dim log As EventLog = NewEventLog()
         Dim since As Integer = log.Entries.Count
-        Dim engine As SyncEngineClass = NewEngine(servertype, Repo(servertype), PgNpgsql("i6_repo"), log)
+        Dim engine As SyncEngineClass = NewEngine(servertype, Repo(servertype), PgNpgsql("fullsync_repo"), log)
         Exec(db.Sources, "DELETE FROM dbo.tbComputerTarget")
         Exec(db.Sources, "INSERT INTO dbo.tbComputerTarget (TargetID, ComputerID, LastSyncTime, FullDomainName, IsRegistered, OSDescription) VALUES (7, 'c7', '2024-05-06 17:08:09', 'pc07.example.test', true, 'Server 2019'), (8, 'c8', NULL, 'pc08.example.test', false, NULL)")
         Exec(Repo(servertype), "DELETE FROM wsus")
         Exec(Repo(servertype), "INSERT INTO wsus (TargetID, ComputerID, FullDomainName) VALUES (1, 'old', 'old.example.test')")
 
-        engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword, "dbo.tbComputerTarget", "wsus", True)
+        engine.sync_up_generic("localhost", "fullsync_sources", TdsUser, TdsPassword, "dbo.tbComputerTarget", "wsus", True)
 
         NoErrors(Messages(log, since))
         Dim got As List(Of Object()) = Rows(Repo(servertype), "SELECT TargetID, ComputerID, LastSyncTime, FullDomainName, IsRegistered, OSDescription FROM wsus ORDER BY TargetID")
@@ -66,21 +66,21 @@ Public Class FullSyncTests
         Assert.Equal("", got(1)(5).ToString())
     End Sub
 
-    ' J8 on PostgreSQL: a row the repository table refuses (a NULL in a NOT NULL column) is reported
+    ' On PostgreSQL: a row the repository table refuses (a NULL in a NOT NULL column) is reported
     ' and the rows after it are still copied.
     <Fact>
     Public Sub Sync_up_generic_reports_a_refused_row_and_copies_the_others()
         Dim log As EventLog = NewEventLog()
         Dim since As Integer = log.Entries.Count
-        Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("i6_repo"), log)
+        Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("fullsync_repo"), log)
         Exec(db.Sources, "DELETE FROM dbo.devices")
         Exec(db.Sources, "INSERT INTO dbo.devices (DeviceKey, Name) VALUES (1, 'A'), (2, NULL), (3, 'C')")
-        Exec(db.PgRepo, "DROP TABLE IF EXISTS i6_strict")
-        Exec(db.PgRepo, "CREATE TABLE i6_strict (devicekey int, name varchar(255) NOT NULL)")
+        Exec(db.PgRepo, "DROP TABLE IF EXISTS fullsync_strict")
+        Exec(db.PgRepo, "CREATE TABLE fullsync_strict (devicekey int, name varchar(255) NOT NULL)")
 
-        engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword, "SELECT DeviceKey, Name FROM dbo.devices ORDER BY DeviceKey", "i6_strict", True)
+        engine.sync_up_generic("localhost", "fullsync_sources", TdsUser, TdsPassword, "SELECT DeviceKey, Name FROM dbo.devices ORDER BY DeviceKey", "fullsync_strict", True)
 
-        Assert.Equal("1|A,3|C", Scalar(db.PgRepo, "SELECT string_agg(devicekey || '|' || name, ',' ORDER BY devicekey) FROM i6_strict"))
+        Assert.Equal("1|A,3|C", Scalar(db.PgRepo, "SELECT string_agg(devicekey || '|' || name, ',' ORDER BY devicekey) FROM fullsync_strict"))
         Assert.Contains("not-null", Messages(log, since).Single())
     End Sub
 
@@ -88,13 +88,13 @@ Public Class FullSyncTests
     ' login or fails the query leaves the repository table as it was, even with Deletion.
     <Fact>
     Public Sub Sync_up_generic_leaves_the_repository_as_it_was_when_the_source_fails()
-        Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("i6_repo"), NewEventLog())
+        Dim engine As SyncEngineClass = NewEngine("PostgreSQL", db.PgRepo, PgNpgsql("fullsync_repo"), NewEventLog())
         Exec(db.PgRepo, "DELETE FROM insightmanager")
         Exec(db.PgRepo, "INSERT INTO insightmanager (Name, discoveredName, durableName, wwName) VALUES ('KEEP', 'k', 'k', 'k')")
 
-        engine.sync_up_generic("localhost,1", "i6_sources", TdsUser, TdsPassword, "dbo.devices", "insightmanager", True)
-        engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword & "x", "dbo.devices", "insightmanager", True)
-        engine.sync_up_generic("localhost", "i6_sources", TdsUser, TdsPassword, "dbo.nosuchtable", "insightmanager", True)
+        engine.sync_up_generic("localhost,1", "fullsync_sources", TdsUser, TdsPassword, "dbo.devices", "insightmanager", True)
+        engine.sync_up_generic("localhost", "fullsync_sources", TdsUser, TdsPassword & "x", "dbo.devices", "insightmanager", True)
+        engine.sync_up_generic("localhost", "fullsync_sources", TdsUser, TdsPassword, "dbo.nosuchtable", "insightmanager", True)
 
         Assert.Equal("KEEP", Scalar(db.PgRepo, "SELECT string_agg(name, ',') FROM insightmanager"))
     End Sub
@@ -125,23 +125,23 @@ Public Class FullSyncTests
         settings.RunScripts = True
         settings.UpdateADU = True
         settings.UpdateADC = True
-        settings.WSUSactive1 = True : settings.WSUSserver1 = "localhost" : settings.WSUSdatabase1 = "i6_sources" : settings.WSUSusername1 = TdsUser : settings.WSUSpassword1 = TdsPassword
-        settings.IMactive1 = True : settings.IMserver1 = "localhost,1433" : settings.IMdatabase1 = "i6_sources" : settings.IMusername1 = TdsUser : settings.IMpassword1 = TdsPassword
-        settings.NSSactive1 = True : settings.NSSserver1 = "localhost" : settings.NSSdatabase1 = "i6_sources" : settings.NSSusername1 = TdsUser : settings.NSSpassword1 = TdsPassword
-        settings.NSMactive1 = True : settings.NSMserver1 = "localhost" : settings.NSMdatabase1 = "i6_sources" : settings.NSMusername1 = TdsUser : settings.NSMpassword1 = TdsPassword
-        settings.WSUSactive2 = True : settings.WSUSserver2 = "localhost" : settings.WSUSdatabase2 = "i6_sources" : settings.WSUSusername2 = TdsUser : settings.WSUSpassword2 = TdsPassword
-        settings.IMactive2 = True : settings.IMserver2 = "localhost" : settings.IMdatabase2 = "i6_sources" : settings.IMusername2 = TdsUser : settings.IMpassword2 = TdsPassword
-        settings.NSSactive2 = True : settings.NSSserver2 = "localhost" : settings.NSSdatabase2 = "i6_sources" : settings.NSSusername2 = TdsUser : settings.NSSpassword2 = TdsPassword
-        settings.NSSactive3 = True : settings.NSSserver3 = "localhost" : settings.NSSdatabase3 = "i6_sources" : settings.NSSusername3 = TdsUser : settings.NSSpassword3 = TdsPassword
-        settings.NSMactive2 = True : settings.NSMserver2 = "localhost" : settings.NSMdatabase2 = "i6_sources" : settings.NSMusername2 = TdsUser : settings.NSMpassword2 = TdsPassword
-        settings.NSMactive3 = True : settings.NSMserver3 = "localhost" : settings.NSMdatabase3 = "i6_sources" : settings.NSMusername3 = TdsUser : settings.NSMpassword3 = TdsPassword
+        settings.WSUSactive1 = True : settings.WSUSserver1 = "localhost" : settings.WSUSdatabase1 = "fullsync_sources" : settings.WSUSusername1 = TdsUser : settings.WSUSpassword1 = TdsPassword
+        settings.IMactive1 = True : settings.IMserver1 = "localhost,1433" : settings.IMdatabase1 = "fullsync_sources" : settings.IMusername1 = TdsUser : settings.IMpassword1 = TdsPassword
+        settings.NSSactive1 = True : settings.NSSserver1 = "localhost" : settings.NSSdatabase1 = "fullsync_sources" : settings.NSSusername1 = TdsUser : settings.NSSpassword1 = TdsPassword
+        settings.NSMactive1 = True : settings.NSMserver1 = "localhost" : settings.NSMdatabase1 = "fullsync_sources" : settings.NSMusername1 = TdsUser : settings.NSMpassword1 = TdsPassword
+        settings.WSUSactive2 = True : settings.WSUSserver2 = "localhost" : settings.WSUSdatabase2 = "fullsync_sources" : settings.WSUSusername2 = TdsUser : settings.WSUSpassword2 = TdsPassword
+        settings.IMactive2 = True : settings.IMserver2 = "localhost" : settings.IMdatabase2 = "fullsync_sources" : settings.IMusername2 = TdsUser : settings.IMpassword2 = TdsPassword
+        settings.NSSactive2 = True : settings.NSSserver2 = "localhost" : settings.NSSdatabase2 = "fullsync_sources" : settings.NSSusername2 = TdsUser : settings.NSSpassword2 = TdsPassword
+        settings.NSSactive3 = True : settings.NSSserver3 = "localhost" : settings.NSSdatabase3 = "fullsync_sources" : settings.NSSusername3 = TdsUser : settings.NSSpassword3 = TdsPassword
+        settings.NSMactive2 = True : settings.NSMserver2 = "localhost" : settings.NSMdatabase2 = "fullsync_sources" : settings.NSMusername2 = TdsUser : settings.NSMpassword2 = TdsPassword
+        settings.NSMactive3 = True : settings.NSMserver3 = "localhost" : settings.NSMdatabase3 = "fullsync_sources" : settings.NSMusername3 = TdsUser : settings.NSMpassword3 = TdsPassword
         StoreSettings(Repo(servertype), servertype, settings)
         Dim log As EventLog = NewEventLog()
         Dim since As Integer = log.Entries.Count
         Dim folder As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = IO.Path.GetDirectoryName(GetType(FullSyncTests).Assembly.Location)
         Try
-            Dim engine As SyncEngineClass = NewEngine(servertype, Repo(servertype), PgNpgsql("i6_repo"), log, loadsettings:=True)
+            Dim engine As SyncEngineClass = NewEngine(servertype, Repo(servertype), PgNpgsql("fullsync_repo"), log, loadsettings:=True)
             engine.run_full_sync_safe()
             engine.run_full_sync_safe()
         Finally
@@ -155,7 +155,7 @@ Public Class FullSyncTests
         Return shown.Where(Function(m) Not steps.Any(Function(x) m.EndsWith(x))).ToList()
     End Function
 
-    ' J7 on PostgreSQL: staging tables, then systems (new names, in_* flags, lastseen, details),
+    ' The full sync on PostgreSQL: staging tables, then systems (new names, in_* flags, lastseen, details),
     ' nsm_disk (whose max(datetime) limits the next run), disk history and disk statistics.
     <Fact>
     Public Sub Full_sync_fills_the_staging_tables_and_through_the_scripts_systems_and_disk_tables()
@@ -169,7 +169,7 @@ Public Class FullSyncTests
         Assert.Equal("PC02|C:|5000|5000|0", Scalar(db.PgRepo, "SELECT concat_ws('|', name, drivename, max_free_space, cur_free_space, daysleft) FROM disk_stats_im"))
     End Sub
 
-    ' J7 on MariaDB, whose schema keeps systems, the monitor and scanner tables and the two history tables.
+    ' The full sync on MariaDB, whose schema keeps systems, the monitor and scanner tables and the two history tables.
     <Fact>
     Public Sub Full_sync_on_MariaDB_runs_the_MySQL_scripts()
         NoErrors(RunFullSyncTwice("MySQL", {"systems", "wsus", "insightmanager", "insight_disk_space", "nss", "nss_scans", "nsm_disk", "nsm_disk_space", "disk_space_history", "disk_space_history_im", "ad_computers"}))

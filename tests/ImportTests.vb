@@ -1,19 +1,19 @@
 Imports System.IO
 
-' J9, J10, J11, J18, J19: scripts, CSV files, merges and log files into the repositories.
-<Collection("i3 repository")>
+' Scripts, CSV files, merges and log files into the repositories.
+<Collection("shared repository")>
 Public Class ImportTests
 
     Private ReadOnly repo As RepositoryFixture
     Private ReadOnly log As EventLog = NewEventLog()
-    Private ReadOnly folder As String = NewFolder("i3_import")
+    Private ReadOnly folder As String = NewFolder("import_folder")
 
     Public Sub New(ByVal fixture As RepositoryFixture)
         repo = fixture
     End Sub
 
     Private Function Engine(ByVal servertype As String) As SyncEngineClass
-        Return NewEngine(servertype, If(servertype = "PostgreSQL", repo.Pg, repo.My), PgNpgsql("i3_repo"), log)
+        Return NewEngine(servertype, If(servertype = "PostgreSQL", repo.Pg, repo.My), PgNpgsql("shared_repo"), log)
     End Function
 
     Private Function WriteFile(ByVal name As String, ByVal ParamArray lines() As String) As String
@@ -31,9 +31,9 @@ Public Class ImportTests
     <InlineData("MySQL")>
     Public Sub Script_runs_statements_spread_over_lines(ByVal servertype As String)
         Dim engine As SyncEngineClass = Me.Engine(servertype)
-        Exec(MyConString, "DROP TABLE IF EXISTS i3_script")
-        engine.run_script(WriteFile("script.txt", "CREATE TABLE i3_script (id integer,", "  name varchar(20));", "INSERT INTO i3_script VALUES (1,", "'one');", "", "INSERT INTO i3_script VALUES (2,'two');"))
-        Assert.Equal({"1|one", "2|two"}, Values(MyConString, "SELECT id,name FROM i3_script ORDER BY id"))
+        Exec(MyConString, "DROP TABLE IF EXISTS import_script")
+        engine.run_script(WriteFile("script.txt", "CREATE TABLE import_script (id integer,", "  name varchar(20));", "INSERT INTO import_script VALUES (1,", "'one');", "", "INSERT INTO import_script VALUES (2,'two');"))
+        Assert.Equal({"1|one", "2|two"}, Values(MyConString, "SELECT id,name FROM import_script ORDER BY id"))
     End Sub
 
     <Theory>
@@ -41,11 +41,11 @@ Public Class ImportTests
     <InlineData("MySQL")>
     Public Sub Csv_rows_are_imported_and_a_missing_column_is_added(ByVal servertype As String)
         Dim engine As SyncEngineClass = Me.Engine(servertype)
-        Exec(MyConString, "DROP TABLE IF EXISTS i3_csv")
-        Exec(MyConString, "CREATE TABLE i3_csv (name varchar(255),city varchar(255))")
-        Exec(MyConString, "INSERT INTO i3_csv VALUES ('old','gone')")
-        engine.Sync_CSV(WriteFile("people.csv", "name,city,phone-no", "Alice,""Paris, France"",555", "Dave,""Line one ", "line two ", "line three"",558", "Bob,Rome,556", "Carol,C:\temp,557"), "i3_csv", True)
-        Assert.Equal({"Alice|Paris, France|555", "Bob|Rome|556", "Carol|C:\temp|557", "Dave|Line one line two line three|558"}, Values(MyConString, "SELECT name,city,phone_no FROM i3_csv ORDER BY name"))
+        Exec(MyConString, "DROP TABLE IF EXISTS import_csv")
+        Exec(MyConString, "CREATE TABLE import_csv (name varchar(255),city varchar(255))")
+        Exec(MyConString, "INSERT INTO import_csv VALUES ('old','gone')")
+        engine.Sync_CSV(WriteFile("people.csv", "name,city,phone-no", "Alice,""Paris, France"",555", "Dave,""Line one ", "line two ", "line three"",558", "Bob,Rome,556", "Carol,C:\temp,557"), "import_csv", True)
+        Assert.Equal({"Alice|Paris, France|555", "Bob|Rome|556", "Carol|C:\temp|557", "Dave|Line one line two line three|558"}, Values(MyConString, "SELECT name,city,phone_no FROM import_csv ORDER BY name"))
     End Sub
 
     <Fact>
@@ -79,30 +79,30 @@ Public Class ImportTests
     <InlineData("PostgreSQL")>
     <InlineData("MySQL")>
     Public Sub Web_log_is_imported_once_and_then_only_its_new_lines(ByVal servertype As String)
-        Dim engine As SyncEngineClass = Me.Engine(servertype)
-        Exec(MyConString, "DROP TABLE IF EXISTS i3_web")
+        Engine(servertype)
+        Exec(MyConString, "DROP TABLE IF EXISTS import_web")
         Exec(MyConString, "DELETE FROM iisimported")
         Dim lines As New List(Of String) From {"#Software: web server", "#Version: 1.0", "#Date: 2026-12-01 00:00:00",
             "#Fields: date time c-ip cs-username cs-method cs-uri-stem cs(User-Agent) sc-status ",
             "2026-12-01 10:00:01 10.0.0.1 PLANT\jsmith GET /index.htm Mozilla/5.0 200",
             "2026-12-01 10:00:02 10.0.0.2 - GET /logo.gif Googlebot/2.1 200"}
         Dim logfile As String = WriteFile("ex261201.log", lines.ToArray())
-        Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "i3_web"}
+        Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "import_web"}
         sync.Sync_IIS_safe()
         lines.Add("2026-12-02 00:04:51 10.0.0.3 - POST /form.asp Mozilla/5.0 302")
         File.WriteAllLines(logfile, lines)
         sync.Sync_IIS_safe()
         Assert.Equal({"10.0.0.1|plant\jsmith|/index.htm|2026-12-01 10:00:01", "10.0.0.2|-|/logo.gif|2026-12-01 10:00:02", "10.0.0.3|-|/form.asp|2026-12-02 00:04:51"},
-                     Values(MyConString, "SELECT c_ip,lower(cs_username),cs_uri_stem,time FROM i3_web ORDER BY time").Select(Function(v) v.Replace("/32", "")).ToArray())
-        Assert.Equal({"i3_web|" & logfile & "|2"}, Values(MyConString, "SELECT webname,filename,updatecount FROM iisimported"))
+                     Values(MyConString, "SELECT c_ip,lower(cs_username),cs_uri_stem,time FROM import_web ORDER BY time").Select(Function(v) v.Replace("/32", "")).ToArray())
+        Assert.Equal({"import_web|" & logfile & "|2"}, Values(MyConString, "SELECT webname,filename,updatecount FROM iisimported"))
         Assert.Equal(0, sync.numerrors)
     End Sub
 
     <Fact>
     Public Sub Web_log_import_stops_with_its_error_when_the_repository_has_no_import_record()
-        NewEngine("PostgreSQL", NewPgDatabase("i3_bare"), PgNpgsql("i3_bare"), log)
+        NewEngine("PostgreSQL", NewPgDatabase("import_bare"), PgNpgsql("import_bare"), log)
         Dim since As Integer = log.Entries.Count
-        Dim sync As New IIS_Sync With {.srcfile = WriteFile("ex_bare.log", "#Fields: date time c-ip ", "2026-12-01 10:00:01 10.0.0.1"), .desttable = "i3_web"}
+        Dim sync As New IIS_Sync With {.srcfile = WriteFile("ex_bare.log", "#Fields: date time c-ip ", "2026-12-01 10:00:01 10.0.0.1"), .desttable = "import_web"}
         sync.Sync_IIS_safe()
         Dim shown As List(Of String) = Messages(log, since)
         Assert.Equal(2, shown.Count)
@@ -114,18 +114,18 @@ Public Class ImportTests
     <InlineData("PostgreSQL")>
     <InlineData("MySQL")>
     Public Sub Web_log_cleanup_removes_old_crawler_and_image_rows_and_keeps_image_visitors(ByVal servertype As String)
-        Dim engine As SyncEngineClass = Me.Engine(servertype)
-        Exec(MyConString, "DROP TABLE IF EXISTS i3_clean")
-        Exec(MyConString, "DROP TABLE IF EXISTS i3_clean_rv")
+        Engine(servertype)
+        Exec(MyConString, "DROP TABLE IF EXISTS import_clean")
+        Exec(MyConString, "DROP TABLE IF EXISTS import_clean_rv")
         Dim today As String = Date.Today.ToString("yyyy-MM-dd")
         Dim logfile As String = WriteFile("ex_clean.log", "#Date: 2020-01-01 00:00:00", "#Fields: date time c-ip cs-uri-stem cs(User-Agent) ",
             "2020-01-01 09:00:00 10.0.0.2 /index.htm Mozilla/5.0", "#Date: " & today & " 00:00:00",
             today & " 09:00:00 10.0.0.1 /index.htm Mozilla/5.0", today & " 09:00:01 10.0.0.1 /photo.JPG Mozilla/5.0",
             today & " 09:00:02 10.0.0.9 /index.htm Googlebot/2.1")
-        Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "i3_clean", .DeleteALL = True, .RetainDays = 60, .excludeJPG = True}
+        Dim sync As New IIS_Sync With {.srcfile = logfile, .desttable = "import_clean", .DeleteALL = True, .RetainDays = 60, .excludeJPG = True}
         sync.Sync_IIS_safe()
-        Assert.Equal(4L, Convert.ToInt64(Scalar(MyConString, "SELECT count(*) FROM i3_clean")))
-        Dim sessions As String = If(servertype = "PostgreSQL", "SELECT count(*) FROM pg_stat_activity WHERE datname='i3_repo'", "SELECT count(*) FROM information_schema.processlist WHERE db='i3_repo'")
+        Assert.Equal(4L, Convert.ToInt64(Scalar(MyConString, "SELECT count(*) FROM import_clean")))
+        Dim sessions As String = If(servertype = "PostgreSQL", "SELECT count(*) FROM pg_stat_activity WHERE datname='shared_repo'", "SELECT count(*) FROM information_schema.processlist WHERE db='shared_repo'")
         GC.Collect()
         GC.WaitForPendingFinalizers()
         Threading.Thread.Sleep(500)
@@ -133,15 +133,15 @@ Public Class ImportTests
         sync.run_cleanups_safe()
         Threading.Thread.Sleep(500)
         Assert.Equal(opened, Convert.ToInt64(Scalar(MyConString, sessions)))
-        Assert.Equal({"10.0.0.1|/index.htm"}, Values(MyConString, "SELECT c_ip,cs_uri_stem FROM i3_clean").Select(Function(v) v.Replace("/32", "")).ToArray())
-        Assert.Equal({"10.0.0.1"}, Values(MyConString, If(servertype = "PostgreSQL", "SELECT host(ipaddressrv) FROM i3_clean_rv", "SELECT ipaddressrv FROM i3_clean_rv")))
+        Assert.Equal({"10.0.0.1|/index.htm"}, Values(MyConString, "SELECT c_ip,cs_uri_stem FROM import_clean").Select(Function(v) v.Replace("/32", "")).ToArray())
+        Assert.Equal({"10.0.0.1"}, Values(MyConString, If(servertype = "PostgreSQL", "SELECT host(ipaddressrv) FROM import_clean_rv", "SELECT ipaddressrv FROM import_clean_rv")))
     End Sub
 
     <Theory>
     <InlineData("PostgreSQL")>
     <InlineData("MySQL")>
     Public Sub Radius_log_lines_land_in_their_tables_and_a_rerun_imports_only_new_lines(ByVal servertype As String)
-        Dim engine As SyncEngineClass = Me.Engine(servertype)
+        Engine(servertype)
         Exec(MyConString, "DROP TABLE IF EXISTS iaslogs, iasdblogs")
         Exec(MyConString, "DELETE FROM iasimported")
         Dim lines As New List(Of String) From {"10.0.0.5,PLANT\alice,12/01/2026,10:00:00,IAS,SRV1,4,10.0.0.5,6,2,4136,1,4142,0,61,15,5,7",

@@ -1,7 +1,7 @@
 Imports System.IO
 
-' J3, J4, J5, J24: settings, encryption and the helpers of Module1.
-<Collection("i3 repository")>
+' Settings, encryption and the helpers of Module1.
+<Collection("shared repository")>
 Public Class SettingsTests
     Implements IDisposable
 
@@ -12,7 +12,7 @@ Public Class SettingsTests
     ' The library reads and writes the settings files by relative name: each test runs in a scratch folder.
     Public Sub New(ByVal fixture As RepositoryFixture)
         repo = fixture
-        Environment.CurrentDirectory = NewFolder("i3_settings")
+        Environment.CurrentDirectory = NewFolder("settings_folder")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -53,7 +53,7 @@ Public Class SettingsTests
         StoreSettings(repo.Pg, "PostgreSQL", TestSettings())
         Exec(repo.Pg, "UPDATE notifications SET subject='Approved', message='Approved %rfcid%' WHERE notificationid=1")
         ResetGlobals()
-        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log, loadsettings:=True)
+        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("shared_repo"), log, loadsettings:=True)
         AssertSettingsLoaded()
     End Sub
 
@@ -73,7 +73,7 @@ Public Class SettingsTests
     Public Sub Settings_without_row_1_leave_the_globals(ByVal servertype As String, ByVal result As String)
         Dim odbc As String = If(servertype = "PostgreSQL", repo.Pg, repo.My)
         Exec(odbc, "DELETE FROM files")
-        NewEngine(servertype, odbc, PgNpgsql("i3_repo"), log)
+        NewEngine(servertype, odbc, PgNpgsql("shared_repo"), log)
         MailServerName = "kept"
         acceptsubject = "kept"
         Dim since As Integer = log.Entries.Count
@@ -86,7 +86,7 @@ Public Class SettingsTests
     <Fact>
     Public Sub Settings_that_decrypt_to_no_config_leave_no_plain_copy()
         StoreSettings(repo.Pg, "PostgreSQL", "not the settings")
-        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log)
+        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("shared_repo"), log)
         Dim since As Integer = log.Entries.Count
         Call New SettingsNTT().load_parameters()
         Assert.StartsWith("Sync Service: Error in settings decryption: ", Messages(log, since).Single())
@@ -101,7 +101,7 @@ Public Class SettingsTests
         Assert.NotEqual(File.ReadAllBytes("plain.txt"), File.ReadAllBytes("sealed.bin"))
         crypt.Decrypt_File("secret", "sealed.bin", "open.txt")
         Assert.Equal(File.ReadAllBytes("plain.txt"), File.ReadAllBytes("open.txt"))
-        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log)
+        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("shared_repo"), log)
         Dim since As Integer = log.Entries.Count
         crypt.Encrypt_File("secret", "missing.txt", "none.bin")
         Assert.Single(Messages(log, since))
@@ -109,7 +109,7 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub License_text_round_trips_and_foreign_text_decodes_to_nothing()
-        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log)
+        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("shared_repo"), log)
         Dim coder As New LicenseCrypt(pass1)
         Dim encoded As String = coder.DoEncoding("clients=25;expires=2027-01-01")
         Assert.NotEqual("clients=25;expires=2027-01-01", encoded)
@@ -140,7 +140,7 @@ Public Class SettingsTests
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
-        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("i3_repo"), log)
+        NewEngine("PostgreSQL", repo.Pg, PgNpgsql("shared_repo"), log)
         Dim since As Integer = log.Entries.Count
         showmessage("hello")
         Assert.Equal({"Sync Service: hello"}, Messages(log, since))

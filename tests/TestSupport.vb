@@ -34,8 +34,7 @@ Public Module TestSupport
     ' An event log for the library, so showmessage writes entries instead of opening a MsgBox.
     Public Function NewEventLog() As EventLog
         If Not EventLog.SourceExists("RepositorySyncTests") Then EventLog.CreateEventSource("RepositorySyncTests", "Application")
-        Dim log As New EventLog("Application", ".", "RepositorySyncTests")
-        Return log
+        Return New EventLog("Application", ".", "RepositorySyncTests")
     End Function
 
     ' The messages showmessage has written to the log since 'since'.

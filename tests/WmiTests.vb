@@ -2,10 +2,10 @@ Imports System.IO
 
 ' One PostgreSQL repository for the WMI tests.
 Public Class WmiRepository
-    Public ReadOnly Odbc As String = NewPgRepository("i5_wmi")
+    Public ReadOnly Odbc As String = NewPgRepository("wmi_repo")
 End Class
 
-' J12-J17, J23: the WMI jobs, on computers described in files of the WMI stand-in (REPO_WMI_DATA).
+' The WMI jobs, on computers described in files of the WMI stand-in (REPO_WMI_DATA).
 ' localhost is asked with credentials, this machine's own name as the local computer without them.
 Public Class WmiTests
     Implements IClassFixture(Of WmiRepository)
@@ -20,7 +20,7 @@ Public Class WmiTests
     Public Sub New(ByVal repository As WmiRepository)
         odbc = repository.Odbc
         Environment.SetEnvironmentVariable("REPO_WMI_DATA", folder)
-        engine = NewEngine("PostgreSQL", odbc, PgNpgsql("i5_wmi"), log)
+        engine = NewEngine("PostgreSQL", odbc, PgNpgsql("wmi_repo"), log)
         For Each table As String In {"systems", "ldap", "systemsadvanced", "service_monitor", "software", "softwarenew", "softwarescan", "availability", "disk_stats_fact", "service_stats", "iphistory", "machistory", "exmailboxes"}
             Exec(odbc, "DELETE FROM " & table)
         Next
