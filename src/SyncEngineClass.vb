@@ -328,8 +328,6 @@ Partial Public NotInheritable Class SyncEngineClass
                         End If
                         rowvalues.Add(temptext)
                     Else
-                        temptext = ""
-                        temptext &= dt.Rows(i).Item(j)
                         temptext = tempdate.ToString("yyyy-MM-dd HH:mm:ss")
                         If temptext.Length < 5 Then
                             temptext = "1900-01-01 01:00:00"
