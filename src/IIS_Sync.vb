@@ -412,7 +412,6 @@ Public Class IIS_Sync
             secondline = Nothing
 
             tmpsql = "insert into " & desttable & " "
-            'columnlist is column part of table structure
             tmpsql = tmpsql & columnlist & " VALUES " & "('" & firstline
             tmpsql = tmpsql & "');"
 
